@@ -1,0 +1,7 @@
+namespace ElviRa.BlobStore {
+    public class BlobIdentity
+    {
+        public int ID;
+        public byte[] Hash;
+    }
+}

@@ -1,0 +1,9 @@
+using ElviRa.Data;
+using ElviRa.Meta;
+
+namespace ElviRa.UnauthenticatedServices {
+    public class BackdoorServices : ServicesServices {
+        public BackdoorServices(IMetaModel metaModel, IDataStore dataStore)
+            : base(metaModel, dataStore, null, Oid.Null) {}
+    }
+}
