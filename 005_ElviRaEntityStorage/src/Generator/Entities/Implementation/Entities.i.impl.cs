@@ -31,4 +31,13 @@ namespace ElviRa.EntityStorage.Generator.Entities.Implementation {
 		void AddToProperties(PropDef value);
 		void RemoveFromProperties(PropDef value);
 	}
+
+	interface IEntityPropDef {
+	}
+
+	interface IEntityVectorPropDef {
+	}
+
+	interface IValueVectorPropDef {
+	}
 }
