@@ -33,8 +33,8 @@ namespace ElviRa.EntityStorage
             }
             catch (UnknownEntityTypeException)
             {
-                // An unknown entity type yields a null reference; later calls made with that null
-                // are ignored by the overrides below.
+                // An unknown entity type yields a null reference; later calls made with that null,
+                // as owner or as value, are ignored by the overrides below.
                 return null;
             }
         }
@@ -71,7 +71,7 @@ namespace ElviRa.EntityStorage
         /// <param name="propertyValue">Value parsed</param>
         protected override void InternalSetProperty(object entityRef, string propertyName, object propertyValue)
         {
-            if (entityRef != null)
+            if (entityRef != null && propertyValue != null)
             {
                 try
                 {
@@ -89,7 +89,7 @@ namespace ElviRa.EntityStorage
         /// <param name="listValue">Value for the entity being parsed</param>
         protected override void InternalAddValue(object entityRef, string propertyName, object listValue)
         {
-            if( entityRef != null )
+            if( entityRef != null && listValue != null )
             {
                 try
                 {

@@ -232,6 +232,7 @@ namespace ElviRa.EntityStorage.Eson {
 						case 'n': c = '\n'; break;
 						case 'r': c = '\r'; break;
 						case 't': c = '\t'; break;
+						case 'v': c = '\v'; break;
 						case 'u':
 							char[] x = new char[4];
 							if (reader.ReadBlock(x, 0, 4) < 4) throw new TokenizerException("Unexpected end-of-file");
@@ -285,6 +286,7 @@ namespace ElviRa.EntityStorage.Eson {
 						case 'n': c = '\n'; break;
 						case 'r': c = '\r'; break;
 						case 't': c = '\t'; break;
+						case 'v': c = '\v'; break;
 						case 'u':
 							char[] x = new char[4];
 							if (reader.ReadBlock(x, 0, 4) < 4) throw new TokenizerException("Unexpected end-of-file");

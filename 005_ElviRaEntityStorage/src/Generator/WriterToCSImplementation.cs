@@ -505,13 +505,16 @@ namespace ElviRa.EntityStorage.Generator
                 writer.WriteLine("void {0}.AddTo{1}({2} value)", GetBackdoorName(prop.Owner), prop.Name, GetFullName(prop.IndexedEntityType));
                 writer.WriteLine("{");
                 // AddRaw and RemoveRaw are used when the other side starts the change, unlike the
-                // ICollection path the vector uses.
+                // ICollection path the vector uses; the key-change subscription that Connect and
+                // Disconnect would make is made here.
                 writer.WriteLine("_{1}.AddRaw(value);", GetFullName(prop.IndexedEntityType), prop.Name);
+                writer.WriteLine("(({0})value).{1}Change += _{2}.OnKeyChange;", GetBackdoorName(prop.IndexedEntityType), prop.Key.Name, prop.Name);
                 writer.WriteLine("}");  // AddTo
 
                 writer.WriteLine("void {0}.RemoveFrom{1}({2} value)", GetBackdoorName(prop.Owner), prop.Name, GetFullName(prop.IndexedEntityType));
                 writer.WriteLine("{");
                 writer.WriteLine("_{1}.RemoveRaw(value);", GetFullName(prop.IndexedEntityType), prop.Name);
+                writer.WriteLine("(({0})value).{1}Change -= _{2}.OnKeyChange;", GetBackdoorName(prop.IndexedEntityType), prop.Key.Name, prop.Name);
                 writer.WriteLine("}");  // RemoveFrom
             }
         }

@@ -37,7 +37,7 @@ namespace ElviRa.EntityStorage.Impl
 		/// Called twice per key change: Validate rejects a key already in use before anything
 		/// changes, and Commit moves the entry from the old key to the sender's new key.
 		/// </summary>
-		protected void OnKeyChange(object sender, KeyType oldKey, KeyType newKey, ChangePhase phase)
+		public void OnKeyChange(object sender, KeyType oldKey, KeyType newKey, ChangePhase phase)
 		{
 			switch (phase)
 			{

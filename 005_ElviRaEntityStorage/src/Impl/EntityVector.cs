@@ -114,6 +114,14 @@ namespace ElviRa.EntityStorage.Impl
 			return value;
 		}
 
+		public new bool Remove(RelatedType value)
+		{
+			int index = IndexOf(value);
+			if (index < 0) return false;
+			Remove(index);
+			return true;
+		}
+
 		public new void Clear()
 		{
 			foreach (RelatedType value in this)

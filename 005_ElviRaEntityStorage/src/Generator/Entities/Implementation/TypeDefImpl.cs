@@ -178,20 +178,22 @@ namespace ElviRa.EntityStorage.Generator.Entities.Implementation
 
         /// <summary>
         /// Called from a property's Owner setter; the raw add does not call Connect again, because
-        /// the Owner is already set.
+        /// the Owner is already set, so it subscribes to renames itself.
         /// </summary>
         void ITypeDef.AddToProperties(PropDef value)
         {
             _Properties.AddRaw(value);
+            ((IPropDef)value).NameChange += _Properties.OnKeyChange;
         }
 
         /// <summary>
         /// Raw removal skips Disconnect, so the property's Owner, already changed by the caller, is
-        /// left as is.
+        /// left as is; only the rename subscription is dropped.
         /// </summary>
         void ITypeDef.RemoveFromProperties(PropDef value)
         {
             _Properties.RemoveRaw(value);
+            ((IPropDef)value).NameChange -= _Properties.OnKeyChange;
         }
     }
 
