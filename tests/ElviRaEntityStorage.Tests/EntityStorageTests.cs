@@ -204,7 +204,7 @@ public class EntityStorageTests
     [InlineData("t = TypeDef { Name: a\\ b }")]
     [InlineData("/* open")]
     [InlineData("/x")]
-    [InlineData("t = TypeDef { Name: \"a\" \" }")]
+    [InlineData("t = TypeDef { Name: a\\")]
     public void TokenizerRejectsMalformedInput(string eson)
     {
         Assert.Throws<TokenizerException>(() => Parse(eson));
