@@ -276,12 +276,12 @@ CREATE TABLE IF NOT EXISTS `ObjectParameters` (
   `ParamDirection` TINYINT DEFAULT 0,
   PRIMARY KEY (`ObjectParameterID`));
 
--- Link from a column to a report: each row passes one value to a parameter of the linked report.
--- ParameterSourceType 0: ParameterSource is a ColumnID of the same object; 1: a literal.
+-- Link from a column to the report Columns.LinkRptID: each row passes one value to a parameter of
+-- the linked report. ParameterSourceType 0: ParameterSource is a ColumnID of the same object;
+-- 1: a literal.
 CREATE TABLE IF NOT EXISTS `LinkParameters` (
   `LinkParameterID` INT NOT NULL AUTO_INCREMENT,
   `ColumnID` INT NOT NULL,
-  `LinkedReport` VARCHAR(255) NULL,
   `ParameterName` VARCHAR(255) NOT NULL,
   `ParamDisplayName` VARCHAR(255) NULL,
   `ParameterSourceType` TINYINT NOT NULL DEFAULT 0,
