@@ -15,8 +15,8 @@ Public Class AHDataSourceColumn
     <Flags()> _
     Public Enum ColumnDefinitionType
         ''' <summary>
-        ''' Each member is a distinct bit so types can be combined; CT_ALL is 127, all seven bits
-        ''' set.
+        ''' Each member is a distinct bit so types can be combined; CT_ALL is 1023, all ten bits
+        ''' set. CT_BASIC and SQL_SELECT_COLUMNS are combinations.
         ''' </summary>
         CT_DATABASE = 1
         CT_USERDEFINED = 2
@@ -25,7 +25,12 @@ Public Class AHDataSourceColumn
         CT_STATISTICAL = 16
         CT_AGGREGATE = 32
         CT_EXTENDED = 64
-        CT_ALL = 127
+        CT_ALTERNATE = 128
+        CT_TRANSFORMED = 256
+        CT_ANNOTATION = 512
+        CT_ALL = 1023
+        CT_BASIC = CT_DATABASE Or CT_VIRTUAL
+        SQL_SELECT_COLUMNS = CT_DATABASE Or CT_USERDEFINED Or CT_VIRTUAL Or CT_CALCULATED Or CT_EXTENDED
     End Enum
     Public Enum StatisticalFunction
         Rank = 1
@@ -33,6 +38,11 @@ Public Class AHDataSourceColumn
         Percentile = 3
         RunningTotal = 4
         DifferenceColumn = 5
+        Count = 6
+        Sum = 7
+        Average = 8
+        Minimum = 9
+        Maximum = 10
     End Enum
     'Begin::AHTD-1403
     Public Enum CalculatedColumnParamType

@@ -334,19 +334,19 @@ Partial Public Class BaseReportContent
             Case ahUtility.ContentType.CT_Chart
                 If myDataStructureID = String.Empty Then Throw New InvalidOperationException("1")
                 ' Assumes myDataStructure is loaded whenever myDataStructureID is non-empty.
-                If myDataStructure.ColumnsAvailableForReporting.Count = 0 Then Throw New InvalidOperationException("2")
+                If myDataStructure.AvailableColumns(False).Count = 0 Then Throw New InvalidOperationException("2")
                 With myChart
                     If .DataColumn Is Nothing Or .LabelColumn Is Nothing Then Throw New InvalidOperationException("5")
                 End With
 
             Case ahUtility.ContentType.CT_Table
                 If myDataStructureID = String.Empty Then Throw New InvalidOperationException("1")
-                If myDataStructure.ColumnsAvailableForReporting.Count = 0 Then Throw New InvalidOperationException("2")
+                If myDataStructure.AvailableColumns(False).Count = 0 Then Throw New InvalidOperationException("2")
                 If myTableColumns.Count = 0 Then Throw New InvalidOperationException("6")
 
             Case ahUtility.ContentType.CT_Crosstab
                 If myDataStructureID = String.Empty Then Throw New InvalidOperationException("1")
-                If myDataStructure.ColumnsAvailableForReporting.Count = 0 Then Throw New InvalidOperationException("2")
+                If myDataStructure.AvailableColumns(False).Count = 0 Then Throw New InvalidOperationException("2")
                 With myCrosstab
                     If .CrosstabColumn Is Nothing Or .LabelColumns.Count <= 0 Or .ValueColumns.Count <= 0 Then Throw New InvalidOperationException("7")
                     Dim myValueCol As ngCrosstabValueColumn
@@ -357,7 +357,7 @@ Partial Public Class BaseReportContent
 
             Case ahUtility.ContentType.CT_HeatMap
                 If myDataStructureID = String.Empty Then Throw New InvalidOperationException("1")
-                If myDataStructure.ColumnsAvailableForReporting.Count = 0 Then Throw New InvalidOperationException("2")
+                If myDataStructure.AvailableColumns(False).Count = 0 Then Throw New InvalidOperationException("2")
                 With myHeatmap
                     If .ColorColumn Is Nothing Or .LabelColumn Is Nothing Or _
                         .SizeColumn Is Nothing Then Throw New InvalidOperationException("8")
@@ -368,7 +368,7 @@ Partial Public Class BaseReportContent
                 End With
             Case ahUtility.ContentType.CT_IDV
                 If myDataStructureID = String.Empty Then Throw New InvalidOperationException("1")
-                If myDataStructure.ColumnsAvailableForReporting.Count = 0 Then Throw New InvalidOperationException("2")
+                If myDataStructure.AvailableColumns(False).Count = 0 Then Throw New InvalidOperationException("2")
                 With myChart
                     If .DataColumn Is Nothing Or .LabelColumn Is Nothing Or _
                         .CrosstabColumn Is Nothing Then Throw New InvalidOperationException("9")

@@ -74,12 +74,12 @@ Partial Public Class BaseReportContent
         tc.ToStay = False
 
         tc.Header = sName
-        tc.Alignment = ahUtility.GetColumnDefaultAlignment(AHDataSource.E_DataType.DT_DECIMAL)
+        tc.Alignment = ahUtility.GetColumnDefaultAlignment(OleDb.OleDbType.Decimal)
         tc.Width = -1
         tc.Scale = ""
         tc.VisualizationType = IDisplayableColumn.VisualizationType.None
         tc.ShowData = 1
-        tc.Format = ahUtility.GetColumnDefaultDisplayFormat(AHDataSource.E_DataType.DT_DECIMAL)
+        tc.Format = ahUtility.GetColumnDefaultDisplayFormat(OleDb.OleDbType.Decimal)
         tc.HasSort = False
         tc.Summary = New ArrayList
         tc.IsLinked = False
@@ -179,7 +179,7 @@ Partial Public Class BaseReportContent
             oc.Used = False
             myTableColumns.RemoveAt(idx)
 
-            If myGroupType <> GroupType.NoGroup Then
+            If myGroupType <> GroupType.GROUP_NONE Then
                 RemoveXGroupByColumn(oc.ColumnKey, 0)
 
                 ' Aggregates are removed by walking each level backwards, so RemoveAt does not

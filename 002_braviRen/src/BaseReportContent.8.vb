@@ -495,7 +495,7 @@ Partial Public Class BaseReportContent
     Dim m As Match
     Dim Aggregate As String
     Dim ColumnSqlName As String
-    Dim Columns As ArrayList = Me.DataStructure.GetColumns(False, False, DataCategory.All, AHDataSourceColumn.ColumnDefinitionType.CT_ALL, False, True, True)
+    Dim Columns As ArrayList = Me.DataStructure.AvailableColumns(False, False, DataCategory.All, AHDataSourceColumn.ColumnDefinitionType.CT_ALL, False, True, True)
     Dim idx As Integer = 0
     Dim NewAggregation As String = ""
     ' Each aggregate match becomes @Data.CFSummary_<idx>~, where idx counts matches in order. For

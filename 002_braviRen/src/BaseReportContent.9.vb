@@ -305,6 +305,7 @@ Partial Public Class BaseReportContent
         PS_INTERACTIVE
         PS_NUMBEREDLIST
         PS_APPEND
+        PS_DEFAULT
     End Enum
 
     Public Enum PagingLocation

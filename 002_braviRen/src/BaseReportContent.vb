@@ -41,7 +41,7 @@ Partial Public Class BaseReportContent
                     Next
                     ' Not applies to the whole comparison, because = binds tighter than Not in
                     ' Visual Basic.
-                    If Not Me.myGroupType = GroupType.GT_None Then
+                    If Not Me.myGroupType = GroupType.GROUP_NONE Then
                         ' Each layer is an ArrayList of column keys. Every broken key adds its
                         ' own line, so two broken grouped columns give the same message twice.
                         For Each layer As ArrayList In Me.mySQLXGroupColumns

@@ -25,6 +25,18 @@ Public Class FileManager
     Private Shared LOG_FOLDER As String = SLASH + "Log" + SLASH
 
     ''' <summary>
+    ''' The FolderType of a report: 0 to 3 are written as S, P, U and L. Reports in the linked
+    ''' folder are the external ones.
+    ''' </summary>
+    Public Enum FolderType
+        FT_Shared = 0
+        PrivateFolder = 1
+        FT_Users = 2
+        FT_Linked = 3
+        ExternalReport = FT_Linked
+    End Enum
+
+    ''' <summary>
     ''' Creates "&lt;sAppPath&gt;\Log" if needed but returns only the relative "\Log\", so callers
     ''' must prefix the app path.
     ''' </summary>

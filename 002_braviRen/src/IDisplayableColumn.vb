@@ -22,6 +22,14 @@ Public Interface IDisplayableColumn
         [Date]
     End Enum
 
+    ''' <summary>
+    ''' Whether a column with a cell chart still shows its value (ShowData, 1 by default).
+    ''' </summary>
+    Enum DataVisibility
+        No
+        Yes
+    End Enum
+
     Property Key() As Integer
     Property ColumnAlias() As String
     Property Name() As String

@@ -10,17 +10,6 @@ Imports Microsoft.Reporting.WebForms
 Imports System.Linq
 
 Partial Public Class NewReportBuilder
-    ''' <summary>
-    ''' This holds the report definition that every query and data layer in this class is built
-    ''' from.
-    ''' </summary>
-    Private Metadata As ngReportMetadata
-    ''' <summary>
-    ''' When set, this turns on the preview row limit and the preview connection ID.
-    ''' </summary>
-    Private myIsPreview As Boolean
-    Private mySettings As ahSettings
-
 #Region "XML Metadata - System Data Layers"
     ' Defines the data layer for stored procedure based reports
     Private Sub DefineStoredProcedureDataLayer(ByRef ocAggregate As AHDataSourceColumn, ByRef eleDataLayer As System.Xml.XmlElement, _
@@ -225,7 +214,7 @@ Partial Public Class NewReportBuilder
         Dim lstParams As ngParameterCollection = Metadata.Parameters
         ' For now only handle system paramters inside stored procedures
         For Each objParameter As ngParameter In lstParams
-            If objParameter.ParamType = ngParameter.ParameterType.SYSTEM_PARAMETER Then
+            If objParameter.ParamType = ngParameter.ParameterType.Fixed Then
                 ' Check for the IN CASCADING LIST operator and convert it to EQUAL To for the controls with data type
                 ' IN CASCADING LIST is only valid for the StringListControl
                 Dim QualifiedName As String = objParameter.BitCmd
@@ -517,7 +506,7 @@ Partial Public Class NewReportBuilder
         For Each objParameter As ngParameter In lstParams
             ' Only system parameters whose column belongs to this data object become criteria
             ' here, and the other objects' layers handle the rest.
-            If (objParameter.ParamType = ngParameter.ParameterType.SYSTEM_PARAMETER) AndAlso (objParameter.Column.ParentObject.ObjectKey = dsObj.ObjectKey) Then
+            If (objParameter.ParamType = ngParameter.ParameterType.Fixed) AndAlso (objParameter.Column.ParentObject.ObjectKey = dsObj.ObjectKey) Then
 
                 Dim QualifiedName As String = objParameter.BitCmd
                 ' Check for the IN CASCADING LIST operator and convert it to EQUAL To for the controls with data type

@@ -248,9 +248,9 @@ Partial Public Class NewReportBuilder
             ngPC = Metadata.Parameters
 
             For Each ngP As ngParameter In ngPC
-                ' Only Jet parameters become criteria here. Other parameter types are ignored by
+                ' Only fixed (column) parameters become criteria here. Other parameter types are ignored by
                 ' this query.
-                If ngP.ParamType = ngParameter.ParameterType.Jet Then
+                If ngP.ParamType = ngParameter.ParameterType.Fixed Then
 
                     Dim ngPR As String = ngP.BitCmd
                     Dim ngCmd As String = ngP.Operator.InvariantName

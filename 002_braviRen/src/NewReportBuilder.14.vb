@@ -102,7 +102,7 @@ Partial Public Class NewReportBuilder
 
             ' Non-Data parameters are always treated as "Equal to" and use their own friendly name
             ' and data type.
-            If param.ParamType = ngParameterType.Data Then
+            If param.ParamType = ngParameter.ParameterType.Fixed Then
                 parameterLabel = param.Column.ColumnLabel
                 operatorDescription = param.Operator.InvariantName
                 paramDataType = param.Column.DataType

@@ -144,7 +144,7 @@ Partial Public Class NewReportBuilder
         If IsSubReport Then
             Dim xmlDataLayer As XmlNode = xmlRpt.SelectSingleNode("//*/DataLayer[contains(@ID,'ahDataLayer')]")
             ' The data layer and its Source attribute must exist here, or an exception is thrown.
-            Dim SelectClause As String = xmlDataLayer.Attributes("Source").Value.ToLower(Globalization.CultureInfo.InvariantCulture)
+            Dim SelectClause As String = xmlDataLayer.Attributes("Source").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture)
             Dim isFiller As Boolean = False
             ' The Source is lowercased first, so case does not matter. The spacing and the three
             ' quoting forms must match exactly for a filler sub-report to be recognised.

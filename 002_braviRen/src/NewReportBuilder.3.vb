@@ -358,7 +358,7 @@ Partial Public Class NewReportBuilder
 
         For Each prm As ngParameter In prms
             ' Only fixed parameters that are not prompted for are built into the SQL.
-            If prm.ParamType = ahUtility.ParameterUsageType.uFixed AndAlso prm.Ask = False Then
+            If prm.ParamType = ngParameter.ParameterType.Fixed AndAlso prm.Ask = False Then
                 Dim sCompareAndClause As String = prm.BitCmd
                 Dim sOperator As String = prm.Operator.InvariantName
                 Dim ParamValues As ArrayList = prm.Values

@@ -163,7 +163,7 @@ Partial Public Class NewReportBuilder
             End If
 
             ' The sort-type name of the label column's data type, used both as the Excel data type
-            ' and as the Metadata.Item key.
+            ' and as the Metadata.FormatExcel key.
             strExcelCheckCaption = [Enum].GetName(GetType(IDisplayableColumn.SortType), ahUtility.TranslateDisplayDataType(LabelColumn.LabelColumn.DataType))
 
             ' 1.2.64 Adding the column attributes.
@@ -237,9 +237,9 @@ Partial Public Class NewReportBuilder
             End If
 
             ' ctlMain still points at CrosstabTableLabelColumn here, so the Excel format is
-            ' attached to the label column. Metadata.Item decides, per sort-type name, whether
+            ' attached to the label column. Metadata.FormatExcel decides, per sort-type name, whether
             ' Excel formats apply.
-            If Metadata.Item(strExcelCheckCaption) Then
+            If Metadata.FormatExcel(strExcelCheckCaption) Then
                 ctlExcelFormat = xmlDoc.CreateElement("ExcelColumnFormat")
                 ctlExcelFormat.SetAttribute("DataType", strExcelCheckCaption)
                 AddExcelFormat(ctlExcelFormat, strExcelCheckCaption, LabelColumn.LabelFormat)
@@ -295,7 +295,7 @@ Partial Public Class NewReportBuilder
                     If Counter > 0 Then ctlColSort.SetAttribute("ExtraCrosstabValueColumnID", "EVC_" & Metadata.ActiveContentIndex & "_" & Counter.ToString)
                 End If
                 strExcelCheckCaption = [Enum].GetName(GetType(IDisplayableColumn.SortType), ahUtility.TranslateDisplayDataType(ValueColumn.ValueColumn.DataType))
-                If Metadata.Item(strExcelCheckCaption) Then
+                If Metadata.FormatExcel(strExcelCheckCaption) Then
                     ctlExcelFormat = xmlDoc.CreateElement("ExcelColumnFormat")
                     ctlExcelFormat.SetAttribute("DataType", strExcelCheckCaption)
                     AddExcelFormat(ctlExcelFormat, strExcelCheckCaption, ValueColumn.ValueFormat)
@@ -410,7 +410,7 @@ Partial Public Class NewReportBuilder
                         End If
 
                         strExcelCheckCaption = [Enum].GetName(GetType(IDisplayableColumn.SortType), ahUtility.TranslateDisplayDataType(ValueColumn.ValueColumn.DataType))
-                        If Metadata.Item(strExcelCheckCaption) Then
+                        If Metadata.FormatExcel(strExcelCheckCaption) Then
                             ctlExcelFormat = xmlDoc.CreateElement("ExcelColumnFormat")
                             ctlExcelFormat.SetAttribute("DataType", strExcelCheckCaption)
                             AddExcelFormat(ctlExcelFormat, strExcelCheckCaption, ValueColumn.ValueFormat)
@@ -482,7 +482,7 @@ Partial Public Class NewReportBuilder
                 End If
 
                 strExcelCheckCaption = [Enum].GetName(GetType(IDisplayableColumn.SortType), ahUtility.TranslateDisplayDataType(LabelColumn.LabelColumn.DataType))
-                If Metadata.Item(strExcelCheckCaption) Then
+                If Metadata.FormatExcel(strExcelCheckCaption) Then
                     ctlExcelFormat = xmlDoc.CreateElement("ExcelColumnFormat")
                     ctlExcelFormat.SetAttribute("DataType", strExcelCheckCaption)
                     AddExcelFormat(ctlExcelFormat, strExcelCheckCaption, LabelColumn.LabelFormat)
@@ -542,7 +542,7 @@ Partial Public Class NewReportBuilder
                     End If
 
                     strExcelCheckCaption = [Enum].GetName(GetType(IDisplayableColumn.SortType), ahUtility.TranslateDisplayDataType(ValueColumn.ValueColumn.DataType))
-                    If Metadata.Item(strExcelCheckCaption) Then
+                    If Metadata.FormatExcel(strExcelCheckCaption) Then
                         ctlExcelFormat = xmlDoc.CreateElement("ExcelColumnFormat")
                         ctlExcelFormat.SetAttribute("DataType", strExcelCheckCaption)
                         AddExcelFormat(ctlExcelFormat, strExcelCheckCaption, ValueColumn.ValueFormat)
@@ -587,7 +587,7 @@ Partial Public Class NewReportBuilder
                             End If
                             ' strExcelCheckCaption still holds the value set for this same value
                             ' column just above.
-                            If Metadata.Item(strExcelCheckCaption) Then
+                            If Metadata.FormatExcel(strExcelCheckCaption) Then
                                 ctlExcelFormat = xmlDoc.CreateElement("ExcelColumnFormat")
                                 ctlExcelFormat.SetAttribute("DataType", strExcelCheckCaption)
                                 AddExcelFormat(ctlExcelFormat, strExcelCheckCaption, ValueColumn.ValueFormat)

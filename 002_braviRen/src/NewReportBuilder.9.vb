@@ -283,7 +283,7 @@ Partial Public Class NewReportBuilder
             eleLabel.SetAttribute("ID", sColAlias) 'Persist personalization settings in a customer layout - TT6403
             eleLabel.SetAttribute("Caption", "@Data." & sColAlias & "~")
             Dim sDTCFormat As String = sFormat
-            If Metadata.IsExcelSupportedDataType(sSortType) Then
+            If Metadata.FormatExcel(sSortType) Then
                 Dim eleExcelColFormat As XmlElement = xmlDoc.CreateElement("ExcelColumnFormat")
                 eleExcelColFormat.SetAttribute("DataType", sSortType)
                 If sWidth <> "" Then

@@ -15,12 +15,19 @@ Partial Public Class NewReportBuilder
     ''' </summary>
     Const SHOW_FIRST_TIME As String = """@Request.FirstTime~"" = ""True"""
     Const SHOW_NEXT_TIME As String = """@Request.FirstTime~"" = ""False"""
+    ''' <summary>
+    ''' This holds the report definition that every query and data layer in this class is built
+    ''' from.
+    ''' </summary>
     Private Metadata As ngReportMetadata
 	Private myIsNew As Boolean
     Private xmlRpt As System.Xml.XmlDocument
     Private xmlDoc As System.Xml.XmlDocument
     Shared SLASH As String = Path.DirectorySeparatorChar
     Private ProcessedDataLayers As String = ","
+    ''' <summary>
+    ''' When set, this turns on the preview row limit and the preview connection ID.
+    ''' </summary>
     Private myIsPreview As Boolean = False
     Private myDefaultParams As New System.Collections.ArrayList
     Private myRuntimeParameters As New System.Collections.ArrayList
@@ -72,7 +79,7 @@ Partial Public Class NewReportBuilder
     ''' Builds the preview of the single active item only, always in preview mode, so sub-reports
     ''' and more-info rows point at the session's preview files.
     ''' </summary>
-    Public Function BuildPart(ByRef DBInfo As rdServerFunctions.ahMetadata, ByVal sAltPath As String, ByVal isData As Boolean) As Boolean
+    Public Function BuildPart(ByRef DBInfo As ahMetadata, ByVal sAltPath As String, ByVal isData As Boolean) As Boolean
         myIsPreview = True
         Dim result As Boolean
         Dim fileSaved As Boolean
@@ -297,7 +304,7 @@ Partial Public Class NewReportBuilder
     ''' Builds every content item into one definition, then saves it either as the session preview
     ''' or as the final "ahReport&lt;ID&gt;" definition.
     ''' </summary>
-    Public Function Build(ByRef DBInfo As rdServerFunctions.ahMetadata, ByVal sAltPath As String, ByRef ExtDef As Definitions.ExternalDefinition, Optional ByVal isPreview As Boolean = False) As Boolean
+    Public Function Build(ByRef DBInfo As ahMetadata, ByVal sAltPath As String, ByRef ExtDef As ExternalDefinition, Optional ByVal isPreview As Boolean = False) As Boolean
         ' The loop below moves the active indexes; they are put back in Finally even when building
         ' fails.
         Dim savedActiveDataIndex As Integer = Metadata.ActiveDataIndex

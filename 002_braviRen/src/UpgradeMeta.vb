@@ -101,7 +101,7 @@ Public Class UpgradeMeta
         Dim fnd As Boolean
 
         FixLinks = True
-        If md.FolderType = FolderType.ExternalReport Then
+        If md.FolderType = FileManager.FolderType.ExternalReport Then
             FixLinks = False
             Dim dopleks As DataTable
 
@@ -113,7 +113,7 @@ Public Class UpgradeMeta
                     parname = dr("ParamDisplayName").ToString
                     fnd = False
                     For Each np In md.Parameters
-                        If np.ParamType = ParameterType.StandardPrompt Then
+                        If np.ParamType = ngParameter.ParameterType.Fixed Then
                             If parname.ToLower(System.Globalization.CultureInfo.InvariantCulture) = np.FriendlyName.ToLower(System.Globalization.CultureInfo.InvariantCulture) Then
                                 fnd = True
                                 Exit For

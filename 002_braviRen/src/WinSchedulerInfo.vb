@@ -421,19 +421,19 @@ Public Class WinSchedulerInfo
                         mTaskData.Frequency = 3
                         mTaskData.FrequencyDesc = rm.GetResourceObject("Monthly")
                         Dim monthlyTrigger As TaskScheduler.MonthlyTrigger = CType(triggers, TaskScheduler.MonthlyTrigger)
-                        Dim months As ahTaskScheduler.Common.MonthsOfTheYear = monthlyTrigger.Months()
-                        mTaskData.Jan = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.January)
-                        mTaskData.Feb = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.February)
-                        mTaskData.Mar = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.March)
-                        mTaskData.Apr = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.April)
-                        mTaskData.May = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.May)
-                        mTaskData.Jun = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.June)
-                        mTaskData.Jul = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.July)
-                        mTaskData.Aug = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.August)
-                        mTaskData.Sep = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.September)
-                        mTaskData.Oct = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.October)
-                        mTaskData.Nov = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.November)
-                        mTaskData.Dec = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.December)
+                        Dim months As ahUtility.MonthsOfTheYear = monthlyTrigger.Months()
+                        mTaskData.Jan = CBool(months And ahUtility.MonthsOfTheYear.January)
+                        mTaskData.Feb = CBool(months And ahUtility.MonthsOfTheYear.February)
+                        mTaskData.Mar = CBool(months And ahUtility.MonthsOfTheYear.March)
+                        mTaskData.Apr = CBool(months And ahUtility.MonthsOfTheYear.April)
+                        mTaskData.May = CBool(months And ahUtility.MonthsOfTheYear.May)
+                        mTaskData.Jun = CBool(months And ahUtility.MonthsOfTheYear.June)
+                        mTaskData.Jul = CBool(months And ahUtility.MonthsOfTheYear.July)
+                        mTaskData.Aug = CBool(months And ahUtility.MonthsOfTheYear.August)
+                        mTaskData.Sep = CBool(months And ahUtility.MonthsOfTheYear.September)
+                        mTaskData.Oct = CBool(months And ahUtility.MonthsOfTheYear.October)
+                        mTaskData.Nov = CBool(months And ahUtility.MonthsOfTheYear.November)
+                        mTaskData.Dec = CBool(months And ahUtility.MonthsOfTheYear.December)
 
                         mTaskData.MonthlyChoice = 0
                         mTaskData.MonthlyDay = CStr(monthlyTrigger.Days(0))
@@ -445,36 +445,36 @@ Public Class WinSchedulerInfo
                         mTaskData.Frequency = 3
                         mTaskData.FrequencyDesc = rm.GetResourceObject("MonthlyDayOfWeek")
                         Dim monthlyDOWTrigger As TaskScheduler.MonthlyDOWTrigger = CType(triggers, TaskScheduler.MonthlyDOWTrigger)
-                        Dim months As ahTaskScheduler.Common.MonthsOfTheYear = monthlyDOWTrigger.Months()
-                        mTaskData.Jan = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.January)
-                        mTaskData.Feb = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.February)
-                        mTaskData.Mar = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.March)
-                        mTaskData.Apr = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.April)
-                        mTaskData.May = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.May)
-                        mTaskData.Jun = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.June)
-                        mTaskData.Jul = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.July)
-                        mTaskData.Aug = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.August)
-                        mTaskData.Sep = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.September)
-                        mTaskData.Oct = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.October)
-                        mTaskData.Nov = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.November)
-                        mTaskData.Dec = CBool(months And ahTaskScheduler.Common.MonthsOfTheYear.December)
+                        Dim months As ahUtility.MonthsOfTheYear = monthlyDOWTrigger.Months()
+                        mTaskData.Jan = CBool(months And ahUtility.MonthsOfTheYear.January)
+                        mTaskData.Feb = CBool(months And ahUtility.MonthsOfTheYear.February)
+                        mTaskData.Mar = CBool(months And ahUtility.MonthsOfTheYear.March)
+                        mTaskData.Apr = CBool(months And ahUtility.MonthsOfTheYear.April)
+                        mTaskData.May = CBool(months And ahUtility.MonthsOfTheYear.May)
+                        mTaskData.Jun = CBool(months And ahUtility.MonthsOfTheYear.June)
+                        mTaskData.Jul = CBool(months And ahUtility.MonthsOfTheYear.July)
+                        mTaskData.Aug = CBool(months And ahUtility.MonthsOfTheYear.August)
+                        mTaskData.Sep = CBool(months And ahUtility.MonthsOfTheYear.September)
+                        mTaskData.Oct = CBool(months And ahUtility.MonthsOfTheYear.October)
+                        mTaskData.Nov = CBool(months And ahUtility.MonthsOfTheYear.November)
+                        mTaskData.Dec = CBool(months And ahUtility.MonthsOfTheYear.December)
 
                         mTaskData.MonthlyChoice = 1
                         mTaskData.MonthlyNthOccurrence = monthlyDOWTrigger.WhichWeeks - 1
                         Select Case monthlyDOWTrigger.WeekDays
-                            Case ahTaskScheduler.Common.DaysOfTheWeek.Monday
+                            Case DaysOfTheWeek.Monday
                                 mTaskData.MonthlyDayOfWeek = 0
-                            Case ahTaskScheduler.Common.DaysOfTheWeek.Tuesday
+                            Case DaysOfTheWeek.Tuesday
                                 mTaskData.MonthlyDayOfWeek = 1
-                            Case ahTaskScheduler.Common.DaysOfTheWeek.Wednesday
+                            Case DaysOfTheWeek.Wednesday
                                 mTaskData.MonthlyDayOfWeek = 2
-                            Case ahTaskScheduler.Common.DaysOfTheWeek.Thursday
+                            Case DaysOfTheWeek.Thursday
                                 mTaskData.MonthlyDayOfWeek = 3
-                            Case ahTaskScheduler.Common.DaysOfTheWeek.Friday
+                            Case DaysOfTheWeek.Friday
                                 mTaskData.MonthlyDayOfWeek = 4
-                            Case ahTaskScheduler.Common.DaysOfTheWeek.Saturday
+                            Case DaysOfTheWeek.Saturday
                                 mTaskData.MonthlyDayOfWeek = 5
-                            Case ahTaskScheduler.Common.DaysOfTheWeek.Sunday
+                            Case DaysOfTheWeek.Sunday
                                 mTaskData.MonthlyDayOfWeek = 6
                         End Select
                         mTaskData.DurationMinutes = monthlyDOWTrigger.DurationMinutes
@@ -756,43 +756,43 @@ Public Class WinSchedulerInfo
         Dim Oct As Boolean = mTaskData.Oct
         Dim Nov As Boolean = mTaskData.Nov
         Dim Dec As Boolean = mTaskData.Dec
-        Dim months As ahTaskScheduler.Common.MonthsOfTheYear
+        Dim months As ahUtility.MonthsOfTheYear
 
         If Jan Then
-            months = months Or ahTaskScheduler.Common.MonthsOfTheYear.January
+            months = months Or ahUtility.MonthsOfTheYear.January
         End If
         If Feb Then
-            months = months Or ahTaskScheduler.Common.MonthsOfTheYear.February
+            months = months Or ahUtility.MonthsOfTheYear.February
         End If
         If Mar Then
-            months = months Or ahTaskScheduler.Common.MonthsOfTheYear.March
+            months = months Or ahUtility.MonthsOfTheYear.March
         End If
         If Apr Then
-            months = months Or ahTaskScheduler.Common.MonthsOfTheYear.April
+            months = months Or ahUtility.MonthsOfTheYear.April
         End If
         If May Then
-            months = months Or ahTaskScheduler.Common.MonthsOfTheYear.May
+            months = months Or ahUtility.MonthsOfTheYear.May
         End If
         If Jun Then
-            months = months Or ahTaskScheduler.Common.MonthsOfTheYear.June
+            months = months Or ahUtility.MonthsOfTheYear.June
         End If
         If Jul Then
-            months = months Or ahTaskScheduler.Common.MonthsOfTheYear.July
+            months = months Or ahUtility.MonthsOfTheYear.July
         End If
         If Aug Then
-            months = months Or ahTaskScheduler.Common.MonthsOfTheYear.August
+            months = months Or ahUtility.MonthsOfTheYear.August
         End If
         If Sep Then
-            months = months Or ahTaskScheduler.Common.MonthsOfTheYear.September
+            months = months Or ahUtility.MonthsOfTheYear.September
         End If
         If Oct Then
-            months = months Or ahTaskScheduler.Common.MonthsOfTheYear.October
+            months = months Or ahUtility.MonthsOfTheYear.October
         End If
         If Nov Then
-            months = months Or ahTaskScheduler.Common.MonthsOfTheYear.November
+            months = months Or ahUtility.MonthsOfTheYear.November
         End If
         If Dec Then
-            months = months Or ahTaskScheduler.Common.MonthsOfTheYear.December
+            months = months Or ahUtility.MonthsOfTheYear.December
         End If
 
         Select Case mTaskData.Frequency
@@ -846,19 +846,19 @@ Public Class WinSchedulerInfo
                         Dim DOW As DayOfWeek
                         Select Case mTaskData.MonthlyDayOfWeek
                             Case 0 'Monday
-                                DOW = ahTaskScheduler.Common.DaysOfTheWeek.Monday
+                                DOW = DaysOfTheWeek.Monday
                             Case 1 'Tuesday
-                                DOW = ahTaskScheduler.Common.DaysOfTheWeek.Tuesday
+                                DOW = DaysOfTheWeek.Tuesday
                             Case 2 'Wednesday
-                                DOW = ahTaskScheduler.Common.DaysOfTheWeek.Wednesday
+                                DOW = DaysOfTheWeek.Wednesday
                             Case 3 'Thursday
-                                DOW = ahTaskScheduler.Common.DaysOfTheWeek.Thursday
+                                DOW = DaysOfTheWeek.Thursday
                             Case 4 'Friday
-                                DOW = ahTaskScheduler.Common.DaysOfTheWeek.Friday
+                                DOW = DaysOfTheWeek.Friday
                             Case 5 'Saturday
-                                DOW = ahTaskScheduler.Common.DaysOfTheWeek.Saturday
+                                DOW = DaysOfTheWeek.Saturday
                             Case 6 'Sunday
-                                DOW = ahTaskScheduler.Common.DaysOfTheWeek.Sunday
+                                DOW = DaysOfTheWeek.Sunday
                         End Select
                         t = New TaskScheduler.MonthlyDOWTrigger(Date.Parse(mTaskData.StartTime).Hour, Date.Parse(mTaskData.StartTime).Minute, CType(DOW, Short), mTaskData.MonthlyNthOccurrence + 1, months)
                         t.BeginDate = Date.Parse(mTaskData.StartDate).Date

@@ -648,6 +648,15 @@ End Class
 
 #Region " Report Objects "
 
+''' <summary>
+''' Kinds of a conditional class: TCT_Condition (0) compares against a data source column.
+''' </summary>
+Public Class BaseCondition
+    Public Enum ConditionType
+        TCT_Condition = 0
+    End Enum
+End Class
+
 <Serializable()> Public Class ngConditionalClass
     Implements ICloneable
 
@@ -928,8 +937,8 @@ End Class
     End Property
 
     ''' <summary>
-    ''' Members are numbered implicitly from None = 0 to Calculation = 8, so inserting a member
-    ''' renumbers every member after it.
+    ''' Members are numbered implicitly from None = 0 to AverageRunningTotals = 10, so inserting a
+    ''' member renumbers every member after it.
     ''' </summary>
     Public Enum SQLAggregation
         None
@@ -941,6 +950,8 @@ End Class
         STDEV
         DistinctCount
         Calculation
+        RunningTotals
+        AverageRunningTotals
     End Enum
 
     Public Sub New()

@@ -163,7 +163,7 @@ Public MustInherit Class ahSQLBuilderBase
 #End Region
 
 #Region "SQL Parameters methods"
-    Public Sub AddSQLParameters(ByRef params As ngParamValueCollections.ngParameterCollection)
+    Public Sub AddSQLParameters(ByRef params As ngParameterCollection)
         aSQLParameters.Add(params)
     End Sub
 
@@ -274,7 +274,7 @@ Public MustInherit Class ahSQLBuilderBase
             alValues = Values
             If ((Not IsNothing(alValues)) AndAlso myTerm.DataType = OleDb.OleDbType.Boolean AndAlso myDBType = DatabaseType.DB_TYPE_POSTGRESQL) Then
                 'the values from FES show bit, not boolean, values. For PostgreSQL, we need the value to be true/false, not 1/0.
-                Dim tmpParam As rdServer.ngDataTypes.ngParamValue = alValues.Item(0)
+                Dim tmpParam As ngParamValue = alValues.Item(0)
                 If (tmpParam.Value = "0") Then
                     tmpParam.Value = "false"
                 ElseIf (tmpParam.Value = "1") Then

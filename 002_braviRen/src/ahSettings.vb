@@ -649,7 +649,7 @@ Public Class ahSettings
             mySchedulerPassword = DirectCast(xCons, XmlElement).GetAttribute("SchedulerPassword")
 
             If ((mySchedulerPassword.StartsWith("[")) And (mySchedulerPassword.EndsWith("]"))) Then
-                mySchedulerPassword = rdHash.cyrefenEncryption.DecryptPassword(mySchedulerPassword.Substring(1, mySchedulerPassword.Length - 2))
+                mySchedulerPassword = cyrefenEncryption.DecryptPassword(mySchedulerPassword.Substring(1, mySchedulerPassword.Length - 2))
             End If
 
             myLogConnID = DirectCast(xCons, XmlElement).GetAttribute("LogConnectionID")
@@ -1828,7 +1828,7 @@ Public Class ahSettings
         ' Store encrypted value.
 
         If Not String.IsNullOrEmpty(sPassword) Then
-            SetConstant("SchedulerPassword", "[" & rdHash.cyrefenEncryption.EncryptPassword(sPassword) & "]")
+            SetConstant("SchedulerPassword", "[" & cyrefenEncryption.EncryptPassword(sPassword) & "]")
         Else
             SetConstant("SchedulerPassword", sPassword)
         End If

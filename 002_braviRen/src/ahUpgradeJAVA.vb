@@ -2087,11 +2087,11 @@ L0:
             iFolderType = CInt(objRow("FolderType"))
 
             Select Case iFolderType
-                Case FolderType.FT_Shared
+                Case FileManager.FolderType.FT_Shared
                     sPath = "Shared\"
-                Case FolderType.FT_Users
+                Case FileManager.FolderType.FT_Users
                     sPath = objRow("UserName") & "\"
-                Case FolderType.FT_Linked
+                Case FileManager.FolderType.FT_Linked
                     sPath = "Linked\"
                 Case Else
                     sPath = ""

@@ -471,6 +471,30 @@ Public Class ahUtility
         CT_Animated_ScatterChart = 1200
     End Enum
 
+    ''' <summary>
+    ''' Output format of a scheduled report, as stored with its schedule.
+    ''' </summary>
+    Public Enum OutputFormats
+        HTML = 0
+        PDF = 1
+        Excel = 2
+        Word = 3
+        CSV = 4
+        Custom1 = 5
+        Custom2 = 6
+        Custom3 = 7
+        PPT = 8
+        Rtf = 9
+    End Enum
+
+    ''' <summary>
+    ''' Folder scope of a dashboard: Special is the owner's own folder (1), Common the users' one (2).
+    ''' </summary>
+    Public Enum Scope
+        Special = 1
+        Common = 2
+    End Enum
+
 #Region "Single Sign=On Password Token"
     <Flags()> _
     Public Enum MonthsOfTheYear As Short
@@ -1335,6 +1359,9 @@ Public Class ahUtility
         All = 127
         NumericList = 1024
         TextList = 2048
+        [Boolean] = 4096
+        DateTimeString = 8192
+        Binary = 16384
     End Enum
 
     Public Shared Function GetDataCategory(ByVal DataType As Integer) As DataCategory

@@ -491,7 +491,7 @@ End Class
         ''' throw.
         ''' </summary>
         Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
-            Return (New Comparer(Globalization.CultureInfo.InvariantCulture)).Compare(CType(x, OrderColumn).RowOrder, CType(y, OrderColumn).RowOrder)
+            Return (New Comparer(System.Globalization.CultureInfo.InvariantCulture)).Compare(CType(x, OrderColumn).RowOrder, CType(y, OrderColumn).RowOrder)
         End Function
     End Class
 

@@ -64,7 +64,7 @@ Partial Public Class ngReportMetadata
     Private bIncludeNullsInAdminParams As Boolean = False
 
     Public Function Clone() As ngReportMetadata
-        Dim result As ngReportMetadata = CType(CloneImp(), ngReportMetadata)
+        Dim result As ngReportMetadata = CType(ICloneable_Clone(), ngReportMetadata)
 
         Return DirectCast(result, ngReportMetadata)
     End Function

@@ -187,7 +187,7 @@ Partial Public Class ngReportMetadata
                     If myActiveDataStructure.ErrorMessage = "" AndAlso Not IsNothing(myActiveDataStructure.PrimaryObject) Then
                         ' A data structure with no columns makes the content invalid, even when it
                         ' has no error message.
-                        If myActiveDataStructure.GetColumns().Count = 0 Then
+                        If myActiveDataStructure.AvailableColumns(False).Count = 0 Then
                             IsObjectValid = False
                         Else
                             IsObjectValid = myActiveContent.isObjectValid()

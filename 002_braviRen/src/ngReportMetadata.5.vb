@@ -577,7 +577,7 @@ Partial Public Class ngReportMetadata
     Private Function GetParsedFormula(ByVal Formula As String, ByRef ds As DataStructure, ByRef IsUserDefined As Boolean, ByRef alUsedColumns As ArrayList) As String
         Dim oDSC As AHDataSourceColumn
         Dim sParsed As String = ""
-        Dim al As ArrayList = ds.Item(False, False, ahUtility.DataCategory.All, AHDataSourceColumn.ColumnDefinitionType.CT_ALL, False, True, True)
+        Dim al As ArrayList = ds.AvailableColumns(False, False, ahUtility.DataCategory.All, AHDataSourceColumn.ColumnDefinitionType.CT_ALL, False, True, True)
 
         IsUserDefined = False
         For Each oDSC In al

@@ -208,10 +208,10 @@ Partial Public Class ngReportMetadata
             ' Objects of type "E" take their alias from their catalog primary object, not from
             ' themselves.
             oa = oDSO.CatalogPrimaryObject.UniqueObjectAlias
-            Query.SetTableSource(oDSO.DataObjectTokenizedDefinition(Query.dbConnectionType))
+            Query.SetTableSource(oDSO.GetTableSource(Query.dbConnectionType))
             Query.SetTableType(oDSO.GetTableType)
         Else
-            Query.SetTableSource(oDSO.DataObjectTokenizedDefinition(Query.dbConnectionType))
+            Query.SetTableSource(oDSO.GetTableSource(Query.dbConnectionType))
         End If
         Query.SetTableAlias(oa)
 
@@ -244,11 +244,11 @@ Partial Public Class ngReportMetadata
             Query.SetTableType("V")
         ElseIf (dsObj.ObjectType = "E") Then
             oa = dsObj.CatalogPrimaryObject.UniqueObjectAlias
-            Query.SetTableSource(dsObj.DataObjectTokenizedDefinition(Query.dbConnectionType))
+            Query.SetTableSource(dsObj.GetTableSource(Query.dbConnectionType))
             Query.SetTableType(dsObj.GetTableType)
             dsObj.CatalogPrimaryObject.AddJoinsToQuery(oMetadata, Query)
         Else
-            Query.SetTableSource(dsObj.DataObjectTokenizedDefinition(Query.dbConnectionType))
+            Query.SetTableSource(dsObj.GetTableSource(Query.dbConnectionType))
         End If
         Query.SetTableAlias(oa)
 
@@ -556,7 +556,7 @@ Partial Public Class ngReportMetadata
     Public Function IsColumnNameValid(ByVal ColumnKey As String, ByVal ColumnName As String, ByRef ErrorMessage As String) As Boolean
         Dim bReturn As Boolean = True
         Dim ocs As AHDataSourceColumn
-        For Each ocs In myActiveDataStructure.AllColumns()
+        For Each ocs In myActiveDataStructure.AvailableColumns(False)
             If ocs.ColumnKey <> ColumnKey And ocs.ColumnName.ToLower(CultureInfo.InvariantCulture) = ColumnName.ToLower(CultureInfo.InvariantCulture) Then
                 bReturn = False
                 Exit For
@@ -600,7 +600,7 @@ Partial Public Class ngReportMetadata
         ColumnName = sName
         'adjust for duplicate
 
-        Dim oColumns As ArrayList = myActiveDataStructure.AllColumns()
+        Dim oColumns As ArrayList = myActiveDataStructure.AvailableColumns(False)
         Dim bFound As Boolean
         Dim ocs As AHDataSourceColumn
         Dim n As Integer = 1

@@ -195,7 +195,7 @@ Partial Public Class ngReportMetadata
 
         ' Only fixed filter criteria are applied to the preview; prompted filters are skipped.
         For Each prm As ngParameter In Me.Parameters
-            If prm.ParamType = E_ParameterType.EPT_FilterCriteria Then
+            If prm.ParamType = ngParameter.ParameterType.Fixed Then
                 Dim bitCmd As String = prm.BitCmd
                 Dim opInvariant As String = prm.Operator.InvariantName
                 ' For "sl" controls, the cascading-list operators are sent as plain equal and
@@ -300,7 +300,7 @@ Partial Public Class ngReportMetadata
         End If
 
         For Each prm As ngParameter In Me.Parameters
-            If prm.ParamType = E_ParameterType.EPT_FilterCriteria Then
+            If prm.ParamType = ngParameter.ParameterType.Fixed Then
                 Dim bitCmd As String = prm.BitCmd
                 Dim opInvariant As String = prm.Operator.InvariantName
                 If prm.ControlType = "sl" Then
@@ -528,10 +528,10 @@ Partial Public Class ngReportMetadata
         ElseIf dsObj.ObjectType = "E" Then
             ' Objects of type "E" take the alias of their catalog primary object.
             sAlias = dsObj.CatalogPrimaryObject.UniqueObjectAlias
-            Query.SetTableSource(dsObj.FromClause(Query.dbConnectionType))
+            Query.SetTableSource(dsObj.GetTableSource(Query.dbConnectionType))
             Query.SetTableType(dsObj.GetTableType)
         Else
-            Query.SetTableSource(dsObj.FromClause(Query.dbConnectionType))
+            Query.SetTableSource(dsObj.GetTableSource(Query.dbConnectionType))
         End If
         Query.SetTableAlias(sAlias)
         If Not IsNothing(alUsedObjects) Then

@@ -24,12 +24,12 @@ Partial Public Class ngReportMetadata
         Dim i As Integer
         Dim tkName As String = String.Empty
         Dim tkValue As String
-        Dim t As rdserver.tokenizer
+        Dim t As Tokenizer
         Dim ds As DataStructure
         Dim dblist As ArrayList
 
         'first we must find if sesstion params used in statements
-        t = New rdserver.tokenizer(sReportXML, 999999, False)
+        t = New Tokenizer(sReportXML, 999999, False)
         For i = 0 To t.Tokens.Length - 1
             ' A token counts as a session parameter when either its Type or its ID is "Session".
             ' Every match is added with an empty value. Values are not resolved here.
@@ -48,7 +48,7 @@ Partial Public Class ngReportMetadata
             ' tokens in their connection string.
             If Not IsNothing(ds.primaryobject) AndAlso ds.primaryobject.Database.IsTokenized AndAlso Not dblist.Contains(ds.primaryobject.Database.Id) Then
                 dblist.Add(ds.primaryobject.Database.Id)
-                t = New rdserver.tokenizer(ds.PrimaryObject.Database.ActualConnectionString, 999999, False)
+                t = New Tokenizer(ds.PrimaryObject.Database.ActualConnectionString, 999999, False)
                 For i = 0 To t.Tokens.Length - 1
                     If t.Tokens(i).Type = "Session" OrElse t.Tokens(i).ID = "Session" Then
                         tkName = t.Tokens(i).Name
