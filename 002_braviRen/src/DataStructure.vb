@@ -2564,14 +2564,14 @@ Public Class DataStructure
         Return rsFormula
     End Function
     ''' <summary>
-    ''' Inverse of ResolveObjectKeysToLabel. References are found with REGEXP_COLUMN_REFERENCE and
+    ''' Inverse of ResolveObjectKeysToLabel. References are found with AHDataSourceColumn.TokenFormat and
     ''' compared with each available column's QualifiedLabel. When labels repeat, the first column
     ''' in list order wins, since later matches find nothing left to replace.
     ''' </summary>
     Public Function ResolveObjectLabelToKeys(ByVal sFormula As String) As String
         Dim mc As MatchCollection
 
-        mc = Regex.Matches(sFormula, ahConstants.REGEXP_COLUMN_REFERENCE)
+        mc = Regex.Matches(sFormula, AHDataSourceColumn.TokenFormat)
         Dim rsFormula As String = sFormula
         Dim resolvedLabel As String = String.Empty
         Dim sColumnReference As String
