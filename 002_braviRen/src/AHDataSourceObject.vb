@@ -861,7 +861,7 @@ Public Class AHDataSourceObject
         Return alObjects
     End Function
 
-    Public Function AvailableColumns(ByVal Used As Boolean, ByVal AsList As Boolean, ByVal Category As ahUtility.DataCategory, ByVal ColumnType As AHDataSourceColumn.ColumnDefinitionType, Optional ByVal ExcludeCalcStatExplanation As Boolean = False, Optional ByVal bQualifiedLabel As Boolean = True) As ArrayList
+    Public Function AvailableColumns(ByVal Used As Boolean, ByVal AsList As Boolean, Optional ByVal Category As ahUtility.DataCategory = ahUtility.DataCategory.All, Optional ByVal ColumnType As AHDataSourceColumn.ColumnDefinitionType = AHDataSourceColumn.ColumnDefinitionType.CT_ALL, Optional ByVal ExcludeCalcStatExplanation As Boolean = False, Optional ByVal bQualifiedLabel As Boolean = True) As ArrayList
         ' Return a list of available columns
         Dim alColumns As New ArrayList
         If Not Broken Then

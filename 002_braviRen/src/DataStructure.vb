@@ -418,7 +418,7 @@ Public Class DataStructure
     ''' <returns></returns>
     ''' <remarks></remarks>
     Friend Function GetRelationIDs() As String()
-        Return PrimaryObject.GetRelationIDs()
+        Return PrimaryObject.GetRelationIDs(False)
     End Function
 
 

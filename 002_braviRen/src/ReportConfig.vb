@@ -292,7 +292,9 @@ Public Class ConfigDataTable(Of TRow As DataRow)
     End Sub
 
     Protected Function AddColumn(ByVal columnName As String, ByVal dataType As Type) As DataColumn
-        Return Columns.Add(New DataColumn(columnName, dataType, Nothing, MappingType.Attribute))
+        Dim column As New DataColumn(columnName, dataType, Nothing, MappingType.Attribute)
+        Columns.Add(column)
+        Return column
     End Function
 
     Protected Sub AddColumns(ByVal ParamArray columnNames() As String)

@@ -246,7 +246,7 @@ Partial Public Class ngReportMetadata
             oa = dsObj.CatalogPrimaryObject.UniqueObjectAlias
             Query.SetTableSource(dsObj.GetTableSource(Query.dbConnectionType))
             Query.SetTableType(dsObj.GetTableType)
-            dsObj.CatalogPrimaryObject.AddJoinsToQuery(oMetadata, Query)
+            dsObj.CatalogPrimaryObject.AddJoinsToQuery(oMetadata, Query, False, Nothing)
         Else
             Query.SetTableSource(dsObj.GetTableSource(Query.dbConnectionType))
         End If
