@@ -39,6 +39,7 @@ Public Class ahUtility
     Public Enum BreakType
         B_Partial = 1
         B_Full = 2
+        Invalid = 4
     End Enum
 
     Public Enum BreakReasonType
@@ -49,6 +50,7 @@ Public Class ahUtility
         BR_CascadingFilter = 16
         BR_RecompileReport = 32
         BR_UpgradeReport = 64
+        ReportBuilderChange = 128
     End Enum
 
     Public Enum DatabaseType
