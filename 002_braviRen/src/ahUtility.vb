@@ -39,6 +39,7 @@ Public Class ahUtility
     Public Enum BreakType
         B_Partial = 1
         B_Full = 2
+        Invalid = 4
     End Enum
 
     Public Enum BreakReasonType
@@ -49,6 +50,7 @@ Public Class ahUtility
         BR_CascadingFilter = 16
         BR_RecompileReport = 32
         BR_UpgradeReport = 64
+        ReportBuilderChange = 128
     End Enum
 
     Public Enum DatabaseType
@@ -469,6 +471,30 @@ Public Class ahUtility
         CT_Animated_AreaChart_Crosstab = 1001
         CT_Animated_SplineChart = 1100
         CT_Animated_ScatterChart = 1200
+    End Enum
+
+    ''' <summary>
+    ''' Output format of a scheduled report, as stored with its schedule.
+    ''' </summary>
+    Public Enum OutputFormats
+        HTML = 0
+        PDF = 1
+        Excel = 2
+        Word = 3
+        CSV = 4
+        Custom1 = 5
+        Custom2 = 6
+        Custom3 = 7
+        PPT = 8
+        Rtf = 9
+    End Enum
+
+    ''' <summary>
+    ''' Folder scope of a dashboard: Special is the owner's own folder (1), Common the users' one (2).
+    ''' </summary>
+    Public Enum Scope
+        Special = 1
+        Common = 2
     End Enum
 
 #Region "Single Sign=On Password Token"
@@ -1335,6 +1361,9 @@ Public Class ahUtility
         All = 127
         NumericList = 1024
         TextList = 2048
+        [Boolean] = 4096
+        DateTimeString = 8192
+        Binary = 16384
     End Enum
 
     Public Shared Function GetDataCategory(ByVal DataType As Integer) As DataCategory
