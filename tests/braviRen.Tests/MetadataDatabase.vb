@@ -1,0 +1,51 @@
+Imports MySql.Data.MySqlClient
+
+''' <summary>
+''' A metadata database made from the schema script that ships with braviRen. The server and
+''' account come from BRAVIREN_DB_HOST, BRAVIREN_DB_USER and BRAVIREN_DB_PASSWORD (default
+''' localhost, ci, ci); the database name from BRAVIREN_DB_NAME (default braviren_meta_test).
+''' </summary>
+Public Class MetadataDatabase
+
+    Private Shared Function Setting(ByVal sName As String, ByVal sDefault As String) As String
+        Dim s As String = Environment.GetEnvironmentVariable(sName)
+        Return If(String.IsNullOrEmpty(s), sDefault, s)
+    End Function
+
+    Public Shared ReadOnly Property Name As String
+        Get
+            Return Setting("BRAVIREN_DB_NAME", "braviren_meta_test")
+        End Get
+    End Property
+
+    Private Shared Function ServerConnectionString() As String
+        Return "Server=" & Setting("BRAVIREN_DB_HOST", "localhost") & ";User=" & Setting("BRAVIREN_DB_USER", "ci") &
+               ";Password=" & Setting("BRAVIREN_DB_PASSWORD", "ci") & ";"
+    End Function
+
+    ''' <summary>
+    ''' Drops and recreates the database and runs the schema script on it.
+    ''' </summary>
+    Public Shared Sub Create()
+        Dim sScript As String = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ahMetadata_CreateUpdate_MySQL.sql"))
+        Using con As New MySqlConnection(ServerConnectionString())
+            con.Open()
+            Call New MySqlCommand("DROP DATABASE IF EXISTS `" & Name & "`; CREATE DATABASE `" & Name & "`;", con).ExecuteNonQuery()
+            con.ChangeDatabase(Name)
+            Call New MySqlScript(con, sScript).Execute()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The metadata connection as the settings file would describe it (Type mysql).
+    ''' </summary>
+    Public Shared Function Connection() As braviRen.DatabaseConnection
+        Dim db As New braviRen.DatabaseConnection
+        db.ID = "ahMetadata"
+        db.ConnectionTypeString = "mysql"
+        db.AdHocDBType = "MYSQL"
+        db.ConnectionString = ServerConnectionString() & "Database=" & Name & ";"
+        Return db
+    End Function
+
+End Class
