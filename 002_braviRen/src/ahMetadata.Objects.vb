@@ -85,7 +85,7 @@ Partial Public Class ahMetadata
 
     ''' <summary>
     ''' The object as a data source object on its source connection, keyed by its ID, with its
-    ''' columns and admin parameters; Nothing for an unknown ID.
+    ''' columns, admin parameters and aliases; Nothing for an unknown ID.
     ''' </summary>
     Public Function GetObjectDetails(ByVal ObjectID As Object) As AHDataSourceObject
         Dim dr As DataRow = GetObjectDetailsRow(ToInt(ObjectID))
@@ -105,6 +105,9 @@ Partial Public Class ahMetadata
             SharedFunctions.AddDSObjectColumn(dso, drColumn)
         Next
         SetAdminParametersForObject(dso)
+        ' An object used on its own gets its aliases here; a report gives its whole tree unique
+        ' aliases again when it builds its query.
+        If Not IsNothing(dso.Database) Then dso.SetUniqueAliases(New ArrayList)
         If dso.ObjectType = "E" AndAlso Not String.IsNullOrEmpty(dso.ObjectDefinition) Then
             Dim xml As New XmlDocument
             xml.XmlResolver = Nothing

@@ -398,7 +398,7 @@ INSERT IGNORE INTO `Role` (`RoleID`, `RoleName`, `Description`, `ProductType`) V
 
 -- The password "password" in the form ahUtility.sGetPasswordHash100 gives.
 INSERT IGNORE INTO `Users` (`UserID`, `UserName`, `FirstName`, `LastName`, `Email`, `Password`, `Locked`, `GroupID`, `LastPasswordChange`) VALUES
-  (1, 'Admin', 'System', 'Administrator', '', 'password', 0, 1, NOW());
+  (1, 'Admin', 'System', 'Administrator', '', '[ahfuiU5UnBX4y3CNW2awzhsSIoasrfPm]', 0, 1, NOW());
 
 INSERT IGNORE INTO `UserRoles` (`UserID`, `RoleID`) VALUES (1, 1);
 INSERT IGNORE INTO `UserGroupRoles` (`GroupID`, `RoleID`) VALUES (1, 1);
