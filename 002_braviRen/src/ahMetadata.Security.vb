@@ -194,13 +194,15 @@ Partial Public Class ahMetadata
     End Sub
 
     ''' <summary>
-    ''' As the other overload, and also stores Password (hashed) when it is not Nothing;
-    ''' bPasswordChanged then says whether the password counts as changed by the user.
+    ''' As the other overload, and also stores Password (hashed) when it is not Nothing and differs
+    ''' from the stored one; bPasswordChanged then says whether it counts as changed by the user.
     ''' </summary>
     Public Sub UpdateUserInfo(ByVal UserID As Integer, ByVal UserName As String, ByVal FirstName As String, ByVal LastName As String, ByVal Email As String,
                               ByVal Password As String, ByVal UpdateLocked As Boolean, ByVal Locked As Boolean, Optional ByVal bPasswordChanged As Boolean = True)
         UpdateUserInfo(UserID, UserName, FirstName, LastName, Email, UpdateLocked, Locked)
-        If Not IsNothing(Password) Then UpdateUserPassword(UserID, Password, bPasswordChanged)
+        If IsNothing(Password) Then Return
+        Dim oStored As Object = GetScalar("SELECT Password FROM Users WHERE UserID = @UserID", "UserID", UserID)
+        If IsNothing(oStored) OrElse oStored.ToString <> ahUtility.sGetPasswordHash100(Password) Then UpdateUserPassword(UserID, Password, bPasswordChanged)
     End Sub
 
     ''' <summary>
