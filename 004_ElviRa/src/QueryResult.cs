@@ -1,6 +1,7 @@
 using System;
 using System.Collections;
 using System.Collections.Specialized;
+using System.Text;
 using ElviRa.Utility;
 
 namespace ElviRa

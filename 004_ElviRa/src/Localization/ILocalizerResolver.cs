@@ -1,0 +1,5 @@
+namespace ElviRa.Localization {
+    public interface ILocalizerResolver {
+        string Resolve(string value);
+    }
+}

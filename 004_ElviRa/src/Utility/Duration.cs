@@ -1,0 +1,9 @@
+namespace ElviRa {
+	public static class Duration {
+		public enum Unit {
+			Days,
+			Weeks,
+			Months
+		}
+	}
+}

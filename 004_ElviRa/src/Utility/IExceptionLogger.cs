@@ -1,0 +1,7 @@
+using System;
+
+namespace ElviRa {
+	public interface IExceptionLogger {
+		void Log(Exception e);
+	}
+}
