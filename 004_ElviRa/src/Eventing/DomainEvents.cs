@@ -81,7 +81,7 @@ namespace ElviRa.Eventing
             // ignored.
             if (caught.Any())
             {
-                throw new MultipleException(caught);
+                throw new MultiException(caught.ToArray());
             }
         }
 

@@ -171,7 +171,7 @@ namespace ElviRa.EventStore.MetaStream {
             // rethrown together.
             MetaEventCommitted.SafelyInvoke(null, new MetaEventCommittedEventArgs(metaEvent), exceptions);
             if (exceptions.Any())
-                throw new MultipleException(exceptions);
+                throw new MultiException(exceptions.ToArray());
         }
     }
 }
