@@ -1,5 +1,5 @@
 // Stand-in for the host's service locator (ElviRa.ServiceLocator): the host program registers its
-// services here; 004 resolves them through Locator, IResolver and ILocatorFor<T>.
+// services here; 004 resolves them through Locator, IResolver and ElviRa.Utility.ILocatorFor<T>.
 using System;
 using System.Collections.Generic;
 using ElviRa.ServiceLocator;
@@ -75,7 +75,7 @@ namespace ElviRa.ServiceLocator
     }
 }
 
-namespace ElviRa
+namespace ElviRa.Utility
 {
     public interface ILocatorFor<T>
     {

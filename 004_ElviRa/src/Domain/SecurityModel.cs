@@ -2,7 +2,6 @@ using System.Collections;
 using ElviRa.Data;
 using ElviRa.Meta;
 using ElviRa.Relational;
-using V1Utility.Collections;
 using System.Data;
 
 namespace ElviRa.Domain

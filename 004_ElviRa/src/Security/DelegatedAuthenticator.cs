@@ -2,8 +2,6 @@ using System.Security.Principal;
 using ElviRa.Data;
 using ElviRa.Relational;
 using ElviRa.Utility;
-using V1Utility;
-using V1Utility.Attributes;
 
 namespace ElviRa.Security
 {

@@ -3,8 +3,6 @@ using ElviRa.Data;
 using ElviRa.Eventing;
 using ElviRa.Meta;
 using ElviRa.Utility;
-using V1Utility;
-using V1Utility.Attributes;
 
 namespace ElviRa.Security {
     public class MemberAccountTracker : IMemberAccountTracker {

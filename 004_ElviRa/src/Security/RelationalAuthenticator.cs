@@ -5,8 +5,6 @@ using ElviRa.Data;
 using ElviRa.Licensing;
 using ElviRa.Relational;
 using ElviRa.Utility;
-using V1Utility;
-using V1Utility.Attributes;
 
 namespace ElviRa.Security {
     public class RelationalAuthenticator : IAuthenticator {

@@ -4,8 +4,6 @@ using System.Threading;
 using ElviRa.Data;
 using ElviRa.Relational;
 using ElviRa.Utility;
-using V1Utility;
-using V1Utility.Attributes;
 
 namespace ElviRa.Security
 {

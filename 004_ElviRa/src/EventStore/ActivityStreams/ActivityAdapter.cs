@@ -6,7 +6,6 @@ using ElviRa.EventStore.MetaStream;
 using ElviRa.Meta;
 using ElviRa.Retrieval;
 using ElviRa.Utility.Extensions;
-using ElviRa.Utility.Extensions.IEnumerableExtensions;
 
 namespace ElviRa.EventStore.ActivityStreams
 {
