@@ -281,7 +281,7 @@ namespace ElviRa.Relational
 
 		public override string ToString()
 		{
-			return base.ToString() + '(' + DatePart + ',' + BeginDate + ',' + EndDate + ')';
+			return $"{base.ToString()}({DatePart},{BeginDate},{EndDate})";
 		}
 	}
 
@@ -302,7 +302,7 @@ namespace ElviRa.Relational
 
 		public override string ToString()
 		{
-			return base.ToString() + '(' + DatePart + ',' + Date + ',' + Number + ')';
+			return $"{base.ToString()}({DatePart},{Date},{Number})";
 		}
 	}
 
@@ -316,7 +316,7 @@ namespace ElviRa.Relational
 
 		internal UnaryExpression(ExpressionType type, Expression inner) : base(type) { InnerExpression = inner; }
 
-		public override string ToString() { return base.ToString() + '(' + InnerExpression + ')'; }
+		public override string ToString() { return $"{base.ToString()}({InnerExpression})"; }
 	}
 
 	public class LiteralExpression : Expression
@@ -352,7 +352,7 @@ namespace ElviRa.Relational
 			Replacement = replacementexpr;
 		}
 
-		public override string ToString() { return base.ToString() + '(' + Test + ',' + Replacement + ')'; }
+		public override string ToString() { return $"{base.ToString()}({Test},{Replacement})"; }
 	}
 
 	/// <summary>
@@ -373,7 +373,7 @@ namespace ElviRa.Relational
 
 		public int Add(Expression match, Expression result) { return Clauses.Add(new Clause(match, result)); }
 
-		public override string ToString() { return base.ToString() + '(' + Test + ')'; }
+		public override string ToString() { return $"{base.ToString()}({Test})"; }
 
 		public class Clause
 		{
@@ -504,7 +504,7 @@ namespace ElviRa.Relational
 			Expression2 = expr2;
 		}
 
-		public override string ToString() { return base.ToString() + '(' + Expression1 + ',' + Expression2 + ')'; }
+		public override string ToString() { return $"{base.ToString()}({Expression1},{Expression2})"; }
 	}
 
 	public class CastExpression : Expression
@@ -518,7 +518,7 @@ namespace ElviRa.Relational
 			_dbtype = type;
 		}
 
-		public override string ToString() { return base.ToString() + '(' + Expression + " as " + _dbtype + ')'; }
+		public override string ToString() { return $"{base.ToString()}({Expression} as {_dbtype})"; }
 		public override System.Data.DbType DbType { get { return _dbtype; } }
 	}
 	
@@ -539,14 +539,14 @@ namespace ElviRa.Relational
 			Right = rightexpr;
 		}
 
-		public override string ToString() { return base.ToString() + '(' + Left + ',' + Right + ')'; }
+		public override string ToString() { return $"{base.ToString()}({Left},{Right})"; }
 	}
 
 	public class BlobHandleExpression : Expression
 	{
 		public readonly FromClause.Field BlobField;
 		internal BlobHandleExpression(FromClause.Field blobfield) : base(ExpressionType.BlobHandle) { BlobField = blobfield; }
-		public override string ToString() { return base.ToString() + '(' + BlobField + ')'; }
+		public override string ToString() { return $"{base.ToString()}({BlobField})"; }
 	}
 
 	public class CurrentDateExpression : Expression
