@@ -9,9 +9,9 @@ namespace ElviRa
     internal abstract class BatchSaveBase
     {
         private readonly IBatch _batch;
-        private readonly ServicesServices _services;
+        private readonly Services _services;
 
-        protected BatchSaveBase(IBatch batch, ServicesServices services)
+        protected BatchSaveBase(IBatch batch, Services services)
         {
             _batch = batch;
             _services = services;

@@ -11,7 +11,7 @@ namespace ElviRa
     {
         private readonly IList<AssetUpdate> _assetUpdates = new List<AssetUpdate>();
 
-        public MultiBatchSave(IBatch batch, ServicesServices services)
+        public MultiBatchSave(IBatch batch, Services services)
             : base(batch, services)
         {
         }

@@ -10,7 +10,7 @@ namespace ElviRa
     {
         private readonly AssetUpdate _assetUpdate;
 
-        public SingleBatchSave(IBatch batch, ServicesServices services, Asset asset)
+        public SingleBatchSave(IBatch batch, Services services, Asset asset)
             : base(batch, services)
         {
             _assetUpdate = CreateAssetUpdate(asset);

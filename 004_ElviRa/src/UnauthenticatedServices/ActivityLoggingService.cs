@@ -77,7 +77,7 @@ namespace ElviRa.UnauthenticatedServices {
             access.SetAttributeValue(_accessUserAgent, userAgent);
             access.SetAttributeValue(_accessDate, accessedAt);
             Oid memberOid = new Oid(_member, memberID);
-            ServicesServices service = new ServicesServices(_meta, _dataStore, null, memberOid);
+            Services service = new Services(_meta, _dataStore, null, memberOid);
             activityRecord.AccessOid = service.Save(access, Services.SaveReason.Login, null);
             activityRecord.LastLogged = accessedAt;
         }

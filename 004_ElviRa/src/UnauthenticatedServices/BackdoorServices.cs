@@ -2,7 +2,7 @@ using ElviRa.Data;
 using ElviRa.Meta;
 
 namespace ElviRa.UnauthenticatedServices {
-    public class BackdoorServices : ServicesServices {
+    public class BackdoorServices : Services {
         public BackdoorServices(IMetaModel metaModel, IDataStore dataStore)
             : base(metaModel, dataStore, null, Oid.Null) {}
     }

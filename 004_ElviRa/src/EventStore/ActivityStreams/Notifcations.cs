@@ -35,7 +35,7 @@ namespace ElviRa.EventStore.ActivityStreams
             get { return _dataStore ?? (_dataStore = Locator.Resolve<IDataStore>()); }
         }
 
-        private static ServicesServices _services;
+        private static Services _services;
         private static IDataStore _dataStore;
         private bool _isEnabled;
 

@@ -23,7 +23,7 @@ namespace ElviRa.EventStore.MetaStream {
         private readonly Func<AttributeSelection, IEnumerable<AttributeSelection>> _chunkingPolicyForUpdate;
         private IAssetType _listAssetType;
         private readonly IMetaModel _metaModel;
-        private readonly ServicesServices _services;
+        private readonly Services _services;
         /// <summary>
         /// Picks between the rejiggered and legacy chunking policies once per instance; the choice
         /// is fixed in the constructor.
