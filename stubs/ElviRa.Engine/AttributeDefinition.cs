@@ -37,6 +37,7 @@ namespace ElviRa.Meta
             IsCustom = basedef.IsCustom;
             IsSearchable = basedef.IsSearchable;
             Default = basedef.Default;
+            ValidValues = basedef.ValidValues;
             Table = basedef.Table;
             KeyColumn = basedef.KeyColumn;
             ValueColumn = basedef.ValueColumn;
@@ -78,6 +79,12 @@ namespace ElviRa.Meta
             RelatedAssetType != null && RelatedAssetType.TryGetAttributeDefinition("Name", out var name) ? name : null;
 
         public virtual AttributeDefinition OrderByAttribute => this;
+
+        /// <summary>
+        /// For a relation: the filter token that limits it to its valid values, "$name" standing
+        /// for a value of the asset that holds the relation.
+        /// </summary>
+        internal string ValidValues { get; set; }
 
         /// <summary>
         /// Value of a new asset before anything is set.
@@ -207,6 +214,8 @@ namespace ElviRa.Meta
             }
             result.IsCustom = flag("custom");
             result.IsSearchable = flag("searchable");
+            if (element.HasAttribute("validvalues"))
+                result.ValidValues = element.GetAttribute("validvalues");
             if (element.HasAttribute("default"))
                 result.Default = result.Coerce(element.GetAttribute("default"));
             return result;

@@ -135,23 +135,24 @@ namespace ElviRa.Retrieval {
         }
 
         /// <summary>
-        /// Walks the result tree from parents to children, which is what makes items[parent]
+        /// Walks the result tree from parents to children, which is what makes projected[parent]
         /// available when a child is visited.
         /// </summary>
         private IList<T> ProjectItems(IQueryResult results) {
             var items = new Dictionary<Asset, T>();
+            var projected = new Dictionary<Asset, T>();
 
             results.Assets.Recurse((asset, parent, depth) => {
                 var item = ItemFromAsset(asset);
+                projected.Add(asset, item);
                 if (_visitItem != null) {
                     // A root is given default(T) as its parent.
-                    var p = parent == null ? default(T) : items[parent];
+                    var p = parent == null ? default(T) : projected[parent];
                     _visitItem(item, p, depth);
                 }
 
                 // When only roots are provided, children are still projected and visited but are
-                // not returned; note that their own children then fail the items[parent] lookup
-                // above.
+                // not returned.
                 if (parent == null || !_provideRootsOnly) {
                     items.Add(asset, item);
                 }
