@@ -29,12 +29,6 @@ namespace ElviRa.ServiceLocator
                 _factories[Tuple.Create(type, key)] = factory;
         }
 
-        public static void Clear()
-        {
-            lock (_factories)
-                _factories.Clear();
-        }
-
         public static T Resolve<T>() { return Resolve<T>(typeof(T)); }
 
         public static T Resolve<T>(string key)
