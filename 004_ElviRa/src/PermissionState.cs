@@ -1,0 +1,9 @@
+namespace ElviRa
+{
+    public enum PermissionState
+    {
+        NotSet,
+        Grant,
+        Deny
+    }
+}
