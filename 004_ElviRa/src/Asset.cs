@@ -70,6 +70,24 @@ namespace ElviRa
 
         public object GetAttributeValue(string name) => GetAttributeValue(_assettype.GetAttributeDefinition(name));
 
+        /// <summary>
+        /// False, with a null value, when the attribute was neither selected nor set.
+        /// </summary>
+        public bool TryGetAttributeValue(IAttributeDefinition attribdef, out object value)
+        {
+            var attribute = GetAttribute(attribdef);
+            value = attribute?.Value;
+            return attribute != null;
+        }
+
+        /// <summary>
+        /// The value as T, or T's default when the attribute is missing or holds no value.
+        /// </summary>
+        public T GetAttributeValueOrDefault<T>(IAttributeDefinition attribdef)
+        {
+            return TryGetAttributeValue(attribdef, out var value) && value != null && value != DB.Null ? (T)value : default(T);
+        }
+
         public IList GetAttributeValues(IAttributeDefinition attribdef) => Loaded(attribdef).Values;
 
         public IList GetAttributeValues(string name) => GetAttributeValues(_assettype.GetAttributeDefinition(name));

@@ -48,6 +48,8 @@ namespace ElviRa.Meta
             return audit;
         }
 
+        public Audit AuditOf(int moment) => _audits[moment - 1];
+
         public AssetRecord Create(AssetType assettype)
         {
             var record = new AssetRecord(++_lastKey, assettype);

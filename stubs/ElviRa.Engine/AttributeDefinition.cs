@@ -200,6 +200,9 @@ namespace ElviRa.Meta
                 case "CustomTag":
                     result = new CustomTagAttributeDefinition(name, assettype, type, flag("readonly"), flag("basic"), false);
                     break;
+                case "CreatedBy":
+                    result = new CreatedByAttributeDefinition(name, assettype, find(element.GetAttribute("related")));
+                    break;
                 case "MultiValueNativeString":
                     result = new MultiValueNativeStringAttributeDefinition(name, assettype, type, flag("readonly"), flag("basic"),
                         element.GetAttribute("table"), element.GetAttribute("keycolumn"), element.GetAttribute("valuecolumn"));
@@ -370,6 +373,26 @@ namespace ElviRa.Meta
         internal override bool IsStored => false;
 
         internal override object Read(AssetView view) => _read(view);
+    }
+
+    /// <summary>
+    /// The member whose save created the asset.
+    /// </summary>
+    internal class CreatedByAttributeDefinition : AttributeDefinition
+    {
+        public CreatedByAttributeDefinition(string name, AssetType assettype, AssetType member)
+            : base(name, assettype, AttributeType.Relation, true, false)
+        {
+            RelatedAssetType = member;
+        }
+
+        public CreatedByAttributeDefinition(AssetType assettype, CreatedByAttributeDefinition basedef) : base(assettype, basedef)
+        {
+        }
+
+        internal override bool IsStored => false;
+
+        internal override object Read(AssetView view) => view.Store.AuditOf(view.Record.Versions[0].Moment).ChangedBy.Momentless;
     }
 
     internal class CustomAttributeDefinition : AttributeDefinition

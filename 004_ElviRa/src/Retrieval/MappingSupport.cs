@@ -273,17 +273,6 @@ namespace ElviRa.Retrieval {
     }
 
     /// <summary>
-    /// Makes stored dates, which carry no kind, UTC.
-    /// </summary>
-    public class MarkAsUTC {
-        public static readonly MarkAsUTC Instance = new MarkAsUTC();
-
-        public object Transform(object value) {
-            return value is DateTime date ? DateTime.SpecifyKind(date, DateTimeKind.Utc) : value;
-        }
-    }
-
-    /// <summary>
     /// The filter that limits a relation to its valid values: the relation's valid-values token
     /// from the metamodel, with each "$name" replaced by the value the map gives for that name
     /// ("$" alone: the asset's own Oid).
@@ -309,6 +298,19 @@ namespace ElviRa.Retrieval {
 
             public string this[string key] => string.IsNullOrEmpty(key) ? _asset.Oid.Momentless.Token
                 : _asset.GetAttributeValue(key) is Oid oid ? oid.Token : Convert.ToString(_asset.GetAttributeValue(key), CultureInfo.InvariantCulture);
+        }
+    }
+}
+
+namespace ElviRa.Meta {
+    /// <summary>
+    /// Makes stored dates, which carry no kind, UTC.
+    /// </summary>
+    public class MarkAsUTC {
+        public static readonly MarkAsUTC Instance = new MarkAsUTC();
+
+        public object Transform(object value) {
+            return value is DateTime date ? DateTime.SpecifyKind(date, DateTimeKind.Utc) : value;
         }
     }
 }
