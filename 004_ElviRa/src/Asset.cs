@@ -372,9 +372,10 @@ namespace ElviRa.Core.Contract
         internal void RemoveValue(object value)
         {
             value = Definition.Coerce(value);
+            // A removal is kept even when the values were not read, so it reaches the save.
             if (_added.Contains(value))
                 _added.Remove(value);
-            else if (_values.Contains(value) && !_removed.Contains(value))
+            else if (!_removed.Contains(value))
                 _removed.Add(value);
         }
 

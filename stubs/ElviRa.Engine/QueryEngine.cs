@@ -27,7 +27,9 @@ namespace ElviRa.Meta
             var historical = query.IsHistorical && query.MomentSlice == null;
             var rows = Select(query, Candidates(query, slice, historical, null), historical);
             var assets = new AssetList();
-            var viewonly = historical || slice != null;
+            // A version read for a root Oid's own moment can still be saved; one read from history
+            // or at a moment slice cannot.
+            var viewonly = historical || query.MomentSlice is int || query.MomentSlice is DateTime;
 
             IList<AssetView> top = rows;
             Dictionary<AssetView, List<AssetView>> children = null;

@@ -3,7 +3,7 @@ namespace ElviRa.AssetRepository.Bulk
     using System;
     using System.Collections.Generic;
     using System.Linq;
-    using AssetRepository.Helpers;
+    using ElviRa.AssetRepository.Helpers;
     using Meta;
     using Newtonsoft.Json.Linq;
 

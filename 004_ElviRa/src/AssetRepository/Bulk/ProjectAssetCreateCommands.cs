@@ -2,7 +2,7 @@ namespace ElviRa.AssetRepository.Bulk
 {
     using System.Collections.Generic;
     using System.Linq;
-    using AssetRepository.Helpers;
+    using ElviRa.AssetRepository.Helpers;
     using Meta;
     using YamlDotNet.RepresentationModel;
     using System;

@@ -1,7 +1,6 @@
 using System.Collections;
 using System.Collections.Generic;
 using ElviRa.AssetRepository.Helpers;
-using ElviRa.AssetRepository.Meta;
 using ElviRa.Meta;
 using ElviRa.ServiceHost.Eventing;
 using YamlDotNet.RepresentationModel;

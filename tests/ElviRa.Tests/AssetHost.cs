@@ -1,0 +1,54 @@
+using System.Collections.Generic;
+using ElviRa;
+using ElviRa.AssetRepository;
+using ElviRa.AssetRepository.Bulk.Updaters;
+using ElviRa.AssetRepository.Bulk.YamlCommands;
+using ElviRa.AssetRepository.YamlCommands;
+using ElviRa.EventTracing;
+using ElviRa.Infrastructure.Messaging;
+using ElviRa.Meta;
+using ElviRa.ServiceLocator;
+using Xunit;
+
+/// <summary>
+/// Plays the host program: one metamodel with its services, registered in the service locator the
+/// way the host registers them for the asset repository and the bulk commands.
+/// </summary>
+public class AssetHost : IPublishInternalMessages, TransactionTrace
+{
+    public readonly IMetaModel Meta = new MetaModel();
+    public readonly Services Services;
+    public readonly YamlQueryProcessor Queries;
+    public readonly AssetRepository Repository;
+    public readonly List<object> Published = new List<object>();
+    public readonly Dictionary<string, object> Traced = new Dictionary<string, object>();
+
+    public AssetHost()
+    {
+        Services = new Services(Meta, null, null, Oid.Null);
+        Queries = new YamlQueryProcessor(Meta, Services);
+        var resolver = new Resolver();
+        Repository = new AssetRepository(Meta, Services, Queries, this, resolver, this);
+        Locator.Register<IMetaModel>(() => Meta);
+        Locator.Register(() => Services);
+        Locator.Register<IServices>(() => Services);
+        Locator.Register<IProcessYamlQuery>(() => Queries);
+        Locator.Register<IAssetRepository>(() => Repository);
+        Locator.Register<IYamlCommandFactory>(() => new YamlCommandFactory(resolver));
+        Locator.Register(() => new ProjectedCommand(new YamlCommandFactory(resolver), Meta, Services));
+        Locator.Register(() => new CreateCommand(Repository, Queries));
+        Locator.Register(() => new QueryCommand(Queries));
+        Locator.Register(() => new UpdateCommand(Meta, Services, Queries));
+        Locator.Register(() => new OperationCommand(Meta, Services, Queries));
+        Locator.Register<IBulkAttributeTypeUpdater>(AttributeType.Rank.ToString(), () => new RankAttributeTypeUpdater(Meta, Services));
+    }
+
+    public void Publish<T>(T message) where T : class => Published.Add(message);
+
+    public void AddContext(string key, object value) => Traced[key] = value;
+}
+
+[CollectionDefinition("Locator")]
+public class LocatorCollection
+{
+}
