@@ -4,7 +4,16 @@ using System.IO;
 using System.Linq;
 using ElviRa.Profile;
 using ElviRa.Profile.XML;
+using ElviRa.AssetRepository;
+using ElviRa.AssetRepository.Bulk;
+using ElviRa.AssetRepository.Bulk.YamlCommands;
+using ElviRa.AssetRepository.YamlCommands;
+using ElviRa.EventTracing;
+using ElviRa.Infrastructure.Messaging;
+using ElviRa.Meta;
+using ElviRa.ServiceLocator;
 using ElviRa.Utility;
+using Newtonsoft.Json.Linq;
 
 namespace ElviRa.Example
 {
@@ -31,6 +40,22 @@ namespace ElviRa.Example
             // Lenient JSON: unquoted keys and single-quoted strings.
             var sprint = (IDictionary)Lson.Default.Parse("{ name: 'Sprint 7', days: 10, teams: [Red, 'Blue Team'] }");
             Console.WriteLine("Sprint: " + sprint["name"] + ", " + sprint["days"] + " days, teams " + string.Join(" and ", ((IList)sprint["teams"]).Cast<object>()));
+
+            // Bulk YAML commands: create two assets, the second naming the first, and query them back.
+            // The example plays the host: it registers the commands the repository resolves.
+            var meta = new MetaModel();
+            var services = new Services(meta, null, null, Oid.Null);
+            var queries = new YamlQueryProcessor(meta, services);
+            var resolver = new Resolver();
+            var repository = new ElviRa.AssetRepository.AssetRepository(meta, services, queries, new InternalMessenger(), resolver, new NewRelicTransactionTrace());
+            Locator.Register(() => new ProjectedCommand(new YamlCommandFactory(resolver), meta, services));
+            Locator.Register(() => new CreateCommand(repository, queries));
+            Locator.Register(() => new QueryCommand(queries));
+            var summary = (ProcessBulkCommandResultSummary)repository.ProcessBulkCommand(
+                "AssetType: Scope\nName: Project\n---\nAssetType: Story\nName: First story\nScope: Project\n---\nfrom: Story\nselect: [Name, Scope.Name]\n");
+            Console.WriteLine("Created " + summary.AssetsCreated.Count + " assets");
+            foreach (JObject row in summary.QueryResult.Results)
+                Console.WriteLine("  " + row["_oid"] + ": " + row["Name"] + " in " + row["Scope.Name"]);
             return 0;
         }
     }
