@@ -2,14 +2,22 @@ using System;
 using System.Collections;
 using System.IO;
 using System.Linq;
+using ElviRa.BlobStore;
+using ElviRa.Data;
+using ElviRa.Domain;
 using ElviRa.Profile;
 using ElviRa.Profile.XML;
+using ElviRa.Relational;
+using ElviRa.Security;
 using ElviRa.Utility;
+using Npgsql;
 
 namespace ElviRa.Example
 {
     /// <summary>
-    /// Usage: mono ElviRa.Example.exe [profile.xml]
+    /// Usage: mono ElviRa.Example.exe [profile.xml]. The relational store is the PostgreSQL database
+    /// named by ELVIRA_PG (default: database elvira_test on this machine); the schema is loaded there
+    /// when it is missing.
     /// </summary>
     public static class Program
     {
@@ -31,7 +39,56 @@ namespace ElviRa.Example
             // Lenient JSON: unquoted keys and single-quoted strings.
             var sprint = (IDictionary)Lson.Default.Parse("{ name: 'Sprint 7', days: 10, teams: [Red, 'Blue Team'] }");
             Console.WriteLine("Sprint: " + sprint["name"] + ", " + sprint["days"] + " days, teams " + string.Join(" and ", ((IList)sprint["teams"]).Cast<object>()));
+
+            // The relational store: the administrator (member 20) signs in and the ticket verifies.
+            var connectionString = Environment.GetEnvironmentVariable("ELVIRA_PG") ?? "Host=localhost;Username=ci;Password=ci;Database=elvira_test";
+            var dataStore = new PostgreSqlDataStore(connectionString);
+            LoadSchema(connectionString);
+            if (new LoginGetService(dataStore).GetUserById(20).MemberId == null)
+                AddAdministrator(dataStore, "admin", "admin-password");
+            var signingKey = Guid.NewGuid().ToByteArray();
+            var authenticator = new RelationalAuthenticator(new StoreLocator(dataStore), "ElviRa.Example", signingKey, TimeSpan.FromMinutes(20));
+            var ticket = authenticator.Authenticate("admin", "admin-password");
+            Console.WriteLine("Ticket for member " + ticket.MemberID + " (" + ticket.Principal + ") valid: " + authenticator.IsValid(new Ticket(ticket.ToBinary())));
+
+            // The blob store: content saved under its SHA-1 hash and read back by it.
+            var blobs = new RelationalBlobStore(new StoreLocator(dataStore));
+            var content = System.Text.Encoding.UTF8.GetBytes("Hello from the blob store");
+            var identity = blobs.Save(new MemoryStream(content), content.Length, "text/plain");
+            var blob = blobs.Retrieve(System.Text.Hex.Encode(identity.Hash));
+            Console.WriteLine("Blob " + System.Text.Hex.Encode(identity.Hash) + " (" + blob.ContentType + "): " + new StreamReader(blob.Data).ReadToEnd());
             return 0;
+        }
+
+        private class StoreLocator : ILocatorFor<IDataStore>
+        {
+            private readonly IDataStore _store;
+            public StoreLocator(IDataStore store) { _store = store; }
+            public IDataStore Resolve() { return _store; }
+        }
+
+        private static void LoadSchema(string connectionString)
+        {
+            using (var connection = new NpgsqlConnection(connectionString))
+            {
+                connection.Open();
+                if (new NpgsqlCommand("SELECT to_regclass('\"Login\"') IS NULL", connection).ExecuteScalar() is true)
+                    foreach (var file in new[] { "Tables.sql", "Procedures.sql" })
+                        new NpgsqlCommand(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema", file)), connection).ExecuteNonQuery();
+            }
+        }
+
+        private static void AddAdministrator(IDataStore dataStore, string username, string password)
+        {
+            var member = new InsertStatement("Member");
+            member.Insert("ID", 20);
+            member.Insert("AuditBegin", 1);
+            member.Insert("Name", "Administrator");
+            var login = new InsertStatement("Login");
+            login.Insert("ID", 20);
+            login.Insert("Username", username);
+            login.Insert("PasswordHash", new PasswordHash(password).Hash);
+            dataStore.Execute(new Batch { Statements = { member, login } });
         }
     }
 }
