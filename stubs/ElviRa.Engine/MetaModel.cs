@@ -72,6 +72,24 @@ namespace ElviRa.Meta
         }
 
         /// <summary>
+        /// One bit for each privilege and each right, in the order Privileges and Rights name them.
+        /// </summary>
+        public NamedBitCollection AllPrivileges { get; } = Bits(typeof(Privileges));
+        public NamedBitCollection AllRights { get; } = Bits(typeof(Rights));
+
+        private static NamedBitCollection Bits(Type names)
+        {
+            var bits = new NamedBitCollection();
+            var mask = 1L;
+            foreach (var field in names.GetFields().Where(field => field.IsLiteral))
+            {
+                bits.Add(new NamedBit((string)field.GetValue(null), mask));
+                mask <<= 1;
+            }
+            return bits;
+        }
+
+        /// <summary>
         /// Asset types first, then attribute definitions, then operations.
         /// </summary>
         public object ResolveName(string name)

@@ -19,6 +19,8 @@ namespace ElviRa
         IAttributeDefinition GetAttributeDefinition(string token);
         IOperation GetOperation(string token);
         Meta.ISelectStatement GetSelectStatement(IAssetType assettype, bool considerDeleted, object momentslice, Oid instigator, bool considerActivityStream);
+        NamedBitCollection AllPrivileges { get; }
+        NamedBitCollection AllRights { get; }
     }
 
     public interface IAssetType : INameResolver
