@@ -99,15 +99,15 @@ namespace ElviRa.Relational
 		public string Select(SelectStatement select)
 		{
 			SimpleSelectStatement simple = select as SimpleSelectStatement;
-			IEnumerable<string> columns = simple != null && simple.Assignments.Count > 0
-				? simple.Assignments.Select(a => Render(a.Value))
-				: select.Columns.Select(c => Render(c.Expression) + " AS " + Quote(c.Alias ?? "Column" + c.Index));
+			List<string> columns = simple != null && simple.Assignments.Count > 0
+				? simple.Assignments.Select(a => Render(a.Value)).ToList()
+				: select.Columns.Select(c => Render(c.Expression) + " AS " + Quote(c.Alias ?? "Column" + c.Index)).ToList();
 			return Select(select, columns);
 		}
 
-		private string Select(SelectStatement select, IEnumerable<string> columns)
+		private string Select(SelectStatement select, List<string> columns)
 		{
-			string text = "SELECT " + (columns.Any() ? string.Join(", ", columns) : "1")
+			string text = "SELECT " + (columns.Count > 0 ? string.Join(", ", columns) : "1")
 				+ From(select.Sources)
 				+ Where(select.Sources, select.WhereClause);
 			if (select.OrderTerms.Count > 0)
