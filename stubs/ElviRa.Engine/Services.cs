@@ -3,6 +3,7 @@
 // through ElviRa's own batch-save classes and the host's save batch.
 using System.Collections.Generic;
 using ElviRa.Data;
+using ElviRa.Domain;
 using ElviRa.Meta;
 using ElviRa.ServiceHost.Core;
 
@@ -29,16 +30,8 @@ namespace ElviRa
     }
 
     /// <summary>
-    /// Where roles are kept (ElviRa's SecurityModel keeps them in the relational store).
-    /// </summary>
-    public interface IPermissionStore
-    {
-        Role GetEffectiveRole(Oid useroid, Oid scopeoid);
-    }
-
-    /// <summary>
     /// Services acting for one member (Oid.Null: the system). Roles come from the permission store
-    /// when there is one, else from the member's default role.
+    /// (ElviRa's SecurityModel) when there is one, else from the member's default role.
     /// </summary>
     public class Services : IServices
     {
