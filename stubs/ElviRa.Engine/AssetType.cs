@@ -40,6 +40,12 @@ namespace ElviRa.Meta
 
         public IAttributeDefinition DefaultOrderByAttribute => _attributes[_orderby ?? "ID"];
 
+        public IAttributeDefinition DefaultDisplayByAttribute => _attributes.TryGetValue("Name", out var name) ? name : IDAttribute;
+
+        private string _viewright;
+
+        public NamedBit ViewRights => _meta.AllRights.First(right => right.Name == _viewright);
+
         internal void Define(XmlElement element, Func<string, AssetType> find)
         {
             if (element.HasAttribute("base"))
@@ -49,6 +55,8 @@ namespace ElviRa.Meta
             }
             if (element.HasAttribute("orderby"))
                 _orderby = element.GetAttribute("orderby");
+            if (element.HasAttribute("viewright"))
+                _viewright = element.GetAttribute("viewright");
             if (Base == null)
                 AddSystemAttributes();
             foreach (XmlElement attribute in element.SelectNodes("Attribute"))
@@ -86,6 +94,7 @@ namespace ElviRa.Meta
                 foreach (var inherited in Base._operations.Values.Where(operation => !_operations.ContainsKey(operation.Name)))
                     _operations.Add(inherited.Name, new Operation(this, inherited.Name, inherited.TargetState));
                 _orderby = _orderby ?? Base._orderby;
+                _viewright = _viewright ?? Base._viewright;
             }
             _derived.ForEach(type => type.Complete());
         }

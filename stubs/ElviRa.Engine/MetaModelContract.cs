@@ -30,6 +30,16 @@ namespace ElviRa
         IEnumerable<IAssetType> ConcreteAssetTypes { get; }
         IAttributeDefinition IDAttribute { get; }
         IAttributeDefinition DefaultOrderByAttribute { get; }
+
+        /// <summary>
+        /// What names an asset of the type: its Name, or else its ID.
+        /// </summary>
+        IAttributeDefinition DefaultDisplayByAttribute { get; }
+
+        /// <summary>
+        /// The right a member needs to see assets of the type.
+        /// </summary>
+        NamedBit ViewRights { get; }
         IAttributeDefinition GetAttributeDefinition(string name);
         bool TryGetAttributeDefinition(string name, out IAttributeDefinition definition);
         IEnumerable<IAttributeDefinition> GetAllAttributeDefinitions();

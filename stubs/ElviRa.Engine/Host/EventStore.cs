@@ -1,7 +1,6 @@
 // Stand-in for the host program's event store (not part of this product's code): the event base
 // class and the catch-up subscription contract that ElviRa's subscriptions implement, and the
 // runner that drives them.
-using System;
 using System.Collections.Generic;
 using ElviRa.EventStore;
 
@@ -17,6 +16,31 @@ namespace ElviRa.EventStore
         TMilepost GetNewMilepost(TEvent ev);
         void ProcessEvent(TEvent ev);
         IEnumerable<TEvent> GetPendingEvents(TMilepost milepost);
+    }
+
+    /// <summary>
+    /// An event: a body and named headers.
+    /// </summary>
+    public abstract class EventBase<TBody>
+    {
+        public TBody Body { get; set; }
+
+        public Dictionary<string, string> Headers { get; set; } = new Dictionary<string, string>();
+
+        public void SetBody(TBody body)
+        {
+            Body = body;
+        }
+
+        public void AddHeader(string name, object value)
+        {
+            Headers[name] = value?.ToString();
+        }
+
+        public string GetHeader(string name)
+        {
+            return Headers.TryGetValue(name, out var value) ? value : null;
+        }
     }
 }
 
@@ -62,42 +86,6 @@ namespace ElviRa.ServiceHost.Eventing
             for (int count = RunOnce(); count > 0; count = RunOnce())
                 total += count;
             return total;
-        }
-    }
-}
-
-namespace ElviRa.ServiceHost.Eventing.BusinessEvents
-{
-    public enum ChangeVerb
-    {
-        Set,
-        SetLongValue,
-        Added,
-        Removed
-    }
-
-    /// <summary>
-    /// An event: a body and named headers.
-    /// </summary>
-    public abstract class EventBase<TBody>
-    {
-        public TBody Body { get; set; }
-
-        public Dictionary<string, string> Headers { get; set; } = new Dictionary<string, string>();
-
-        public void SetBody(TBody body)
-        {
-            Body = body;
-        }
-
-        public void AddHeader(string name, object value)
-        {
-            Headers[name] = value?.ToString();
-        }
-
-        public string GetHeader(string name)
-        {
-            return Headers.TryGetValue(name, out var value) ? value : null;
         }
     }
 }

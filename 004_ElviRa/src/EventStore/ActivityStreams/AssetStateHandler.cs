@@ -1,9 +1,7 @@
 using System;
 using System.Linq;
 using ElviRa.EventStore.MetaStream;
-using ElviRa.Logging;
 using ElviRa.Meta;
-using ElviRa.ServerCore.Configuration;
 using ElviRa.ServiceLocator;
 
 

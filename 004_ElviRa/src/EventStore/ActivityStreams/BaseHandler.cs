@@ -5,7 +5,6 @@ using ElviRa.EventStore.MetaStream;
 using ElviRa.Meta;
 using ElviRa.Retrieval;
 using ElviRa.ServiceLocator;
-using ElviRa.ElviRaService;
 
 namespace ElviRa.EventStore.ActivityStreams {
 	/// <summary>

@@ -1,7 +1,6 @@
 using System.Linq;
 using ElviRa.EventStore.MetaStream;
 using ElviRa.Retrieval;
-using ElviRa.ElviRaService;
 
 namespace ElviRa.EventStore.ActivityStreams {
 	internal class BlockingHandler : BaseHandler {

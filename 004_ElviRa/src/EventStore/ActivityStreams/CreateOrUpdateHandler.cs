@@ -3,7 +3,6 @@ using System.Linq;
 using ElviRa.EventStore.MetaStream;
 using ElviRa.Meta;
 using ElviRa.Retrieval;
-using ElviRa.ElviRaService;
 
 namespace ElviRa.EventStore.ActivityStreams {
 	internal class CreateOrUpdateHandler : BaseHandler {

@@ -1,5 +1,4 @@
 using System.Linq;
-using ElviRa.Contract.EventStore;
 using ElviRa.EventStore.MetaStream;
 
 namespace ElviRa.EventStore.ActivityStreams

@@ -1,8 +1,6 @@
 using System.Collections.Generic;
 using System.Linq;
-using ElviRa.Contract;
 using ElviRa.Data;
-using ElviRa.EventStore.ActivityStreams.AssetState;
 using ElviRa.Licensing;
 using ElviRa.Licensing.Managers;
 using ElviRa.Meta;

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using ElviRa.Contract.EventStore;
 using ElviRa.Retrieval;
 
 namespace ElviRa.EventStore.ActivityStreams

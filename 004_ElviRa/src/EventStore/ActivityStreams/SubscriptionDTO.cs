@@ -1,5 +1,4 @@
 using ElviRa.Retrieval;
-using ElviRa.ElviRaService;
 
 namespace ElviRa.EventStore.ActivityStreams {
     /// <summary>

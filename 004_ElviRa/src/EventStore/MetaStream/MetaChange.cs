@@ -1,4 +1,3 @@
-using ElviRa.ServiceHost.Eventing.BusinessEvents;
 using ElviRa.Utility.Extensions;
 
 namespace ElviRa.EventStore.MetaStream {

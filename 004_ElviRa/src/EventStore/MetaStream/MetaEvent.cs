@@ -1,6 +1,5 @@
 using Newtonsoft.Json;
 using ElviRa.Eventing;
-using ElviRa.ServiceHost.Eventing.BusinessEvents;
 using ElviRa.Utility.Extensions;
 
 namespace ElviRa.EventStore.MetaStream {

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using Newtonsoft.Json;
 using ElviRa.ServiceHost.Eventing;
-using ElviRa.ServiceHost.Eventing.BusinessEvents;
 using ElviRa.Utility.Extensions;
 
 namespace ElviRa.EventStore.MetaStream {

@@ -7,7 +7,6 @@ using Newtonsoft.Json;
 using ElviRa.Data;
 using ElviRa.Eventing;
 using ElviRa.Meta;
-using ElviRa.ServiceHost.Eventing.BusinessEvents;
 using ElviRa.Utility;
 using ElviRa.Utility.Extensions;
 
@@ -28,7 +27,7 @@ namespace ElviRa.EventStore.MetaStream {
         /// Picks between the rejiggered and legacy chunking policies once per instance; the choice
         /// is fixed in the constructor.
         /// </summary>
-        private readonly bool _useRejiggeredAttributes = Configuration.GetBool("ElviRa.EventStore.MetaStream.UseRejiggeredAttributes", true);
+        private readonly bool _useRejiggeredAttributes = Utility.Configuration.GetBool("ElviRa.EventStore.MetaStream.UseRejiggeredAttributes", true);
 
         private readonly string[] _extraAttributeNames = new[] {"BlockingIssues", "BlockedPrimaryWorkitems", "BlockedEpics", "Goals",
             "AffectedByDefects", "AffectedPrimaryWorkitems", "ChangeSets", "Dependants", "Dependencies", "Issues", "Requests", "Epics",
@@ -44,7 +43,7 @@ namespace ElviRa.EventStore.MetaStream {
         /// Most attributes fetched per query in a chunk; with 8, twenty non-native attributes
         /// become three queries of 8, 8 and 4.
         /// </summary>
-        private readonly int maxAttrs = Configuration.GetInt("ElviRa.EventStore.MetaStream.MaxAttrs", 8);
+        private readonly int maxAttrs = Utility.Configuration.GetInt("ElviRa.EventStore.MetaStream.MaxAttrs", 8);
 
         public MetaEventHelper(IMetaModel metaModel, IDataStore dataStore) {
             // These services are also used to read past versions through moment-sliced queries.

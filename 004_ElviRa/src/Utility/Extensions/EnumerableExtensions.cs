@@ -55,5 +55,14 @@ namespace ElviRa.Utility.Extensions {
 		public static string Join<T>(this IEnumerable<T> items, string separator) {
 			return string.Join(separator, items);
 		}
+
+		/// <summary>
+		/// The item followed by the others.
+		/// </summary>
+		public static IEnumerable<T> Concat<T>(this T first, IEnumerable<T> rest) {
+			yield return first;
+			foreach (T item in rest)
+				yield return item;
+		}
 	}
 }
