@@ -61,7 +61,7 @@ namespace ElviRa
         /// </summary>
         public IAttribute GetAttribute(IAttributeDefinition attribdef)
         {
-            return _attributes.TryGetValue(attribdef, out var attribute) ? attribute : null;
+            return attribdef != null && _attributes.TryGetValue(attribdef, out var attribute) ? attribute : null;
         }
 
         public IAttribute GetAttribute(string name) => GetAttribute(_assettype.GetAttributeDefinition(name));

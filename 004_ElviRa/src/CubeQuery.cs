@@ -330,8 +330,8 @@ namespace ElviRa
 
             // For point-date items the date must fall within Min(Begin) to Max(End) of the time
             // dimension.
-            query.Filter2.AddOperatorTerm(OpType.GreaterThanOrEqual, true, dateDef, MaxDate(timeDimension));
-            query.Filter2.AddOperatorTerm(OpType.GreaterThanOrEqual, false, dateDef, MinDate(timeDimension));
+            query.Filter2.AddOperatorTerm(OpType.GreaterThanOrEqual, false, dateDef, MaxDate(timeDimension));
+            query.Filter2.AddOperatorTerm(OpType.GreaterThanOrEqual, true, dateDef, MinDate(timeDimension));
         }
 
         public static void FilterToTimeBounds(IQuery2 query, DataTable timeDimension, IAttributeDefinition beginDateDef, IAttributeDefinition endDateDef)
@@ -341,10 +341,10 @@ namespace ElviRa
 
             // For span items, keep those that begin no later than the range end and either have no
             // end date or end no earlier than the range start.
-            query.Filter2.AddOperatorTerm(OpType.LessThanOrEqual, false, beginDateDef, MaxDate(timeDimension));
+            query.Filter2.AddOperatorTerm(OpType.LessThanOrEqual, true, beginDateDef, MaxDate(timeDimension));
             var nested = query.Filter2.Or();
-            nested.AddOperatorTerm(OpType.NotEqual, true, endDateDef, DB.Null);
-            nested.AddOperatorTerm(OpType.GreaterThanOrEqual, false, endDateDef, MinDate(timeDimension));
+            nested.AddOperatorTerm(OpType.NotEqual, false, endDateDef, DB.Null);
+            nested.AddOperatorTerm(OpType.GreaterThanOrEqual, true, endDateDef, MinDate(timeDimension));
         }
 
         private static DateTime MinDate(DataTable timeDimension)
@@ -428,8 +428,7 @@ namespace ElviRa
                                                 groups[index] = "";
                                         }
                                         // The accumulator array only has lastShown time rows, so
-                                        // endIndexLimit must never exceed lastShown for span
-                                        // events.
+                                        // endIndexLimit is held to lastShown below.
                                         var entry = new GroupedEntryWithTime(groups, lastShown, totalSums);
                                         var key = entry.GetKey();
                                         GroupedEntryWithTime offset;
@@ -447,7 +446,7 @@ namespace ElviRa
                                         // not including, the slice holding their end date.
                                         // Example: begin in slice 2, end in slice 5 adds the value
                                         // to slices 2, 3 and 4.
-                                        var endIndexLimit = pointEvents ? (beginIndex + 1) : FindTimelineIndexByDate(timeDimension, detailEnd) ?? lastShown;
+                                        var endIndexLimit = Math.Min(lastShown, pointEvents ? (beginIndex + 1) : FindTimelineIndexByDate(timeDimension, detailEnd) ?? lastShown);
                                         for (var time = beginIndex; time < endIndexLimit; time++)
                                         {
                                             for (var index = 0; index < totalSums; index++)
