@@ -1,5 +1,6 @@
 using System;
 using System.Collections;
+using System.Data;
 using System.IO;
 using System.Linq;
 using ElviRa.AssetRepository;
@@ -48,6 +49,11 @@ namespace ElviRa.Example
             // Lenient JSON: unquoted keys and single-quoted strings.
             var sprint = (IDictionary)Lson.Default.Parse("{ name: 'Sprint 7', days: 10, teams: [Red, 'Blue Team'] }");
             Console.WriteLine("Sprint: " + sprint["name"] + ", " + sprint["days"] + " days, teams " + string.Join(" and ", ((IList)sprint["teams"]).Cast<object>()));
+
+            // A time dimension: the sprint's working days as one-day slices; a Friday slice runs to Monday.
+            var days = CubeQuery.CreateTimeDimension((string)sprint["name"], new DateTime(2024, 1, 1), new DateTime(2024, 1, 15), CubeQuery.TimeInterval.Day, 1, true, false);
+            foreach (DataRow slice in days.Rows)
+                Console.WriteLine("  day " + slice["Number"] + ": " + ((DateTime)slice["Begin"]).ToString("ddd d MMM") + " to " + ((DateTime)slice["End"]).ToString("ddd d MMM"));
 
             // Bulk YAML commands: create two assets, the second naming the first, and query them back.
             // The example plays the host: it registers the commands the repository resolves.
