@@ -1,12 +1,10 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using ElviRa.Contract.EventStore;
 using ElviRa.EventStore.MetaStream;
 using ElviRa.Meta;
 using ElviRa.Retrieval;
 using ElviRa.Utility.Extensions;
-using ElviRa.Utility.Extensions.IEnumerableExtensions;
 
 namespace ElviRa.EventStore.ActivityStreams
 {

@@ -1,8 +1,6 @@
 using System.Collections.Generic;
 using System.Linq;
-using ElviRa.Contract;
 using ElviRa.Data;
-using ElviRa.EventStore.ActivityStreams.AssetState;
 using ElviRa.Licensing;
 using ElviRa.Licensing.Managers;
 using ElviRa.Meta;
@@ -35,7 +33,7 @@ namespace ElviRa.EventStore.ActivityStreams
             get { return _dataStore ?? (_dataStore = Locator.Resolve<IDataStore>()); }
         }
 
-        private static ServicesServices _services;
+        private static Services _services;
         private static IDataStore _dataStore;
         private bool _isEnabled;
 
