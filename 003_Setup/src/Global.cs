@@ -92,7 +92,7 @@ namespace Setup
                             if (CommandLine[null] == null) {
                                 ExecuteInstallSharedStatic(logger);
                             } else {
-                                throw new ApplicationException(string.Format("Cannot install: instance {0} and Deploy Shared Staic at the same time.", Instance));
+                                throw new ApplicationException(string.Format("Cannot install: instance {0} and Deploy Shared Static at the same time.", Instance));
                             }
                             return 0;
                         }
@@ -193,6 +193,7 @@ namespace Setup
             seq.Add(new DatabaseInfoWizard(FormInfo, Ctx));
             seq.Add(new DatabaseNameWizard(FormInfo, Ctx));
             seq.Add(new FeatureGuidanceWizard(FormInfo));
+            seq.Add(new SampleDataWizard(FormInfo));
             seq.Add(new DeleteDatabaseWizard(FormInfo, Ctx));
             seq.Add(new ReadyWizard(FormInfo, Ctx));
             return seq;

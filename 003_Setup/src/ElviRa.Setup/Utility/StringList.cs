@@ -1,0 +1,9 @@
+using System.Collections.Generic;
+
+namespace System.Collections
+{
+    /// <summary>A list of strings.</summary>
+    public class StringList : List<string>
+    {
+    }
+}
