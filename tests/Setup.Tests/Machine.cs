@@ -102,6 +102,15 @@ namespace Setup.Tests
             return File.Exists(file) ? XDocument.Load(file).Root.Elements("value").Where(v => (string)v.Attribute("name") == name).Select(v => v.Value).FirstOrDefault() : null;
         }
 
+        /// <summary>Changes an instance's registry value in Mono's registry files.</summary>
+        public void SetInstance(string instance, string name, string value)
+        {
+            string file = Path.Combine(Root, "registry", "LocalMachine", "software", "elvira", "instances", instance, "values.xml");
+            var values = XDocument.Load(file);
+            values.Root.Elements("value").Single(v => (string)v.Attribute("name") == name).Value = value;
+            values.Save(file);
+        }
+
         public bool RegKeyExists(string key)
         {
             return Directory.Exists(Path.Combine(new[] { Root, "registry", "LocalMachine" }.Concat(key.ToLowerInvariant().Split('\\')).ToArray()));
