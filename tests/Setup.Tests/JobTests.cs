@@ -130,10 +130,9 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S9_SampleDataIsPostedToTheInstalledWebApp()
+        public async Task S9_SampleDataIsPostedToTheInstalledWebApp()
         {
             int port = new Random().Next(20000, 40000);
-            var site = _m.State("iis.xml");
             _m.SaveState("iis.xml", new XElement("Iis", new XElement("Site", new XAttribute("id", 1), new XAttribute("name", "Default Web Site"),
                 new XAttribute("url", "http://localhost:" + port), new XAttribute("path", Path.Combine(_m.Root, "wwwroot")))));
             using (var listener = new HttpListener())
@@ -142,15 +141,17 @@ namespace Setup.Tests
                 listener.Start();
                 var received = listener.GetContextAsync().ContinueWith(t => {
                     var request = t.Result.Request;
-                    string body = new StreamReader(request.InputStream, Encoding.UTF8).ReadToEnd();
+                    var seen = new[] { request.RawUrl, request.Headers["JALVERIA-Username"], new StreamReader(request.InputStream, Encoding.UTF8).ReadToEnd() };
                     t.Result.Response.Close();
-                    return request.RawUrl + " " + request.Headers["JALVERIA-Username"] + " " + body;
+                    return seen;
                 });
-                _m.Install("s9", "/LoadSampleData");
-                Assert.True(received.Wait(10000));
-                Assert.StartsWith("/s9/Default.aspx?menu=ImportPage&PrimaryScopeContext=Scope:0 admin ", received.Result);
-                Assert.Contains("name=\"XLSFileUploadWidget\"; filename=\"sample.xls\"", received.Result);
-                Assert.Contains("Sample Project", received.Result);
+                Assert.DoesNotContain("Failed to import sample data", _m.Install("s9", "/LoadSampleData").Out);
+                Assert.Same(received, await Task.WhenAny(received, Task.Delay(10000)));
+                string[] post = await received;
+                Assert.Equal("/s9/Default.aspx?menu=ImportPage&PrimaryScopeContext=Scope:0", post[0]);
+                Assert.Equal("admin", post[1]);
+                Assert.Contains("name=\"XLSFileUploadWidget\"; filename=\"sample.xls\"", post[2]);
+                Assert.Contains("Sample Project", post[2]);
             }
         }
 

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Windows.Forms;
 using ElviRa.Setup;
 using ElviRa.Setup.Wizard;
@@ -46,31 +47,74 @@ namespace Setup.Tests
             return control.Controls.OfType<T>().Concat(control.Controls.Cast<Control>().SelectMany(All<T>));
         }
 
-        [Fact]
-        public void S1_WizardShowsEveryInstallPageAndCancelExitsWith1()
+        /// <summary>Runs run with no arguments on the command line: picks the radio buttons named in choices,
+        /// ticks the agreement, fills empty text boxes from texts, clicks Next, and Cancel on the last page.</summary>
+        static T Walk<T>(Func<T> run, List<string> pages, out string ready, string[] choices, params string[] texts)
         {
             GlobalSetupBase.CommandLine = new CommandLine(new string[0]);
-            var pages = new List<string>();
-            string ready = null;
-            int exit = Drive(() => (int)typeof(Global).Assembly.EntryPoint.Invoke(null, null), form => {
+            var input = new Queue<string>(texts);
+            string last = null;
+            T exit = Drive(run, form => {
                 pages.Add(form.GetType().Name);
+                foreach (RadioButton radio in All<RadioButton>(form).Where(r => choices.Contains(r.Text)))
+                    radio.Checked = true;
                 if (form is AgreementForm)
                     All<CheckBox>(form).Single().Checked = true;
-                if (form is TextEntryForm && pages.Count(p => p == "TextEntryForm") == 1)
-                    All<TextBox>(form).Single().Text = "wizard1";
-                if (form is InfoForm && pages.Count > 1)
+                foreach (TextBox box in All<TextBox>(form).Where(b => form is TextEntryForm && b.Text == ""))
+                    box.Text = input.Dequeue();
+                if (form is InfoForm && pages.Count > 1 || !((Button)form.AcceptButton).Visible)
                 {
-                    ready = string.Join(" ", All<Label>(form).Select(l => l.Text));
+                    last = string.Join(" ", All<Label>(form).Select(l => l.Text));
                     ((Button)form.CancelButton).PerformClick();
                 }
                 else
                     ((Button)form.AcceptButton).PerformClick();
             });
-            Assert.Equal(1, exit);
-            Assert.Equal(new[] { "InfoForm", "RadioButtonForm", "AgreementForm", "RadioButtonForm", "TextEntryForm", "RadioButtonForm",
+            ready = last;
+            return exit;
+        }
+
+        [Fact]
+        public void S1_WizardShowsEveryInstallPageAndCancelExitsWith1()
+        {
+            var pages = new List<string>();
+            string ready;
+            // Main runs once in this process: Mono keeps its named mutex, and a second run is refused.
+            Func<int> main = () => (int)typeof(Global).Assembly.EntryPoint.Invoke(null, null);
+            Assert.Equal(1, Walk(main, pages, out ready, new[] { "Windows Integrated" }, "wizard1", @"CORP\admin"));
+            Assert.Equal(new[] { "InfoForm", "RadioButtonForm", "AgreementForm", "RadioButtonForm", "TextEntryForm", "RadioButtonForm", "TextEntryForm",
                 "DatabaseInfoForm", "TextEntryForm", "CheckBoxForm", "CheckBoxForm", "InfoForm" }, pages);
             Assert.Contains("Instance: wizard1", ready);
+            Assert.Equal(@"CORP\admin", EnterpriseSetupBase.AdminUsername);
             Assert.Null(_machine.Database("wizard1"));
+        }
+
+        [Fact]
+        public void S1_WizardShowsTheUpgradeAndUninstallPagesOfAnInstance()
+        {
+            using (var key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(GlobalSetupBase.InstancesKey + @"\wizard2"))
+            {
+                key.SetValue("Version", "1.0.0.0");
+                key.SetValue("AuthMode", "IIS");
+                key.SetValue("DbName", "wizard2db");
+            }
+            // Main's own path: parameters, then the wizard.
+            GlobalSetupBase.InstanceChanged += EnterpriseSetupBase.OnInstanceChanged;
+            Func<bool> wizard = () => {
+                EnterpriseSetupBase.LoadParameters(new EnterpriseSetupContext());
+                return ((Sequence)typeof(Global).GetMethod("BuildWizard", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, null)).Execute();
+            };
+            var pages = new List<string>();
+            string ready;
+            Assert.False(Walk(wizard, pages, out ready, new[] { "Upgrade an instance", "wizard2" }));
+            Assert.Equal(new[] { "InfoForm", "RadioButtonForm", "RadioButtonForm", "RadioButtonForm", "AdminUsernameChangeForm",
+                "DatabaseInfoForm", "CheckBoxForm", "InfoForm" }, pages);
+            Assert.Contains("Database: wizard2db", ready);
+
+            pages.Clear();
+            Assert.False(Walk(wizard, pages, out ready, new[] { "Uninstall an instance", "wizard2" }));
+            Assert.Equal(new[] { "InfoForm", "RadioButtonForm", "RadioButtonForm", "DatabaseInfoForm", "CheckBoxForm", "InfoForm" }, pages);
+            Assert.Contains("Ready to uninstall", ready);
         }
 
         [Fact]
