@@ -81,7 +81,9 @@ namespace Setup.Tests
             string ready;
             // Main runs once in this process: Mono keeps its named mutex, and a second run is refused.
             Func<int> main = () => (int)typeof(Global).Assembly.EntryPoint.Invoke(null, null);
-            Assert.Equal(1, Walk(main, pages, out ready, new[] { "Windows Integrated" }, "wizard1", @"CORP\admin"));
+            int exit = Walk(main, pages, out ready, new[] { "Windows Integrated" }, "wizard1", @"CORP\admin");
+            File.Delete(Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), GlobalSetupBase.LogFilename));
+            Assert.Equal(1, exit);
             Assert.Equal(new[] { "InfoForm", "RadioButtonForm", "AgreementForm", "RadioButtonForm", "TextEntryForm", "RadioButtonForm", "TextEntryForm",
                 "DatabaseInfoForm", "TextEntryForm", "CheckBoxForm", "CheckBoxForm", "InfoForm" }, pages);
             Assert.Contains("Instance: wizard1", ready);

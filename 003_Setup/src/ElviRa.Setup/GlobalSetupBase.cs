@@ -38,7 +38,7 @@ namespace ElviRa.Setup
         public static readonly FormInfo FormInfo = new FormInfo("ElviRa Setup");
         public static string LogFilename { get { return "Setup.log"; } }
         public static string UniqueId { get { return "ElviRa.Setup"; } }
-        public static string SetupDir { get { return Path.GetDirectoryName(typeof(GlobalSetupBase).Assembly.Location); } }
+        public static string SetupDir { get { return AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar); } }
         public static string SqlSource { get { return Path.Combine(SetupDir, "Upgrade.xml"); } }
         public static string WebSource { get { return Path.Combine(SetupDir, "Web"); } }
 
