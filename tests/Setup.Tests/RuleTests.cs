@@ -42,6 +42,8 @@ namespace Setup.Tests
             Refused(_m.Setup("r2", "/Quiet", "/Upgrade"), "Upgrade from release 0.9 is not supported.  Please first upgrade to at least release 1.0.");
             Assert.Equal(0, _m.Setup("r2", "/Quiet", "/Upgrade", "/ForceDowngrade").ExitCode);
             Assert.Equal("Enterprise", _m.Instance("r2", "Product"));
+            _m.SaveState("iis.xml", new XElement("Iis"));
+            Refused(_m.Setup("r2", "/Quiet", "/Upgrade"), "Cannot upgrade: there is no web application '/r2' on web site /LM/W3SVC/1/ROOT.");
         }
 
         [Fact]
@@ -65,6 +67,8 @@ namespace Setup.Tests
             "Database r5 holds schema tags that this Setup does not know: Core,Portfolio.")]
         [InlineData("sqlserver.xml", "<SqlServer><Server name='(local)' version='15.0' fulltext='1'><Deny permission='CanCreateDatabase' /></Server></SqlServer>", "",
             "Your SQL Server permissions prevent you from creating a new database.  Please specify different SQL Server credentials or pick an existing database.")]
+        [InlineData("iis.xml", "<Iis><Site id='1' name='Default Web Site' url='http://localhost' path='/tmp' /><Application site='/LM/W3SVC/1/ROOT' path='/' physicalPath='/tmp' /></Iis>", "/RootDeployment",
+            "Cannot install at the root of web site /LM/W3SVC/1/ROOT: it already holds an application.")]
         [InlineData("", "", "/DbName=master", "Setup cannot install into a system database.  Please pick another database or create a new one.")]
         public void InstallIsRefusedWhereTheMachineCannotTakeIt(string file, string state, string args, string message)
         {
