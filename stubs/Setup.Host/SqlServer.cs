@@ -84,13 +84,13 @@ namespace Setup.Host
                 log.AppendFormat("-- {0} = {1}{2}", parameters[i], parameters[i + 1] == null ? "NULL" : "N'" + parameters[i + 1] + "'", Environment.NewLine);
             HostState.Append("sqlserver.log", log.ToString());
             var function = ConstantFunction.Match(sql);
-            if (db != null || function.Success)
+            if (db != null)
                 Change(s => {
-                    var d = Database(s, db ?? "master");
-                    if (function.Success)
-                        d.Elements("Function").Where(f => (string)f.Attribute("name") == function.Groups[1].Value).Remove();
-                    if (function.Success)
-                        d.Add(new XElement("Function", new XAttribute("name", function.Groups[1].Value), new XAttribute("value", function.Groups[2].Value.Replace("''", "'"))));
+                    var d = Database(s, db);
+                    if (!function.Success)
+                        return;
+                    d.Elements("Function").Where(f => (string)f.Attribute("name") == function.Groups[1].Value).Remove();
+                    d.Add(new XElement("Function", new XAttribute("name", function.Groups[1].Value), new XAttribute("value", function.Groups[2].Value.Replace("''", "'"))));
                 });
         }
 

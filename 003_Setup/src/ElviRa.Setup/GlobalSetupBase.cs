@@ -59,7 +59,8 @@ namespace ElviRa.Setup
                 _instance = value;
                 Func<string, string> stored = name => IsInstanceInstalled ? (string)Reg.Default.GetValue(InstanceKey, name) : null;
                 OldAppVersion = stored("Version") == null ? null : new Version(stored("Version"));
-                _webSite = IisServer.Sites.FirstOrDefault(s => s.RootPath == stored("WebSite"));
+                if (IsInstanceInstalled)
+                    _webSite = IisServer.Sites.FirstOrDefault(s => s.RootPath == stored("WebSite"));
                 _webApp = stored("WebApp");
                 _webDir = stored("WebDir");
                 RootDeployment = stored("RootDeployment") == bool.TrueString;
