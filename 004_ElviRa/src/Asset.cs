@@ -284,6 +284,8 @@ namespace ElviRa.Core.Contract
 
         public override Attribute Clone(Asset newAsset) => new SingleValueAttribute(this, newAsset);
 
+        public override string ToString() => Convert.ToString(Value, System.Globalization.CultureInfo.InvariantCulture);
+
         internal override void SetValue(object value)
         {
             _newvalue = Definition.Coerce(value);
@@ -359,6 +361,11 @@ namespace ElviRa.Core.Contract
         public override bool HasAssigned => _assigned != null;
 
         public override Attribute Clone(Asset newAsset) => new MultiValueAttribute(this, newAsset);
+
+        /// <summary>
+        /// The values, in order, separated by commas.
+        /// </summary>
+        public override string ToString() => string.Join(",", Values.Cast<object>().Select(value => Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)));
 
         internal void AddValue(object value)
         {

@@ -12,6 +12,7 @@ namespace ElviRa.Meta
         private readonly MetaModel _meta;
         private readonly Dictionary<int, AssetRecord> _records = new Dictionary<int, AssetRecord>();
         private readonly List<Audit> _audits = new List<Audit>();
+        private readonly Dictionary<int, Audit> _auditsById = new Dictionary<int, Audit>();
         private int _lastKey = 1000;
 
         public AssetStore(MetaModel meta)
@@ -39,16 +40,18 @@ namespace ElviRa.Meta
         }
 
         /// <summary>
-        /// Starts a save batch: its moment is the id of a new audit.
+        /// Starts a save batch: its moment is the id of a new audit, the relational store's when the
+        /// audit was recorded there.
         /// </summary>
-        public Audit BeginAudit(Oid changedBy, string comment)
+        public Audit BeginAudit(Oid changedBy, string comment, DateTime changeDateUtc, int? id)
         {
-            var audit = new Audit(_audits.Count + 1, changedBy, DateTime.UtcNow, comment);
+            var audit = new Audit(id ?? (_audits.Count == 0 ? 1 : _audits[_audits.Count - 1].ID + 1), changedBy, changeDateUtc, comment);
             _audits.Add(audit);
+            _auditsById.Add(audit.ID, audit);
             return audit;
         }
 
-        public Audit AuditOf(int moment) => _audits[moment - 1];
+        public Audit AuditOf(int moment) => _auditsById[moment];
 
         public AssetRecord Create(AssetType assettype)
         {
@@ -140,6 +143,18 @@ namespace ElviRa.Meta
         public int? Moment { get; }
 
         public Oid Oid => new Oid(Record.AssetType, Record.Key, Version.Moment);
+
+        /// <summary>
+        /// The version before this one, or Oid.Null for the first.
+        /// </summary>
+        public Oid Prior
+        {
+            get
+            {
+                int index = Record.Versions.IndexOf(Version);
+                return index > 0 ? new Oid(Record.AssetType, Record.Key, Record.Versions[index - 1].Moment) : Oid.Null;
+            }
+        }
 
         public AssetState State => (AssetState)Read(Record.AssetType.GetAttributeDefinition("AssetState"));
 

@@ -73,6 +73,7 @@ namespace ElviRa.Meta
             Add(new SystemAttributeDefinition("Moment", this, AttributeType.Opaque, view => view.Version.Moment));
             Add(new SystemAttributeDefinition("AssetType", this, AttributeType.AssetType, view => view.Record.AssetType.Token));
             Add(new SystemAttributeDefinition("IsDeleted", this, AttributeType.Boolean, view => view.State == AssetState.Deleted));
+            Add(new SystemAttributeDefinition("Prior", this, AttributeType.Relation, view => view.Prior));
             Add(new ValueAttributeDefinition("AssetState", this, AttributeType.State, false, false, null) { Default = AssetState.Active });
         }
 

@@ -73,10 +73,11 @@ namespace ElviRa.Meta
         public virtual IAttributeDefinition ReciprocalRelation => _base?.ReciprocalRelation;
 
         /// <summary>
-        /// For a relation, the Name of the related asset, when it has one.
+        /// For a relation, the path to what names the related assets, such as Story.Scope.Name.
         /// </summary>
         public IAttributeDefinition DisplayByAttribute =>
-            RelatedAssetType != null && RelatedAssetType.TryGetAttributeDefinition("Name", out var name) ? name : null;
+            AttributeType == AttributeType.Relation && RelatedAssetType != null
+                ? _assettype.GetAttributeDefinition(Name + "." + RelatedAssetType.DefaultDisplayByAttribute.Name) : null;
 
         public virtual AttributeDefinition OrderByAttribute => this;
 

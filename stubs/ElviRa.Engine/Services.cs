@@ -30,8 +30,9 @@ namespace ElviRa
     }
 
     /// <summary>
-    /// Services acting for one member (Oid.Null: the system). Roles come from the permission store
-    /// (ElviRa's SecurityModel) when there is one, else from the member's default role.
+    /// Services acting for one member (Oid.Null: the system). Saves are also audited in the
+    /// relational store when there is one. Roles come from the permission store (ElviRa's
+    /// SecurityModel) when there is one, else from the member's default role.
     /// </summary>
     public class Services : IServices
     {
@@ -94,7 +95,7 @@ namespace ElviRa
 
         public void ExecuteUpdateAndProcessResults(IBatch batch)
         {
-            ((AssetSaveBatch)batch).Execute(_meta.Store, _member);
+            ((AssetSaveBatch)batch).Execute(_meta.Store, _member, _dataStore);
         }
 
         public IRole GetEffectiveRole(Oid member, Oid scope)

@@ -1,9 +1,12 @@
 // Stand-in for the host program's save batch (not part of this product's code): collects the
 // updates of a save and applies them to the engine stand-in's store under one new moment.
+using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
+using ElviRa.Data;
 using ElviRa.Meta;
+using ElviRa.Relational;
 
 namespace ElviRa.ServiceHost.Core
 {
@@ -55,9 +58,10 @@ namespace ElviRa.ServiceHost.Core
 
         /// <summary>
         /// Every asset gets a new version at the batch's moment; nothing is kept when a value is
-        /// refused.
+        /// refused. With a relational store the audit and each asset's audit row are recorded
+        /// there, and the store's audit id is the moment.
         /// </summary>
-        public void Execute(AssetStore store, Oid changedBy)
+        public void Execute(AssetStore store, Oid changedBy, IDataStore dataStore)
         {
             if (_updates.Count == 0)
                 return;
@@ -68,11 +72,32 @@ namespace ElviRa.ServiceHost.Core
             }
             foreach (var update in _updates)
                 update.Apply(store, _updates);
-            var audit = store.BeginAudit(changedBy, _comment);
             foreach (var update in _updates.Where(update => update.Record == null))
                 update.Record = store.Create(update.AssetType);
+            var now = DateTime.UtcNow;
+            var audit = store.BeginAudit(changedBy, _comment, now, dataStore == null ? (int?)null : RecordAudit(dataStore, changedBy, now));
             foreach (var update in _updates)
                 update.Commit(audit.ID, _updates);
+        }
+
+        private int RecordAudit(IDataStore dataStore, Oid changedBy, DateTime now)
+        {
+            var batch = new Batch();
+            var id = batch.OutputParameter("AuditID", System.Data.DbType.Int32);
+            var audit = new InsertStatement("Audit", id);
+            audit.Insert("ChangeDateUTC", Expression.Literal(now, System.Data.DbType.DateTime));
+            audit.Insert("ChangedByID", changedBy.IsNull ? Expression.Null() : Expression.Literal(changedBy.Key, System.Data.DbType.Int32));
+            batch.Statements.Add(audit);
+            foreach (var update in _updates)
+            {
+                var row = new InsertStatement("AssetAudit");
+                row.Insert("ID", Expression.Literal(update.Record.Key, System.Data.DbType.Int32));
+                row.Insert("AssetType", Expression.Literal(update.Record.AssetType.Token, System.Data.DbType.String));
+                row.Insert("AuditID", id);
+                batch.Statements.Add(row);
+            }
+            dataStore.Execute(batch);
+            return Convert.ToInt32(id.Value);
         }
 
         private static Dictionary<string, object> Copy(Dictionary<string, object> values)
