@@ -17,8 +17,12 @@ namespace ElviRa
         private readonly object _key;
         private readonly object _moment;
 
+        /// <summary>
+        /// The null Oid, whose key is DB.Null like a missing key read from the store.
+        /// </summary>
         private Oid()
         {
+            _key = DB.Null;
         }
 
         public Oid(IAssetType assettype, object key) : this(assettype, key, null)

@@ -74,7 +74,7 @@ namespace ElviRa.Meta
             Add(new SystemAttributeDefinition("AssetType", this, AttributeType.AssetType, view => view.Record.AssetType.Token));
             Add(new SystemAttributeDefinition("IsDeleted", this, AttributeType.Boolean, view => view.State == AssetState.Deleted));
             Add(new SystemAttributeDefinition("Prior", this, AttributeType.Relation, view => view.Prior));
-            Add(new ValueAttributeDefinition("AssetState", this, AttributeType.State, false, false, null) { Default = AssetState.Active });
+            Add(new ValueAttributeDefinition("AssetState", this, AttributeType.State, false, true, null) { Default = AssetState.Active });
         }
 
         internal void Add(AttributeDefinition definition)
@@ -124,8 +124,9 @@ namespace ElviRa.Meta
         }
 
         /// <summary>
-        /// A name may be a path through relations ("DefaultRole.Name") or the full token
-        /// ("Member.Name").
+        /// A name may be a path through relations ("DefaultRole.Name"), the full token
+        /// ("Member.Name"), or a relation followed to every asset it reaches, the asset itself
+        /// included ("ChildrenMeAndDown", "ParentMeAndUp").
         /// </summary>
         public bool TryGetAttributeDefinition(string name, out IAttributeDefinition definition)
         {
@@ -140,17 +141,28 @@ namespace ElviRa.Meta
             if (name.StartsWith(Token + ".", StringComparison.OrdinalIgnoreCase))
                 return TryGetAttributeDefinition(name.Substring(Token.Length + 1), out definition);
             int dot = name.IndexOf('.');
-            if (dot <= 0 || !_attributes.TryGetValue(name.Substring(0, dot), out var relation) || relation.RelatedAssetType == null)
-                return false;
-            if (!relation.RelatedAssetType.TryGetAttributeDefinition(name.Substring(dot + 1), out var target))
-                return false;
-            var path = new PathAttributeDefinition(name, this, relation, (AttributeDefinition)target);
-            _attributes[name] = path;
-            definition = path;
+            AttributeDefinition made;
+            if (dot < 0)
+            {
+                var suffix = name.EndsWith("MeAndDown", StringComparison.Ordinal) ? "MeAndDown" : name.EndsWith("MeAndUp", StringComparison.Ordinal) ? "MeAndUp" : null;
+                if (suffix == null || !_attributes.TryGetValue(name.Substring(0, name.Length - suffix.Length), out var step) || step.RelatedAssetType == null)
+                    return false;
+                made = new ClosureAttributeDefinition(name, this, step);
+            }
+            else
+            {
+                if (!TryGetAttributeDefinition(name.Substring(0, dot), out var relation) || relation.RelatedAssetType == null)
+                    return false;
+                if (!relation.RelatedAssetType.TryGetAttributeDefinition(name.Substring(dot + 1), out var target))
+                    return false;
+                made = new PathAttributeDefinition(name, this, (AttributeDefinition)relation, (AttributeDefinition)target);
+            }
+            _attributes[name] = made;
+            definition = made;
             return true;
         }
 
-        public IEnumerable<IAttributeDefinition> GetAllAttributeDefinitions() => _attributes.Values.Where(definition => !(definition is PathAttributeDefinition));
+        public IEnumerable<IAttributeDefinition> GetAllAttributeDefinitions() => _attributes.Values.Where(definition => !(definition is PathAttributeDefinition || definition is ClosureAttributeDefinition));
 
         public IEnumerable<IAttributeDefinition> GetBasicAttributeDefinitions() => GetAllAttributeDefinitions().Cast<AttributeDefinition>().Where(definition => definition.IsBasic);
 

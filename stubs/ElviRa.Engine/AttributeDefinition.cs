@@ -60,7 +60,7 @@ namespace ElviRa.Meta
 
         public bool IsReadOnly { get; protected set; }
 
-        public bool IsBasic { get; }
+        public bool IsBasic { get; private set; }
 
         public bool IsCustom { get; protected set; }
 
@@ -201,6 +201,9 @@ namespace ElviRa.Meta
                 case "CustomTag":
                     result = new CustomTagAttributeDefinition(name, assettype, type, flag("readonly"), flag("basic"), false);
                     break;
+                case "Path":
+                    result = new AliasAttributeDefinition(name, assettype, type, find(element.GetAttribute("related")), element.GetAttribute("path"));
+                    break;
                 case "CreatedBy":
                     result = new CreatedByAttributeDefinition(name, assettype, find(element.GetAttribute("related")));
                     break;
@@ -216,6 +219,7 @@ namespace ElviRa.Meta
                         : (AttributeDefinition)new ValueAttributeDefinition(name, assettype, type, flag("readonly"), flag("basic"), related) { ReciprocalName = reciprocal };
                     break;
             }
+            result.IsBasic = flag("basic");
             result.IsCustom = flag("custom");
             result.IsSearchable = flag("searchable");
             if (element.HasAttribute("validvalues"))
@@ -374,6 +378,66 @@ namespace ElviRa.Meta
         internal override bool IsStored => false;
 
         internal override object Read(AssetView view) => _read(view);
+    }
+
+    /// <summary>
+    /// The assets a relation reaches from this one, step after step, this one included.
+    /// </summary>
+    internal class ClosureAttributeDefinition : AttributeDefinition
+    {
+        private readonly AttributeDefinition _step;
+
+        public ClosureAttributeDefinition(string name, AssetType assettype, AttributeDefinition step)
+            : base(name, assettype, AttributeType.Relation, true, false)
+        {
+            _step = step;
+            RelatedAssetType = step.RelatedAssetType;
+        }
+
+        public override bool IsMultivalue => true;
+
+        internal override bool IsStored => false;
+
+        internal override object Read(AssetView view)
+        {
+            var reached = new ArrayList { view.Oid.Momentless };
+            for (int i = 0; i < reached.Count; i++)
+            {
+                var from = i == 0 ? view : view.Store.ViewOf((Oid)reached[i], view.Moment);
+                var next = from == null ? null : _step.Read(from);
+                foreach (Oid oid in next as IList ?? new ArrayList { next })
+                {
+                    if (!oid.IsNull && !reached.Contains(oid))
+                        reached.Add(oid);
+                }
+            }
+            return reached;
+        }
+    }
+
+    /// <summary>
+    /// Another name for what a path of the same asset reads, such as a workitem's SecurityScope
+    /// being its Scope.
+    /// </summary>
+    internal class AliasAttributeDefinition : AttributeDefinition
+    {
+        private readonly string _path;
+
+        public AliasAttributeDefinition(string name, AssetType assettype, AttributeType attributetype, AssetType related, string path)
+            : base(name, assettype, attributetype, true, false)
+        {
+            RelatedAssetType = related;
+            _path = path;
+        }
+
+        public AliasAttributeDefinition(AssetType assettype, AliasAttributeDefinition basedef) : base(assettype, basedef)
+        {
+            _path = basedef._path;
+        }
+
+        internal override bool IsStored => false;
+
+        internal override object Read(AssetView view) => view.Read(AssetType.GetAttributeDefinition(_path));
     }
 
     /// <summary>

@@ -5,8 +5,12 @@ using ElviRa.Relational;
 using Npgsql;
 using Xunit;
 
-[CollectionDefinition("AssetDatabase")]
-public class AssetDatabaseCollection : ICollectionFixture<AssetDatabase> {}
+/// <summary>
+/// The asset tests that play the host through the service locator, or use the asset database, run
+/// one after another.
+/// </summary>
+[CollectionDefinition("Locator")]
+public class LocatorCollection : ICollectionFixture<AssetDatabase> {}
 
 /// <summary>
 /// 004's schema loaded afresh into the asset tests' own database, named by ELVIRA_ASSET_PG

@@ -4,11 +4,12 @@ using ElviRa.AssetRepository;
 using ElviRa.AssetRepository.Bulk.Updaters;
 using ElviRa.AssetRepository.Bulk.YamlCommands;
 using ElviRa.AssetRepository.YamlCommands;
+using ElviRa.Data;
 using ElviRa.EventTracing;
 using ElviRa.Infrastructure.Messaging;
 using ElviRa.Meta;
+using ElviRa.Retrieval;
 using ElviRa.ServiceLocator;
-using Xunit;
 
 /// <summary>
 /// Plays the host program: one metamodel with its services, registered in the service locator the
@@ -23,15 +24,18 @@ public class AssetHost : IPublishInternalMessages, TransactionTrace
     public readonly List<object> Published = new List<object>();
     public readonly Dictionary<string, object> Traced = new Dictionary<string, object>();
 
-    public AssetHost()
+    public AssetHost(IDataStore store = null)
     {
-        Services = new Services(Meta, null, null, Oid.Null);
+        Services = new Services(Meta, store, null, Oid.Null);
         Queries = new YamlQueryProcessor(Meta, Services);
         var resolver = new Resolver();
         Repository = new AssetRepository(Meta, Services, Queries, this, resolver, this);
         Locator.Register<IMetaModel>(() => Meta);
+        Locator.Register(() => store);
         Locator.Register(() => Services);
         Locator.Register<IServices>(() => Services);
+        Locator.Register<IRetrieveData>(() => Services);
+        Locator.Register<IMappingBuilder>(() => new MappingBuilder(Services, Meta));
         Locator.Register<IProcessYamlQuery>(() => Queries);
         Locator.Register<IAssetRepository>(() => Repository);
         Locator.Register<IYamlCommandFactory>(() => new YamlCommandFactory(resolver));
@@ -46,9 +50,4 @@ public class AssetHost : IPublishInternalMessages, TransactionTrace
     public void Publish<T>(T message) where T : class => Published.Add(message);
 
     public void AddContext(string key, object value) => Traced[key] = value;
-}
-
-[CollectionDefinition("Locator")]
-public class LocatorCollection
-{
 }

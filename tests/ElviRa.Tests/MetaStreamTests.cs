@@ -7,7 +7,7 @@ using ElviRa.Meta;
 using ElviRa.ServiceHost.Eventing;
 using Xunit;
 
-[Collection("AssetDatabase")]
+[Collection("Locator")]
 public class MetaStreamTests
 {
     private readonly AssetDatabase _database;

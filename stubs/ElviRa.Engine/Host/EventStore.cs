@@ -48,16 +48,17 @@ namespace ElviRa.ServiceHost.Eventing
 {
     /// <summary>
     /// Feeds a subscription its pending events, one page at a time, moving its milepost past each
-    /// event it processed. Without a stored milepost it starts from an empty one.
+    /// event it processed. It starts from the milepost the host stored, if any, else from the
+    /// subscription's initial one, else from an empty one.
     /// </summary>
     public class CatchupSubscriptionRunner<TEvent, TMilepost> where TMilepost : class, new()
     {
         private readonly ISyncCatchupSubscription<TEvent, TMilepost> _subscription;
 
-        public CatchupSubscriptionRunner(ISyncCatchupSubscription<TEvent, TMilepost> subscription)
+        public CatchupSubscriptionRunner(ISyncCatchupSubscription<TEvent, TMilepost> subscription, TMilepost stored = null)
         {
             _subscription = subscription;
-            Milepost = subscription.GetInitialMilepost() ?? new TMilepost();
+            Milepost = stored ?? subscription.GetInitialMilepost() ?? new TMilepost();
         }
 
         public TMilepost Milepost { get; private set; }
