@@ -3,14 +3,6 @@ using System.IO;
 using ElviRa.Data;
 using ElviRa.Relational;
 using Npgsql;
-using Xunit;
-
-/// <summary>
-/// The asset tests that play the host through the service locator, or use the asset database, run
-/// one after another.
-/// </summary>
-[CollectionDefinition("Locator")]
-public class LocatorCollection : ICollectionFixture<AssetDatabase> {}
 
 /// <summary>
 /// 004's schema loaded afresh into the asset tests' own database, named by ELVIRA_ASSET_PG

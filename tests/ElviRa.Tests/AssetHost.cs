@@ -13,7 +13,8 @@ using ElviRa.ServiceLocator;
 
 /// <summary>
 /// Plays the host program: one metamodel with its services, registered in the service locator the
-/// way the host registers them for the asset repository and the bulk commands.
+/// way the host registers them for the asset repository, the bulk commands and the activity
+/// handlers. Tests that use it run in the PostgreSQL collection, apart from each other.
 /// </summary>
 public class AssetHost : IPublishInternalMessages, TransactionTrace
 {
@@ -31,7 +32,8 @@ public class AssetHost : IPublishInternalMessages, TransactionTrace
         var resolver = new Resolver();
         Repository = new AssetRepository(Meta, Services, Queries, this, resolver, this);
         Locator.Register<IMetaModel>(() => Meta);
-        Locator.Register(() => store);
+        if (store != null)
+            Locator.Register(() => store);
         Locator.Register(() => Services);
         Locator.Register<IServices>(() => Services);
         Locator.Register<IRetrieveData>(() => Services);

@@ -4,7 +4,7 @@ using ElviRa.AssetRepository;
 using Newtonsoft.Json.Linq;
 using Xunit;
 
-[Collection("Locator")]
+[Collection("PostgreSQL")]
 public class AssetRepositoryTests
 {
     private readonly AssetHost _host = new AssetHost();

@@ -6,7 +6,7 @@ using ElviRa.AssetRepository.Helpers;
 using Newtonsoft.Json.Linq;
 using Xunit;
 
-[Collection("Locator")]
+[Collection("PostgreSQL")]
 public class BulkYamlTests
 {
     private readonly AssetHost _host = new AssetHost();

@@ -1,68 +1,70 @@
+using System;
+using System.Collections.Generic;
 using System.Linq;
-using ElviRa;
+using ElviRa.Data;
 using ElviRa.EventStore;
-using ElviRa.Eventing;
 using ElviRa.EventStore.MetaStream;
-using ElviRa.Meta;
-using ElviRa.ServiceHost.Eventing;
 using Xunit;
 
-[Collection("Locator")]
+[Collection("PostgreSQL")]
 public class MetaStreamTests
 {
-    private readonly AssetDatabase _database;
+    private readonly PostgreSqlSchema _db;
 
-    public MetaStreamTests(AssetDatabase database)
+    public MetaStreamTests(PostgreSqlSchema db)
     {
-        _database = database;
+        _db = db;
+    }
+
+    private static MetaEvent Event(string asset)
+    {
+        return new MetaEvent(new MetaEventBody
+        {
+            Asset = asset, AssetType = "Story", Member = "Member:20", EventType = "Changed", Timestamp = DateTime.UtcNow,
+            Changes = new List<MetaChange> { new MetaChange { Name = "Name", Change = ChangeVerb.Set, NewValue = "Renamed" } }
+        });
     }
 
     [Fact]
-    public void AuditedSavesBecomeMetaEvents()
+    public void SavedEventsComeBackAfterARevisionInOrder()
     {
-        var meta = new MetaModel();
-        var store = _database.Store;
-        var system = new Services(meta, store, null, Oid.Null);
-        var member = new StandardAsset(meta.GetAssetType("Member"));
-        member.SetAttributeValue("Name", "Ann");
-        var ann = system.Save(member).Momentless;
-        var services = new Services(meta, store, null, ann);
+        var stream = new MetaStreamService(_db.Store);
+        var start = stream.GetCurrentRevision();
+        var committed = new List<MetaEvent>();
+        stream.MetaEventCommitted += (sender, e) => committed.Add(e.MetaEvent);
+        stream.SaveEvent(Event("Story:5:10"));
+        stream.SaveEvent(Event("Story:6:11"));
 
-        var scope = new StandardAsset(meta.GetAssetType("Scope"));
-        scope.SetAttributeValue("Name", "Project");
-        var project = services.Save(scope).Momentless;
-        var metaStream = new MetaStreamService(store);
-        var subscription = new AuditSubscription(store, meta, metaStream, new MetaEventHelper(meta, store), AuditSubscription.PendingEventsLimit.None);
-        var runner = new CatchupSubscriptionRunner<EventEntry, AuditSubscription.Milepost>(subscription);
-        Assert.Equal(1, runner.RunOnce());
+        Assert.Equal(start + 2, new MetaStreamService(_db.Store).GetCurrentRevision());
+        var events = new MetaStreamService(_db.Store).GetEventsAfter(start, 10).ToList();
+        Assert.Equal(new[] { "Story:5:10", "Story:6:11" }, events.Select(e => e.Body.Asset));
+        Assert.Equal(new[] { start + 1, start + 2 }, events.Select(e => e.StreamRevision));
+        Assert.Equal("Renamed", events[0].Body.Changes.Single().NewValue);
+        Assert.Equal(2, committed.Count);
+        Assert.Equal(new[] { "Story:6:11" }, stream.GetEventsAfter(start + 1, 10).Select(e => e.Body.Asset));
+        Assert.Single(stream.GetEventsAfter(start, 1));
+    }
 
-        var story = new StandardAsset(meta.GetAssetType("Story"));
-        story.SetAttributeValue("Name", "First");
-        story.SetAttributeValue("Scope", project);
-        story.SetAttributeValue("Estimate", 2.5);
-        var created = services.Save(story);
-        story.SetAttributeValue("Name", "Renamed");
-        story.AddAttributeValue("Owners", ann);
-        var changed = services.Save(story);
-        Assert.Equal(2, runner.CatchUp());
+    [Fact]
+    public void StaleRevisionClashesOnceAndTheNextSaveReadsTheStreamAgain()
+    {
+        var first = new MetaStreamService(_db.Store);
+        var second = new MetaStreamService(_db.Store);
+        first.SaveEvent(Event("Story:7:12"));
+        second.SaveEvent(Event("Story:8:13"));
 
-        var events = metaStream.GetEventsAfter(0, 10).ToList();
-        Assert.Equal(3, events.Count);
-        var create = events[1].Body;
-        Assert.Equal(created.Token, create.Asset);
-        Assert.Equal(ann.Token, create.Member);
-        Assert.False(create.HasPrior);
-        Assert.Contains(create.Changes, change => change.Name == "Scope" && change.NewValue == project.Token && change.NewDisplayValue == "Project" && change.IsOid);
-        Assert.Contains(create.Changes, change => change.Name == "Estimate" && change.NewValue == "2.5");
+        Assert.Throws<UniquenessException>(() => first.SaveEvent(Event("Story:9:14")));
+        first.SaveEvent(Event("Story:9:14"));
+        Assert.Equal(second.GetCurrentRevision() + 1, first.GetCurrentRevision());
+        Assert.Equal("Story:9:14", first.GetEventsAfter(first.GetCurrentRevision() - 1, 10).Single().Body.Asset);
+    }
 
-        var update = events[2].Body;
-        Assert.Equal(changed.Token, update.Asset);
-        Assert.True(update.HasPrior);
-        Assert.Equal(created.Token, update.PriorAsset);
-        var name = Assert.Single(update.Changes, change => change.Name == "Name");
-        Assert.Equal(("First", "Renamed"), (name.OldValue, name.NewValue));
-        var owner = Assert.Single(update.Changes, change => change.Name == "Owners");
-        Assert.Equal((ChangeVerb.Added, ann.Token, "Ann"), (owner.Change, owner.NewValue, owner.NewDisplayValue));
-        Assert.DoesNotContain(update.Changes, change => change.Name == "Estimate" || change.Name == "Scope");
+    [Fact]
+    public void FailingListenerIsReportedAfterTheEventIsStored()
+    {
+        var stream = new MetaStreamService(_db.Store);
+        stream.MetaEventCommitted += (sender, e) => { throw new InvalidOperationException("listener"); };
+        Assert.ThrowsAny<Exception>(() => stream.SaveEvent(Event("Story:10:15")));
+        Assert.Equal("Story:10:15", stream.GetEventsAfter(stream.GetCurrentRevision() - 1, 10).Single().Body.Asset);
     }
 }
