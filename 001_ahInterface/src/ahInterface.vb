@@ -1224,9 +1224,9 @@ Public Class ahInterface
         myConnection = myDBContext.SourceConnections.Find(DatabaseID)
         ' Access and SQL Server share alias code 1, and both Oracle clients share code 2. Every
         ' other connection type passes 0.
-        If myConnection.DatabaseType = DatabaseType.Access Or myConnection.DatabaseType = DatabaseType.SQLServer Then
+        If myConnection.DatabaseType = DatabaseType.DB_TYPE_ACCESS Or myConnection.DatabaseType = DatabaseType.DB_TYPE_SQLSERVER Then
             nDatabaseType = 1
-        ElseIf myConnection.DatabaseType = DatabaseType.Oracle Or myConnection.DatabaseType = DatabaseType.OracleODP Then
+        ElseIf myConnection.DatabaseType = DatabaseType.DB_TYPE_ORACLE Then
             nDatabaseType = 2
         End If
         sValidAlias = myMetaData.EnsureValidAlias(sAlias, bObject, ID, nDatabaseType, DatabaseID, "")
@@ -1254,9 +1254,9 @@ Public Class ahInterface
         Dim myConnection As DatabaseConnection
 
         myConnection = myDBContext.SourceConnections.Find(DatabaseID)
-        If myConnection.DatabaseType = DatabaseType.Access Or myConnection.DatabaseType = DatabaseType.SQLServer Then
+        If myConnection.DatabaseType = DatabaseType.DB_TYPE_ACCESS Or myConnection.DatabaseType = DatabaseType.DB_TYPE_SQLSERVER Then
             nDatabaseType = 1
-        ElseIf myConnection.DatabaseType = DatabaseType.Oracle Or myConnection.DatabaseType = DatabaseType.OracleODP Then
+        ElseIf myConnection.DatabaseType = DatabaseType.DB_TYPE_ORACLE Then
             nDatabaseType = 2
         End If
 
@@ -1366,9 +1366,9 @@ Public Class ahInterface
             Dim myConnection As DatabaseConnection
 
             myConnection = myDBContext.SourceConnections.Find(DatabaseID)
-            If myConnection.DatabaseType = DatabaseType.Access Or myConnection.DatabaseType = DatabaseType.SQLServer Then
+            If myConnection.DatabaseType = DatabaseType.DB_TYPE_ACCESS Or myConnection.DatabaseType = DatabaseType.DB_TYPE_SQLSERVER Then
                 nDBType = 1
-            ElseIf myConnection.DatabaseType = DatabaseType.Oracle Or myConnection.DatabaseType = DatabaseType.OracleODP Then
+            ElseIf myConnection.DatabaseType = DatabaseType.DB_TYPE_ORACLE Then
                 nDBType = 2
             End If
             ' -1 is passed as the ID because the object does not exist yet, so there is no row
@@ -1457,9 +1457,9 @@ Public Class ahInterface
                 iDatabaseID = CInt(drObject("DatabaseID"))
                 nDBType = 0
                 myConnection = myDBContext.SourceConnections.Find(iDatabaseID)
-                If myConnection.DatabaseType = DatabaseType.Access Or myConnection.DatabaseType = DatabaseType.SQLServer Then
+                If myConnection.DatabaseType = DatabaseType.DB_TYPE_ACCESS Or myConnection.DatabaseType = DatabaseType.DB_TYPE_SQLSERVER Then
                     nDBType = 1
-                ElseIf myConnection.DatabaseType = DatabaseType.Oracle Or myConnection.DatabaseType = DatabaseType.OracleODP Then
+                ElseIf myConnection.DatabaseType = DatabaseType.DB_TYPE_ORACLE Then
                     nDBType = 2
                 End If
                 sValidAlias = myMetaData.EnsureValidAlias(sColumnAlias, False, -1, nDBType, iDatabaseID, "")
@@ -1561,9 +1561,9 @@ Public Class ahInterface
                 iDatabaseID = drObject("DatabaseID")
                 nDBType = 0
                 myConnection = myDBContext.SourceConnections.Find(iDatabaseID)
-                If myConnection.DatabaseType = DatabaseType.Access Or myConnection.DatabaseType = DatabaseType.SQLServer Then
+                If myConnection.DatabaseType = DatabaseType.DB_TYPE_ACCESS Or myConnection.DatabaseType = DatabaseType.DB_TYPE_SQLSERVER Then
                     nDBType = 1
-                ElseIf myConnection.DatabaseType = DatabaseType.Oracle Or myConnection.DatabaseType = DatabaseType.OracleODP Then
+                ElseIf myConnection.DatabaseType = DatabaseType.DB_TYPE_ORACLE Then
                     nDBType = 2
                 End If
                 ' The object's own ID is passed so that its current alias does not count as a
@@ -1633,9 +1633,9 @@ Public Class ahInterface
                 nDBType = 0
                 myConnection = myDBContext.SourceConnections.Find(iDatabaseID)
 
-                If myConnection.DatabaseType = DatabaseType.Access Or myConnection.DatabaseType = DatabaseType.SQLServer Then
+                If myConnection.DatabaseType = DatabaseType.DB_TYPE_ACCESS Or myConnection.DatabaseType = DatabaseType.DB_TYPE_SQLSERVER Then
                     nDBType = 1
-                ElseIf myConnection.DatabaseType = DatabaseType.Oracle Or myConnection.DatabaseType = DatabaseType.OracleODP Then
+                ElseIf myConnection.DatabaseType = DatabaseType.DB_TYPE_ORACLE Then
                     nDBType = 2
                 End If
                 ' The column's own ID is passed so that its current alias does not count as a
@@ -2991,7 +2991,7 @@ Public Class ahInterface
             ' sMessage is cleared after the first status read, so only text from the upgrade step
             ' can survive to the check below.
             sMessage = ""
-            If eStatus = braviRen.ahUpgradeJAVA.E_MetaDBStatus.OUT_OF_DATE Then
+            If eStatus = braviRen.ahUpgradeJAVA.E_MetaDBStatus.EM_Old Then
                 Call ahUpgrade.UpgradeMetadataDatabase(myDBContext.MetadataConnection.DatabaseType, sMessage)
             End If
 
@@ -2999,7 +2999,7 @@ Public Class ahInterface
             ' when the schema is current.
             eStatus = ahUpgrade.IsDBUpToDate("", -1, -1)
 
-            If eStatus = braviRen.ahUpgradeJAVA.E_MetaDBStatus.Brand_New_And_UpToDate OrElse eStatus = braviRen.ahUpgradeJAVA.E_MetaDBStatus.Up_To_date Then
+            If eStatus = braviRen.ahUpgradeJAVA.E_MetaDBStatus.EM_New OrElse eStatus = braviRen.ahUpgradeJAVA.E_MetaDBStatus.EM_UpToDate Then
                 ' Settings are upgraded before rights are compared.
                 Call ahUpgrade.UpgradeSettings()
                 alRights = New ArrayList
@@ -3018,17 +3018,17 @@ Public Class ahInterface
                 If String.IsNullOrEmpty(sMessage) Then
 
                     Select Case eStatus
-                        Case braviRen.ahUpgradeJAVA.E_MetaDBStatus.Database_Empty
+                        Case braviRen.ahUpgradeJAVA.E_MetaDBStatus.EM_Empty
                             sMessage = "Metadata database is empty."
-                        Case braviRen.ahUpgradeJAVA.E_MetaDBStatus.Non_AdHocDB
+                        Case braviRen.ahUpgradeJAVA.E_MetaDBStatus.EM_NonAdHoc
                             sMessage = "Non Ad Hoc database."
-                        Case braviRen.ahUpgradeJAVA.E_MetaDBStatus.Up_To_date
+                        Case braviRen.ahUpgradeJAVA.E_MetaDBStatus.EM_UpToDate
                             sMessage = "Metadata database is up-to-date."
-                        Case braviRen.ahUpgradeJAVA.E_MetaDBStatus.Brand_New_And_UpToDate
+                        Case braviRen.ahUpgradeJAVA.E_MetaDBStatus.EM_New
                             sMessage = "Metadata database is brand new and up-to-date."
-                        Case braviRen.ahUpgradeJAVA.E_MetaDBStatus.Not_Found
+                        Case braviRen.ahUpgradeJAVA.E_MetaDBStatus.EM_NoDB
                             sMessage = "Metadata database not found."
-                        Case braviRen.ahUpgradeJAVA.E_MetaDBStatus.OUT_OF_DATE
+                        Case braviRen.ahUpgradeJAVA.E_MetaDBStatus.EM_Old
                             sMessage = "Metadata database needs to be updated."
                     End Select
                 End If
@@ -3132,7 +3132,7 @@ Public Class ahInterface
         ' Only these five data types are accepted. Anything else returns -1 before the store is
         ' touched.
         Select Case nDataType
-            Case braviRen.ahUtility.Column.DataTypeEnum.Numeric, braviRen.ahUtility.Column.DataTypeEnum.NumericList, braviRen.ahUtility.Column.DataTypeEnum.String, braviRen.ahUtility.Column.DataTypeEnum.StringList, braviRen.ahUtility.Column.DataTypeEnum.DateTime
+            Case braviRen.ahUtility.DataCategory.Numeric, braviRen.ahUtility.DataCategory.NumericList, braviRen.ahUtility.DataCategory.Text, braviRen.ahUtility.DataCategory.TextList, braviRen.ahUtility.DataCategory.DateTime
             Case Else
                 sMessage = "Parameter Data Type must be either Numeric(1), Text(2), DateTime(4), NumericList(1024) or TextList(2048)."
                 Return -1
@@ -3174,7 +3174,7 @@ Public Class ahInterface
         End If
 
         Select Case nDataType
-            Case braviRen.ahUtility.Column.DataTypeEnum.Numeric, braviRen.ahUtility.Column.DataTypeEnum.NumericList, braviRen.ahUtility.Column.DataTypeEnum.String, braviRen.ahUtility.Column.DataTypeEnum.StringList, braviRen.ahUtility.Column.DataTypeEnum.DateTime
+            Case braviRen.ahUtility.DataCategory.Numeric, braviRen.ahUtility.DataCategory.NumericList, braviRen.ahUtility.DataCategory.Text, braviRen.ahUtility.DataCategory.TextList, braviRen.ahUtility.DataCategory.DateTime
             Case Else
                 sMessage = "Parameter Data Type must be either Numeric(1), Text(2), DateTime(4), NumericList(1024) or TextList(2048)."
                 Return
