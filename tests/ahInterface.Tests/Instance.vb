@@ -68,6 +68,17 @@ Public Class Instance
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Saves a report row as the report builder does (through braviRen's ahMetadata), using the
+    ''' objects, columns and relationships listed (comma separated); returns its ID.
+    ''' </summary>
+    Public Shared Function AddReport(ByVal sName As String, ByVal nFolderType As Integer, ByVal nFolderID As Integer, ByVal sObjects As String, ByVal sColumns As String, ByVal sRelationships As String) As Integer
+        Dim md As New braviRen.ahMetadata(braviRen.ahUtility.NewSettings().MetadataConnection)
+        Dim nReportID As Integer = md.InsertReport(1, nFolderID, nFolderType, 1, "1", "", 0, Guid.NewGuid().ToString, 0)
+        md.UpdateReport(nReportID, sName, "", 1, "1", "1", sObjects, sColumns, sRelationships, "", "", "", False, "", 255)
+        Return nReportID
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
             Directory.Delete(Folder, True)
