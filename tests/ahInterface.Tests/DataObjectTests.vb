@@ -232,7 +232,7 @@ Public Class DataObjectTests
         Dim customers() As Integer = AddTable("Customers", "CustomerID")
         Dim orders() As Integer = AddTable("Orders", "CustomerID")
         Dim nRelationID As Integer = ah.InsertRelationship("Customer orders", customers(0), "inner", orders(0), 1, True, "", "", {customers(1).ToString}, {orders(1).ToString}, sMessage)
-        Dim nReportID As Integer = Instance.AddReport("Orders per customer", 3, 0, customers(0) & "," & orders(0), customers(1) & "," & orders(1), nRelationID.ToString)
+        Dim nReportID As Integer = Instance.AddReport("Orders per customer", 1, 3, 0, customers(0) & "," & orders(0), customers(1) & "," & orders(1), nRelationID.ToString)
         Dim nCatalogID As Integer = ah.InsertCatalog("CustomerOrders", "", 1, "", "<DataSource ObjectID=""" & customers(0) & """ ObjectKey=""" & customers(0) & """>" &
             "<DataSource ObjectID=""" & orders(0) & """ ObjectKey=""x"" RelationID=""" & nRelationID & """ RelationDirection=""0"" /></DataSource>", sMessage)
         ah.UpdateRelationship(nRelationID, "Renamed", customers(0), "inner", orders(0), 1, True, "", "", {customers(1).ToString}, {orders(1).ToString}, sMessage)
@@ -241,7 +241,7 @@ Public Class DataObjectTests
         ah.UpdateRelationship(nRelationID, "Renamed", customers(0), "left", orders(0), 1, True, "", "", {customers(1).ToString}, {orders(1).ToString}, sMessage)
         Assert.Equal(1, CInt(ah.GetReportsUsingThisRelationship(nRelationID).Rows(0)("Broken")))
         Assert.Null(ah.GetObjectDetails(nCatalogID))
-        Dim nOtherID As Integer = Instance.AddReport("Customers with orders", 3, 0, "", "", nRelationID.ToString)
+        Dim nOtherID As Integer = Instance.AddReport("Customers with orders", 1, 3, 0, "", "", nRelationID.ToString)
         Assert.True(ah.RemoveRelationship(nRelationID, sMessage))
         Assert.Equal({1, 1}, ah.GetReportsUsingThisRelationship(nRelationID).Rows.Cast(Of DataRow).Select(Function(dr) CInt(dr("Broken"))).ToArray)
     End Sub

@@ -69,12 +69,22 @@ Public Class Instance
     End Sub
 
     ''' <summary>
-    ''' Saves a report row as the report builder does (through braviRen's ahMetadata), using the
-    ''' objects, columns and relationships listed (comma separated); returns its ID.
+    ''' Runs a statement on the metadata database (rows the tests need that no job writes).
     ''' </summary>
-    Public Shared Function AddReport(ByVal sName As String, ByVal nFolderType As Integer, ByVal nFolderID As Integer, ByVal sObjects As String, ByVal sColumns As String, ByVal sRelationships As String) As Integer
+    Public Shared Sub ExecuteOnMetadata(ByVal sSQL As String)
+        Using con As New MySqlConnection(ConnectionString(MetadataName))
+            con.Open()
+            Call New MySqlCommand(sSQL, con).ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Saves a report row of the user as the report builder does (through braviRen's ahMetadata),
+    ''' using the objects, columns and relationships listed (comma separated); returns its ID.
+    ''' </summary>
+    Public Shared Function AddReport(ByVal sName As String, ByVal nUserID As Integer, ByVal nFolderType As Integer, ByVal nFolderID As Integer, ByVal sObjects As String, ByVal sColumns As String, ByVal sRelationships As String) As Integer
         Dim md As New braviRen.ahMetadata(braviRen.ahUtility.NewSettings().MetadataConnection)
-        Dim nReportID As Integer = md.InsertReport(1, nFolderID, nFolderType, 1, "1", "", 0, Guid.NewGuid().ToString, 0)
+        Dim nReportID As Integer = md.InsertReport(nUserID, nFolderID, nFolderType, 1, "1", "", 0, Guid.NewGuid().ToString, 0)
         md.UpdateReport(nReportID, sName, "", 1, "1", "1", sObjects, sColumns, sRelationships, "", "", "", False, "", 255)
         Return nReportID
     End Function

@@ -1,0 +1,89 @@
+Imports System.IO
+
+''' <summary>
+''' Synchronization packages, reports and folders, upgrade, session parameters and the scheduler
+''' (jobs A13-A17).
+''' </summary>
+<Collection("Instance")>
+Public Class ReportAndSettingTests
+
+    Private ReadOnly ah As ahInterface
+    Private ReadOnly myInstance As Instance
+
+    Public Sub New(ByVal instance As Instance)
+        myInstance = instance
+        ah = New ahInterface(instance.Folder)
+    End Sub
+
+    <Fact>
+    Public Sub A14_ReportsAndFoldersOfAUserAreListedAndBrokenReportsRebuilt()
+        Dim sMessage As String = ""
+        Instance.ExecuteOnMetadata("INSERT INTO Folders (FolderID, FolderName, ParentFolderID, FolderType, UserID, GroupID) VALUES " &
+                                   "(901, 'Shared', 0, 3, 0, 0), (902, 'Mine', 0, 1, 1, 1), (903, 'Theirs', 0, 1, 999, 1)")
+        Dim nSharedID As Integer = Instance.AddReport("Shared report", 1, 3, 901, "", "", "")
+        Dim nMineID As Integer = Instance.AddReport("My report", 1, 1, 902, "", "", "")
+        Dim nTheirsID As Integer = Instance.AddReport("Their report", 999, 1, 903, "", "", "")
+        Dim ds As DataSet = ah.GetReportsAndFolders(1)
+        Dim dtFolders As DataTable = ds.Tables("Folders")
+        Assert.NotNull(dtFolders.Rows.Find(901))
+        Assert.Null(dtFolders.Rows.Find(903))
+        Assert.Equal({nMineID}, dtFolders.Rows.Find(902).GetChildRows("FolderReports").Select(Function(dr) CInt(dr("ID"))).ToArray)
+        Assert.Null(ds.Tables("Reports").Rows.Find(nTheirsID))
+
+        Dim md As New braviRen.ahMetadata(braviRen.ahUtility.NewSettings().MetadataConnection)
+        md.MarkBrokenReport(nSharedID, braviRen.ahUtility.BreakType.B_Full, braviRen.ahUtility.BreakReasonType.BR_Object, "")
+        Assert.False(ah.RebuildReport(nSharedID, sMessage))
+        Assert.Contains("the report definition", sMessage)
+        Directory.CreateDirectory(Path.Combine(myInstance.Folder, "_Definitions", "_Reports"))
+        File.WriteAllText(Path.Combine(myInstance.Folder, "_Definitions", "_Reports", "ahReport" & nSharedID & ".cyrefen"), "<Report />")
+        Assert.True(ah.RebuildReport(nSharedID, sMessage), sMessage)
+        Assert.Equal(0, CInt(md.GetReportInfo(nSharedID).Rows(0)("Broken")))
+    End Sub
+
+    <Fact>
+    Public Sub A16_SessionParametersHaveDefaultsAndOrganizationAndUserValues()
+        Dim sMessage As String = ""
+        Dim bUsesDefault As Boolean
+        Dim nID As Integer = ah.InsertGlobalSessionParameter("Region", "North", 2, sMessage)
+        Assert.True(nID > 0, sMessage)
+        ah.UpdateGlobalSessionParameter(nID, "Region", "South", 2048, sMessage)
+        Dim drParameter As DataRow = ah.GetGlobalSessionParameters().Rows.Find(nID)
+        Assert.Equal("South", drParameter("DefaultValue"))
+        Assert.Equal(2048, CInt(drParameter("DataTypeCategory")))
+
+        Assert.Equal("", ah.GetOrganizationSessionParameter(1, nID, bUsesDefault))
+        Assert.True(bUsesDefault)
+        ah.SetOrganizationSessionParameter(1, nID, False, "East")
+        ah.SetOrganizationSessionParameter(1, nID, False, "West")
+        Assert.Equal("West", ah.GetOrganizationSessionParameter(1, nID, bUsesDefault))
+        Assert.False(bUsesDefault)
+        ah.SetOrganizationSessionParameter(1, nID, True, "")
+        ah.GetOrganizationSessionParameter(1, nID, bUsesDefault)
+        Assert.True(bUsesDefault)
+
+        ah.SetUserSessionParameter(1, nID, False, "East")
+        Assert.Equal("East", ah.GetUserSessionParameter(1, nID, bUsesDefault))
+        Assert.False(bUsesDefault)
+        ah.SetUserSessionParameter(1, nID, True, "")
+        ah.GetUserSessionParameter(1, nID, bUsesDefault)
+        Assert.True(bUsesDefault)
+
+        Assert.True(ah.RemoveGlobalSessionParameter(nID, sMessage))
+        Assert.Null(ah.GetGlobalSessionParameters().Rows.Find(nID))
+    End Sub
+
+    <Fact>
+    Public Sub AnUnknownSessionParameterDataTypeIsRefused()
+        Dim sMessage As String = ""
+        Assert.Equal(-1, ah.InsertGlobalSessionParameter("Year", "2024", 3, sMessage))
+        Assert.StartsWith("Parameter Data Type must be either", sMessage)
+        Dim nID As Integer = ah.InsertGlobalSessionParameter("Year", "2024", 1, sMessage)
+        sMessage = ""
+        ah.UpdateGlobalSessionParameter(nID, "Year", "2025", 8, sMessage)
+        Assert.StartsWith("Parameter Data Type must be either", sMessage)
+        Assert.Equal("2024", ah.GetGlobalSessionParameters().Rows.Find(nID)("DefaultValue"))
+        Assert.Equal(-1, ah.InsertGlobalSessionParameter("YEAR", "2024", 1, sMessage))
+        Assert.Contains("already exists", sMessage)
+    End Sub
+
+End Class
