@@ -1,0 +1,157 @@
+Imports System.IO
+Imports System.Web
+Imports System.Web.Hosting
+Imports System.Web.SessionState
+Imports System.Xml
+Imports MySql.Data.MySqlClient
+Imports braviRen
+
+''' <summary>
+''' Plays the host's part for a test: copies the instance folder that ships with braviRen to a new
+''' temporary folder, points its settings at the test databases (metadata database from
+''' MetadataDatabase, source database BRAVIREN_SRC_NAME, default braviren_src_test), sets
+''' ahUtility.InstancePhysicalPath to the copy and gives the thread an HttpContext whose
+''' application path is the copy, with a session and application state.
+''' </summary>
+Public Class TestInstance
+
+    Public ReadOnly Path As String
+    Public Property CustomersID As Integer
+    Public Property OrdersID As Integer
+
+    Private Shared bSourceCreated As Boolean = False
+
+    Public Shared ReadOnly Property SourceName As String
+        Get
+            Dim s As String = Environment.GetEnvironmentVariable("BRAVIREN_SRC_NAME")
+            Return If(String.IsNullOrEmpty(s), "braviren_src_test", s)
+        End Get
+    End Property
+
+    Private Shared Function Setting(ByVal sName As String, ByVal sDefault As String) As String
+        Dim s As String = Environment.GetEnvironmentVariable(sName)
+        Return If(String.IsNullOrEmpty(s), sDefault, s)
+    End Function
+
+    ''' <summary>
+    ''' A fresh instance copy and metadata database; the source database is made once per run.
+    ''' With bRegisterSource the source tables are registered in the metadata as the admin tool
+    ''' does it (ahMetadata.InsertObject/InsertColumn).
+    ''' </summary>
+    Public Sub New(Optional ByVal bRegisterSource As Boolean = True)
+        ' The databases are made before the request exists: the MySQL client reads its
+        ' configuration once, and outside a web host it must not look for a web.config.
+        HttpContext.Current = Nothing
+        MetadataDatabase.Create()
+        If Not bSourceCreated Then
+            CreateSourceDatabase()
+            bSourceCreated = True
+        End If
+        If bRegisterSource Then RegisterSource()
+        Path = IO.Path.Combine(IO.Path.GetTempPath(), "braviren_" & Guid.NewGuid().ToString("N"))
+        CopyFolder(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "instance"), Path)
+        PointSettingsAtTestDatabases()
+        ahUtility.InstancePhysicalPath = Path
+        NewHttpContext()
+    End Sub
+
+    Private Shared Sub CopyFolder(ByVal sFrom As String, ByVal sTo As String)
+        Directory.CreateDirectory(sTo)
+        For Each sFile As String In Directory.GetFiles(sFrom)
+            File.Copy(sFile, IO.Path.Combine(sTo, IO.Path.GetFileName(sFile)))
+        Next
+        For Each sDir As String In Directory.GetDirectories(sFrom)
+            CopyFolder(sDir, IO.Path.Combine(sTo, IO.Path.GetFileName(sDir)))
+        Next
+    End Sub
+
+    Public ReadOnly Property SettingsFile As String
+        Get
+            Return IO.Path.Combine(Path, "_Definitions", "_Settings.cyrefen")
+        End Get
+    End Property
+
+    Private Sub PointSettingsAtTestDatabases()
+        Dim xml As New XmlDocument
+        xml.Load(SettingsFile)
+        For Each sID As String In New String() {"ahMetadata", "1"}
+            Dim con As XmlElement = xml.SelectSingleNode("//Connection[@ID='" & sID & "']")
+            con.SetAttribute("MySqlServer", Setting("BRAVIREN_DB_HOST", "localhost"))
+            con.SetAttribute("MySqlUser", Setting("BRAVIREN_DB_USER", "ci"))
+            con.SetAttribute("MySqlPassword", Setting("BRAVIREN_DB_PASSWORD", "ci"))
+            con.SetAttribute("MySqlDatabase", If(sID = "1", SourceName, MetadataDatabase.Name))
+        Next
+        xml.Save(SettingsFile)
+    End Sub
+
+    ''' <summary>
+    ''' A new request of a new session on the instance, as the web host would give the code.
+    ''' </summary>
+    Public Sub NewHttpContext()
+        Dim sAppPath As String = Path & IO.Path.DirectorySeparatorChar
+        AppDomain.CurrentDomain.SetData(".appPath", sAppPath)
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        Dim ctx As New HttpContext(New SimpleWorkerRequest("/", sAppPath, "default.aspx", "", New StringWriter))
+        Dim session As New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), New SessionStateItemCollection, New HttpStaticObjectsCollection,
+                                                     20, True, HttpCookieMode.UseUri, SessionStateMode.InProc, False)
+        SessionStateUtility.AddHttpSessionStateToContext(ctx, session)
+        HttpContext.Current = ctx
+        ctx.Application("rdInputValueDelimiter") = ","
+    End Sub
+
+    Private Shared Sub CreateSourceDatabase()
+        Dim sScript As String = File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SourceDatabase_MySQL.sql"))
+        Using con As New MySqlConnection("Server=" & Setting("BRAVIREN_DB_HOST", "localhost") & ";User=" & Setting("BRAVIREN_DB_USER", "ci") &
+                                         ";Password=" & Setting("BRAVIREN_DB_PASSWORD", "ci") & ";")
+            con.Open()
+            Call New MySqlCommand("DROP DATABASE IF EXISTS `" & SourceName & "`; CREATE DATABASE `" & SourceName & "`;", con).ExecuteNonQuery()
+            con.ChangeDatabase(SourceName)
+            Call New MySqlScript(con, sScript).Execute()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Registers the source database (ID 1) and its two tables with their columns.
+    ''' </summary>
+    Private Sub RegisterSource()
+        Using con As New MySqlConnection(MetadataDatabase.Connection().ConnectionString)
+            con.Open()
+            Call New MySqlCommand("INSERT INTO SourceDatabase (DatabaseID, Description) VALUES (1, 'Sales')", con).ExecuteNonQuery()
+        End Using
+        Dim md As New ahMetadata(MetadataDatabase.Connection())
+        CustomersID = AddTable(md, "Customers", {"CustomerID", "Integer"}, {"CompanyName", "VarChar"}, {"Country", "VarChar"}, {"CreditLimit", "Decimal"})
+        OrdersID = AddTable(md, "Orders", {"OrderID", "Integer"}, {"CustomerID", "Integer"}, {"OrderDate", "DBDate"}, {"Amount", "Decimal"})
+    End Sub
+
+    Private Shared Function AddTable(ByVal md As ahMetadata, ByVal sName As String, ByVal ParamArray columns As String()()) As Integer
+        Dim doc As New XmlDocument
+        Dim obj As XmlElement = doc.CreateElement("Object")
+        obj.SetAttribute("ObjectName", sName)
+        obj.SetAttribute("ObjectType", "U")
+        obj.SetAttribute("DatabaseID", "1")
+        Dim sMessage As String = ""
+        Dim nObjectID As Integer = md.InsertObject(obj, sMessage, True)
+        For Each c As String() In columns
+            Dim col As XmlElement = doc.CreateElement("Column")
+            col.SetAttribute("ObjectID", nObjectID.ToString)
+            col.SetAttribute("ColumnName", c(0))
+            col.SetAttribute("DataType", c(1))
+            md.InsertColumn(col, sMessage)
+        Next
+        Return nObjectID
+    End Function
+
+    ''' <summary>
+    ''' The metadata context as the host builds it (DatabaseContext.Init for the Admin user).
+    ''' </summary>
+    Public Function Context() As DatabaseContext
+        Dim ctx As New DatabaseContext
+        ctx.Init()
+        Return ctx
+    End Function
+
+    Public Function FilePath(ByVal ParamArray parts As String()) As String
+        Return IO.Path.Combine(Path, IO.Path.Combine(parts))
+    End Function
+
+End Class
