@@ -48,12 +48,12 @@ Public Class DataObjectTests
 
     <Fact>
     Public Sub A7_DatabaseMetadataIsReadBack()
-        Dim ids() As Integer = AddTable("Customers", "CustomerID", "Name")
+        Dim ids() As Integer = AddTable("Customers", "CustomerID", "CompanyName")
         Assert.Contains(ah.GetDatabaseList().Rows.Cast(Of DataRow), Function(dr) CInt(dr("DatabaseID")) = 1)
         Assert.Contains(ah.GetObjects(1).Rows.Cast(Of DataRow), Function(dr) CInt(dr("ObjectID")) = ids(0))
         Assert.Equal("U", ah.GetObjectDetails(ids(0))("Type"))
-        Assert.Equal({"CustomerID", "Name"}, ah.GetObjectColumns(ids(0)).Rows.Cast(Of DataRow).Select(Function(dr) dr("ColumnName").ToString).ToArray)
-        Assert.Equal("Name", ah.GetColumnDetails(ids(2))("ColumnName"))
+        Assert.Equal({"CustomerID", "CompanyName"}, ah.GetObjectColumns(ids(0)).Rows.Cast(Of DataRow).Select(Function(dr) dr("ColumnName").ToString).ToArray)
+        Assert.Equal("CompanyName", ah.GetColumnDetails(ids(2))("ColumnName"))
         Assert.Empty(ah.GetReportsUsingThisObject(ids(0)).Rows)
         Assert.Empty(ah.GetReportsUsingThisColumn(ids(1)).Rows)
         Assert.True(ah.IsAliasValid("cust", True, 1))
@@ -85,7 +85,7 @@ Public Class DataObjectTests
 
     <Fact>
     Public Sub A9_RoleAccessToObjectsAndColumns()
-        Dim ids() As Integer = AddTable("Customers", "CustomerID", "Name", "City")
+        Dim ids() As Integer = AddTable("Customers", "CustomerID", "CompanyName", "Country")
         Assert.Equal("Full", ah.GetObjectAccess(ids(0), 1))
         ah.RemoveColumnAccess(ids(3), 1)
         Assert.Equal("None", ah.GetColumnAccess(ids(3), 1))
@@ -103,11 +103,11 @@ Public Class DataObjectTests
     <Fact>
     Public Sub A10_VirtualViewsAreDefinedByASelectOnTheSource()
         Dim sMessage As String = ""
-        Const sQuery As String = "SELECT City, COUNT(*) AS Customers FROM Customers GROUP BY City"
+        Const sQuery As String = "SELECT Country, COUNT(*) AS Customers FROM Customers GROUP BY Country"
         Assert.True(ah.TestVirtualViewQuery(sQuery, 1, sMessage), sMessage)
         Dim dtColumns As DataTable = ah.GetVirtualViewColumns(sQuery, 1, sMessage)
-        Assert.Equal({"City", "Customers"}, dtColumns.Rows.Cast(Of DataRow).Select(Function(dr) dr("ColumnName").ToString).ToArray)
-        Dim nViewID As Integer = ah.InsertVirtualView("CustomersByCity", "Customers by city", "", 1, "", sQuery, sMessage)
+        Assert.Equal({"Country", "Customers"}, dtColumns.Rows.Cast(Of DataRow).Select(Function(dr) dr("ColumnName").ToString).ToArray)
+        Dim nViewID As Integer = ah.InsertVirtualView("CustomersByCountry", "Customers by country", "", 1, "", sQuery, sMessage)
         Assert.True(nViewID > 0, sMessage)
         Dim nColumnID As Integer = ah.InsertVirtualViewColumn(ColumnElement(nViewID, "Customers"), sMessage)
         Assert.Equal("Customers", ah.GetColumnDetails(nColumnID)("Definition"))
@@ -115,9 +115,9 @@ Public Class DataObjectTests
         col.SetAttribute("ColumnID", nColumnID.ToString)
         ah.UpdateVirtualViewColumn(col, sMessage)
         Assert.Equal("CustomerCount", ah.GetColumnDetails(nColumnID)("ColumnName"))
-        ah.UpdateVirtualView(nViewID, "Cities", "", "", sQuery & " ORDER BY City", sMessage)
+        ah.UpdateVirtualView(nViewID, "Countries", "", "", sQuery & " ORDER BY Country", sMessage)
         Assert.Equal("VV", ah.GetObjectDetails(nViewID)("Type"))
-        Assert.EndsWith("ORDER BY City", ah.GetObjectDetails(nViewID)("Definition").ToString)
+        Assert.EndsWith("ORDER BY Country", ah.GetObjectDetails(nViewID)("Definition").ToString)
         ah.RemoveVirtualViewColumn(nColumnID, sMessage)
         ah.RemoveVirtualView(nViewID, sMessage)
         Assert.Null(ah.GetObjectDetails(nViewID))
@@ -137,7 +137,7 @@ Public Class DataObjectTests
     <Fact>
     Public Sub A11_CatalogsJoinObjectsThroughRelationships()
         Dim sMessage As String = ""
-        Dim customers() As Integer = AddTable("Customers", "CustomerID", "Name")
+        Dim customers() As Integer = AddTable("Customers", "CustomerID", "CompanyName")
         Dim orders() As Integer = AddTable("Orders", "OrderID", "CustomerID")
         Dim nRelationID As Integer = ah.InsertRelationship("Customer orders", customers(0), "inner", orders(0), 1, True, "Customer", "Order", {customers(1).ToString}, {orders(2).ToString}, sMessage)
         Assert.Equal({orders(0)}, ah.GetObjectsWithRelationships(customers(0)).Rows.Cast(Of DataRow).Select(Function(dr) CInt(dr("ObjectID"))).ToArray)
@@ -180,8 +180,8 @@ Public Class DataObjectTests
     <Fact>
     Public Sub A12_RelationshipsJoinColumnPairs()
         Dim sMessage As String = ""
-        Dim customers() As Integer = AddTable("Customers", "CustomerID", "City")
-        Dim orders() As Integer = AddTable("Orders", "CustomerID", "ShipCity")
+        Dim customers() As Integer = AddTable("Customers", "CustomerID", "Country")
+        Dim orders() As Integer = AddTable("Orders", "CustomerID", "OrderID")
         Dim nRelationID As Integer = ah.InsertRelationship("Customer orders", customers(0), "inner", orders(0), 1, True, "Customer", "Order", {customers(1).ToString}, {orders(1).ToString}, sMessage)
         Assert.True(nRelationID > 0, sMessage)
         Assert.Equal("inner", ah.GetRelationshipDetails(nRelationID)("Relation"))
@@ -199,8 +199,8 @@ Public Class DataObjectTests
     <Fact>
     Public Sub ARelationshipEqualToAnExistingOneIsRefused()
         Dim sMessage As String = ""
-        Dim customers() As Integer = AddTable("Customers", "CustomerID", "City")
-        Dim orders() As Integer = AddTable("Orders", "CustomerID", "ShipCity")
+        Dim customers() As Integer = AddTable("Customers", "CustomerID", "Country")
+        Dim orders() As Integer = AddTable("Orders", "CustomerID", "OrderID")
         Dim sMain() As String = {customers(1).ToString, customers(2).ToString}
         Dim sJoined() As String = {orders(1).ToString, orders(2).ToString}
         Assert.True(ah.InsertRelationship("First", customers(0), "inner", orders(0), 1, True, "", "", sMain, sJoined, sMessage) > 0)

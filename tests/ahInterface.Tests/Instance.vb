@@ -1,22 +1,20 @@
 Imports System.IO
+Imports System.Xml
 Imports MySql.Data.MySqlClient
 
 ''' <summary>
-''' The instance folder the tests run ahInterface on, built in a temporary directory:
-''' _Definitions/_Settings.cyrefen names the metadata database (made from braviRen's schema script)
-''' and one report source database, connection 1, holding the tables Customers and Orders. The
-''' server and account come from AHINTERFACE_DB_HOST, AHINTERFACE_DB_USER and
+''' The instance folder that ships with braviRen (002_braviRen/instance), copied to a temporary
+''' folder with its settings pointed at the test databases: the metadata database made from
+''' braviRen's schema script and the report source database (connection 1) made from its example
+''' script. The server and account come from AHINTERFACE_DB_HOST, AHINTERFACE_DB_USER and
 ''' AHINTERFACE_DB_PASSWORD (default localhost, ci, ci); the databases are ahinterface_meta_test
-''' and ahinterface_src_test. The scheduler server the settings name listens on SchedulerPort with
-''' SchedulerPassKey.
+''' and ahinterface_src_test.
 ''' </summary>
 Public Class Instance
     Implements IDisposable
 
     Public Const MetadataName As String = "ahinterface_meta_test"
     Public Const SourceName As String = "ahinterface_src_test"
-    Public Const SchedulerPort As Integer = 56119
-    Public Const SchedulerPassKey As String = "ahInterfaceTestKey"
 
     Public ReadOnly Property Folder As String
 
@@ -34,29 +32,51 @@ Public Class Instance
     End Function
 
     Public Sub New()
+        Dim sBase As String = AppDomain.CurrentDomain.BaseDirectory
         Using con As New MySqlConnection(ConnectionString(Nothing))
             con.Open()
             Call New MySqlCommand("DROP DATABASE IF EXISTS " & MetadataName & "; CREATE DATABASE " & MetadataName & ";" &
                                   "DROP DATABASE IF EXISTS " & SourceName & "; CREATE DATABASE " & SourceName & ";", con).ExecuteNonQuery()
             con.ChangeDatabase(MetadataName)
-            Call New MySqlScript(con, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ahMetadata_CreateUpdate_MySQL.sql"))).Execute()
+            Call New MySqlScript(con, File.ReadAllText(Path.Combine(sBase, "ahMetadata_CreateUpdate_MySQL.sql"))).Execute()
             con.ChangeDatabase(SourceName)
-            Call New MySqlCommand("CREATE TABLE Customers (CustomerID INT PRIMARY KEY, Name VARCHAR(50), City VARCHAR(50));" &
-                                  "CREATE TABLE Orders (OrderID INT PRIMARY KEY, CustomerID INT, Amount DECIMAL(10,2));" &
-                                  "INSERT INTO Customers VALUES (1, 'Ann', 'Oslo'), (2, 'Bo', 'Bergen');" &
-                                  "INSERT INTO Orders VALUES (10, 1, 5.50), (11, 2, 7.25);", con).ExecuteNonQuery()
+            Call New MySqlScript(con, File.ReadAllText(Path.Combine(sBase, "SourceDatabase_MySQL.sql"))).Execute()
         End Using
 
         _Folder = Path.Combine(Path.GetTempPath(), "ahInterface.Tests." & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Path.Combine(Folder, "_Definitions"))
-        Dim sConnection As String = " Type=""mysql"" ahDBType=""MYSQL"" MySqlServer=""" & Host & """ MySqlUser=""" & User & """ MySqlPassword=""" & Password & """"
-        File.WriteAllText(Path.Combine(Folder, "_Definitions", "_Settings.cyrefen"),
-            "<Setting><Connections>" &
-            "<Connection ID=""ahMetadata""" & sConnection & " MySqlDatabase=""" & MetadataName & """ />" &
-            "<Connection ID=""1""" & sConnection & " MySqlDatabase=""" & SourceName & """ />" &
-            "<Connection ID=""GarlanixSchedulerService"" Type=""Scheduler"" ServerName=""localhost"" Port=""" & SchedulerPort & """ PassKey=""" & SchedulerPassKey & """ />" &
-            "</Connections><Constants SchedulingMethod=""Internal"" /></Setting>")
+        CopyFolder(Path.Combine(sBase, "instance"), Folder)
+        Dim xml As XmlDocument = Settings()
+        For Each sID As String In New String() {"ahMetadata", "1"}
+            Dim con As XmlElement = xml.SelectSingleNode("//Connection[@ID='" & sID & "']")
+            con.SetAttribute("MySqlServer", Host)
+            con.SetAttribute("MySqlUser", User)
+            con.SetAttribute("MySqlPassword", Password)
+            con.SetAttribute("MySqlDatabase", If(sID = "1", SourceName, MetadataName))
+        Next
+        xml.Save(SettingsFile)
     End Sub
+
+    Private Shared Sub CopyFolder(ByVal sFrom As String, ByVal sTo As String)
+        Directory.CreateDirectory(sTo)
+        For Each sFile As String In Directory.GetFiles(sFrom)
+            File.Copy(sFile, Path.Combine(sTo, Path.GetFileName(sFile)))
+        Next
+        For Each sDir As String In Directory.GetDirectories(sFrom)
+            CopyFolder(sDir, Path.Combine(sTo, Path.GetFileName(sDir)))
+        Next
+    End Sub
+
+    Public ReadOnly Property SettingsFile As String
+        Get
+            Return Path.Combine(Folder, "_Definitions", "_Settings.cyrefen")
+        End Get
+    End Property
+
+    Public Function Settings() As XmlDocument
+        Dim xml As New XmlDocument
+        xml.Load(SettingsFile)
+        Return xml
+    End Function
 
     ''' <summary>
     ''' Runs a statement on the report source database.
