@@ -86,4 +86,26 @@ Public Class ReportAndSettingTests
         Assert.Contains("already exists", sMessage)
     End Sub
 
+    <Fact>
+    Public Sub A15_UpgradeRestoresTheMetadataAndTheRightsAndGoesThroughTheReports()
+        Dim sMessage As String = ""
+        Instance.ExecuteOnMetadata("DELETE FROM PermissionRights WHERE PermissionID = 1 AND RightID = 13; ALTER TABLE ReportSchedules DROP COLUMN Method")
+        Assert.Equal(braviRen.ahUpgradeJAVA.E_MetaDBStatus.EM_Old, New braviRen.ahUpgradeJAVA().IsDBUpToDate())
+        ah.UpgradeMetadataAndRights(sMessage)
+        Assert.Equal("", sMessage)
+        Assert.Contains(13, ah.GetAssignedRightsForPermission(1).Rows.Cast(Of DataRow).Select(Function(dr) CInt(dr("RightID"))))
+        Assert.NotEqual(braviRen.ahUpgradeJAVA.E_MetaDBStatus.EM_Old, New braviRen.ahUpgradeJAVA().IsDBUpToDate())
+
+        Dim nReportID As Integer = Instance.AddReport("Old report", 1, 3, 0, "", "", "")
+        sMessage = ""
+        ah.UpgradeReports(sMessage, New ArrayList From {nReportID})
+        Assert.Equal("", sMessage)
+        Dim md As New braviRen.ahMetadata(braviRen.ahUtility.NewSettings().MetadataConnection)
+        Assert.Equal(1, CInt(md.GetReportInfo(nReportID).Rows(0)("Broken")))
+        Dim sLog As String = File.ReadAllText(Directory.GetFiles(Path.Combine(myInstance.Folder, "Log"), "Reports_Upgrade_Log_*").Last)
+        Assert.Contains("(ahReport" & nReportID & ") is in the database, but the definition file cannot be found.", sLog)
+        ah.UpgradeReports(sMessage, New ArrayList From {-1})
+        Assert.Equal("None of the Reports require an upgrade.", sMessage)
+    End Sub
+
 End Class
