@@ -89,6 +89,9 @@ Partial Public Class ahMetadata
 
     Private Shared Sub AddDependency(ByVal Dependencies As XmlElement, ByVal sType As String, ByVal nID As Integer)
         If nID <= 0 Then Return
+        ' The database and organization are the destination's, named when the package runs
+        ' (DestinationAttributeValue), so the package carries neither.
+        If sType = ahSynchElementEnum.DATABASECONNECTION OrElse sType = ahSynchElementEnum.ORGANIZATIONS Then Return
         If Not IsNothing(Dependencies.SelectSingleNode("Dependency[@Type='" & sType & "' and @ID='" & nID.ToString & "']")) Then Return
         Dim eleDependency As XmlElement = Dependencies.OwnerDocument.CreateElement("Dependency")
         eleDependency.SetAttribute("Type", sType)

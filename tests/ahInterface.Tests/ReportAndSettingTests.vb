@@ -16,6 +16,24 @@ Public Class ReportAndSettingTests
     End Sub
 
     <Fact>
+    Public Sub A13_ASynchronizationPackageCarriesElementsIntoTheDestinationOrganization()
+        Dim sMessage As String = ""
+        Dim nGroupID As Integer = ah.CreateOrganization("Head office", "", "", sMessage)
+        Dim nBranchID As Integer = ah.CreateOrganization("Branch office", "", "", sMessage)
+        Dim nUserID As Integer = ah.CreateUser(nGroupID, "remote", "Rita", "Mote", "", "pw", {"1"}, sReturnedMessage:=sMessage)
+        Dim xmlTemplate As New XmlDocument
+        xmlTemplate.LoadXml("<SynchronizationPackage><SelectedElements><Element Type=""User""><User ElementID=""" & nUserID & """ /></Element></SelectedElements></SynchronizationPackage>")
+        Dim xmlPackage As XmlDocument = ah.CreateSynchronizationPackage(xmlTemplate, 1, nGroupID, sMessage)
+        Assert.NotNull(xmlPackage)
+        Assert.True(ah.RemoveUser(nUserID, False))
+        Assert.True(ah.RunSynchronizationPackage(xmlPackage, sMessage, "1", nBranchID.ToString), sMessage)
+        Dim drUser As DataRow = ah.GetUserInfo(ah.GetUserID("remote"))
+        Assert.Equal("Rita", drUser("FirstName"))
+        Assert.Equal("Branch office", drUser("GroupName"))
+        Assert.True(Directory.Exists(xmlPackage.DocumentElement.GetAttribute("BackupFolder")))
+    End Sub
+
+    <Fact>
     Public Sub A14_ReportsAndFoldersOfAUserAreListedAndBrokenReportsRebuilt()
         Dim sMessage As String = ""
         Instance.ExecuteOnMetadata("INSERT INTO Folders (FolderID, FolderName, ParentFolderID, FolderType, UserID, GroupID) VALUES " &
