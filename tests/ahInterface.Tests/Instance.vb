@@ -6,7 +6,7 @@ Imports MySql.Data.MySqlClient
 ''' The instance folder that ships with braviRen (002_braviRen/instance), copied to a temporary
 ''' folder with its settings pointed at the test databases: the metadata database made from
 ''' braviRen's schema script and the report source database (connection 1) made from its example
-''' script. The server and account come from AHINTERFACE_DB_HOST, AHINTERFACE_DB_USER and
+''' script, and its scheduler server at a free port. The server and account come from AHINTERFACE_DB_HOST, AHINTERFACE_DB_USER and
 ''' AHINTERFACE_DB_PASSWORD (default localhost, ci, ci); the databases are ahinterface_meta_test
 ''' and ahinterface_src_test.
 ''' </summary>
@@ -53,6 +53,11 @@ Public Class Instance
             con.SetAttribute("MySqlPassword", Password)
             con.SetAttribute("MySqlDatabase", If(sID = "1", SourceName, MetadataName))
         Next
+        ' The scheduler server the test serves listens on a port free on this machine.
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        CType(xml.SelectSingleNode("//Connection[@ID='GarlanixSchedulerService']"), XmlElement).SetAttribute("Port", CType(listener.LocalEndpoint, Net.IPEndPoint).Port.ToString)
+        listener.Stop()
         xml.Save(SettingsFile)
     End Sub
 

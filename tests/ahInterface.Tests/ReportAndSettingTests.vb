@@ -1,4 +1,7 @@
 Imports System.IO
+Imports System.Runtime.Remoting
+Imports System.Runtime.Remoting.Channels
+Imports System.Runtime.Remoting.Channels.Tcp
 
 ''' <summary>
 ''' Synchronization packages, reports and folders, upgrade, session parameters and the scheduler
@@ -124,6 +127,35 @@ Public Class ReportAndSettingTests
         Assert.Contains("(ahReport" & nReportID & ") is in the database, but the definition file cannot be found.", sLog)
         ah.UpgradeReports(sMessage, New ArrayList From {-1})
         Assert.Equal("None of the Reports require an upgrade.", sMessage)
+    End Sub
+
+    <Fact>
+    Public Sub A17_SchedulerChecksAndThePasswordOfTheWindowsScheduler()
+        Dim sMessage As String = ""
+        Dim eleScheduler As XmlElement = myInstance.Settings().SelectSingleNode("//Connection[@ID='GarlanixSchedulerService']")
+        Dim sPort As String = eleScheduler.GetAttribute("Port")
+        Dim sPassKey As String = eleScheduler.GetAttribute("PassKey")
+        Dim channel As New TcpChannel(CInt(sPort))
+        ChannelServices.RegisterChannel(channel, False)
+        Dim server As New rdSchedulerApiServer.rdScheduler(sPassKey)
+        RemotingServices.Marshal(server, "rdScheduler")
+        Try
+            Assert.True(ah.TestGarlanixScheduler("localhost", sPort, sPassKey, sMessage), sMessage)
+            Assert.False(ah.TestGarlanixScheduler("localhost", sPort, "wrong" & sPassKey, sMessage))
+            Assert.StartsWith("Could not connect to the service.", sMessage)
+        Finally
+            RemotingServices.Disconnect(server)
+            ChannelServices.UnregisterChannel(channel)
+        End Try
+
+        Assert.True(ah.TestWindowsScheduler(Environment.UserName, "secret", sMessage), sMessage)
+        Assert.False(ah.TestWindowsScheduler(Environment.UserName, "", sMessage))
+        Assert.Equal("Scheduler Account and Password cannot be blank.", sMessage)
+        Dim sEncrypted As String = ah.GetEncryptedWindowsSchedulerPassword("secret")
+        Assert.NotEqual("secret", sEncrypted)
+        ah.SetWindowsSchedulerPassword("secret")
+        Assert.Equal("[" & sEncrypted & "]", myInstance.Settings().SelectSingleNode("//Setting/Constants/@SchedulerPassword").Value)
+        Assert.Equal("secret", braviRen.ahUtility.NewSettings().SchedulerPassword)
     End Sub
 
 End Class
