@@ -43,7 +43,16 @@ Public Class DataObjectTests
     Public Sub A6_UtilityChecks()
         Assert.False(ah.IsUnique("GroupName", "default", "GroupID", -1, "UserGroups"))
         Assert.True(ah.IsUnique("GroupName", "default", "GroupID", 1, "UserGroups"))
-        Assert.False(ah.IsAdHocApp(IO.Path.GetTempPath()))
+        Assert.False(ah.IsAdHocApp(myInstance.Folder))
+        ' The host deploys the report engine (here its stand-in) and braviRen into the instance.
+        Dim sBin As String = IO.Path.Combine(myInstance.Folder, "bin")
+        IO.Directory.CreateDirectory(sBin)
+        IO.File.Copy(GetType(rdServer.rdEventLogging).Assembly.Location, IO.Path.Combine(sBin, "rdServer.dll"), True)
+        IO.File.Copy(GetType(braviRen.ahMetadata).Assembly.Location, IO.Path.Combine(sBin, "braviRen.dll"), True)
+        Assert.True(ah.IsAdHocApp(myInstance.Folder))
+        Dim sMessage As String = ""
+        Dim nRoleID As Integer = ah.CreateRole("Designer", "", {}, {}, {}, {"Default"}, sMessage)
+        Assert.Equal("AH", ah.GetRoleInfo(nRoleID)("ProductType"))
     End Sub
 
     <Fact>
