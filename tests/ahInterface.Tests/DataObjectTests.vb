@@ -90,6 +90,9 @@ Public Class DataObjectTests
         Assert.Null(ah.GetObjectDetails(ids(0)))
         Assert.Equal(-1, ah.InsertObject("Orders", "", "P", "", 1, "", "", sMessage))
         Assert.Equal("Object type should be set to either 'U' or 'V'.", sMessage)
+        Assert.True(ah.InsertObject("Archive", "", "V", "", 2, "", "", sMessage) > 0, sMessage)
+        ah.RemoveDBConnection(2, sMessage)
+        Assert.Empty(ah.GetObjects(2).Rows)
     End Sub
 
     <Fact>
