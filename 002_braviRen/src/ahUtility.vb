@@ -1825,7 +1825,7 @@ Public Class ahUtility
             result = ocmm.ExecuteNonQuery()
 
             Return True
-        Catch oleex As OleDbException
+        Catch oleex As Common.DbException
             Return False
         Finally
             ahConn.Close()

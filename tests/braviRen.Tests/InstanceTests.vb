@@ -34,4 +34,26 @@ Public Class InstanceTests
         Assert.Contains("ahMetadata", ex.Message)
     End Sub
 
+    <Fact>
+    Public Sub SettingsAreWrittenToTheInstanceFileAndReadBack()
+        Dim inst As New TestInstance(False)
+        Dim settings As New ahSettings()
+        settings.SetConstant("Archival", "False", 1)
+        settings.SetConstant("Scheduling", "True", 2)
+        settings.SetAdHocSetting("ahRowsPerPage", "50")
+        settings.SetSchedulerPassword("s3cret")
+        settings.SaveConnectionWithID("User=ci;Password=ci;Server=localhost;Database=archive;Port=3307;", "2", "Archive",
+                                      ahUtility.DatabaseType.DB_TYPE_MYSQL, ahUtility.ConnectionType.CN_TYPE_MYSQL)
+
+        Dim raw As String = IO.File.ReadAllText(inst.SettingsFile)
+        Assert.DoesNotContain("s3cret", raw)
+        Dim reread As New ahSettings()
+        Assert.Equal("False", reread.GetConstant("Archival", 1))
+        Assert.Equal("True", reread.GetConstant("Scheduling", 2))
+        Assert.Equal("50", reread.RowsPerPage)
+        Assert.Equal("s3cret", reread.SchedulerPassword)
+        Assert.Equal("User=ci;Password=ci;Server=localhost;Database=archive;Port=3307;", reread.SourceConnections.Find("2").ConnectionString)
+        Assert.Equal("", reread.GetConstant("Archival", 3))
+    End Sub
+
 End Class
