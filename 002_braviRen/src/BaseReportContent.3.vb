@@ -292,7 +292,8 @@ Partial Public Class BaseReportContent
 							' the format actually used, including any HTML substitution.
 							.FormatBroken = Not FormatExists(dtFormats, .Format)
 							.Alignment = eleColumn.GetAttribute("Alignment")
-							.Width = CInt(eleColumn.GetAttribute("Width"))
+							' An empty width is the -1 that the definition writes for "no width".
+							.Width = If(eleColumn.GetAttribute("Width") = String.Empty, -1, CInt(eleColumn.GetAttribute("Width")))
 							strScale = eleColumn.GetAttribute("Scale")
 							.Scale = strScale
 							' Once any column's Scale is not "Percent", strScaleMeasure becomes

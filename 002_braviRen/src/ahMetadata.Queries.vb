@@ -312,7 +312,8 @@ Partial Public Class ahMetadata
     ''' <summary>
     ''' The objects and columns a report's data structure starts from: table "Tb" with every object
     ''' of the database the roles may see (keyed by ObjectKey, here the ObjectID) and table "Cl" with
-    ''' their visible columns, related by "ObjectsToColumns". Role 1 sees everything.
+    ''' their visible columns, related by "ObjectsToColumns". Role 1 sees everything. DatabaseID 0,
+    ''' what a report loaded without a chosen database passes, stands for every database.
     ''' </summary>
     Public Function V10GetBaseObjectsAndColumns(ByVal UserID As Integer, ByVal Roles As String, ByVal DatabaseID As Integer) As DataSet
         Dim roleIDs As List(Of Integer) = ToIDList(Roles)
@@ -342,7 +343,7 @@ Partial Public Class ahMetadata
         tb.PrimaryKey = New DataColumn() {tb.Columns("ObjectKey")}
 
         Dim dtObjects As DataTable = GetTable("SELECT " & ObjectColumns & ", d.Description AS DatabaseName FROM Objects o LEFT JOIN SourceDatabase d ON d.DatabaseID = o.DatabaseID " &
-                                              "WHERE o.DatabaseID = @ID ORDER BY o.Description", "Objects", "ID", DatabaseID)
+                                              "WHERE (@ID <= 0 OR o.DatabaseID = @ID) ORDER BY o.Description", "Objects", "ID", DatabaseID)
         For Each dr As DataRow In dtObjects.Rows
             If deniedObjects.Contains(CInt(dr("ObjectID"))) Then Continue For
             tb.Rows.Add(dr("ObjectID"), dr("DatabaseID"), If(IsDBNull(dr("DatabaseName")), DatabaseID.ToString, dr("DatabaseName").ToString), 0, 0, "",
@@ -360,7 +361,7 @@ Partial Public Class ahMetadata
                                                  New String() {"AccessType", "I"}}
             cl.Columns.Add(s(0), If(s(1) = "I", GetType(Integer), GetType(String)))
         Next
-        Dim dtColumns As DataTable = GetTable("SELECT " & ColumnColumns & " FROM Columns c INNER JOIN Objects o ON o.ObjectID = c.ObjectID WHERE o.DatabaseID = @ID AND COALESCE(c.HideColumn, 0) = 0 " &
+        Dim dtColumns As DataTable = GetTable("SELECT " & ColumnColumns & " FROM Columns c INNER JOIN Objects o ON o.ObjectID = c.ObjectID WHERE (@ID <= 0 OR o.DatabaseID = @ID) AND COALESCE(c.HideColumn, 0) = 0 " &
                                               "ORDER BY c.ObjectID, c.ColumnOrder, c.ColumnID", "Columns", "ID", DatabaseID)
         For Each dr As DataRow In dtColumns.Rows
             If deniedColumns.Contains(CInt(dr("ColumnID"))) OrElse IsNothing(tb.Rows.Find(dr("ObjectID").ToString)) Then Continue For

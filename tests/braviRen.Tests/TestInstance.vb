@@ -18,6 +18,8 @@ Public Class TestInstance
     Public ReadOnly Path As String
     Public Property CustomersID As Integer
     Public Property OrdersID As Integer
+    ''' <summary>Column IDs of the registered source tables by "Table.Column".</summary>
+    Public ReadOnly ColumnIDs As New Dictionary(Of String, Integer)
 
     Private Shared bSourceCreated As Boolean = False
 
@@ -123,7 +125,7 @@ Public Class TestInstance
         OrdersID = AddTable(md, "Orders", {"OrderID", "Integer"}, {"CustomerID", "Integer"}, {"OrderDate", "DBDate"}, {"Amount", "Decimal"})
     End Sub
 
-    Private Shared Function AddTable(ByVal md As ahMetadata, ByVal sName As String, ByVal ParamArray columns As String()()) As Integer
+    Private Function AddTable(ByVal md As ahMetadata, ByVal sName As String, ByVal ParamArray columns As String()()) As Integer
         Dim doc As New XmlDocument
         Dim obj As XmlElement = doc.CreateElement("Object")
         obj.SetAttribute("ObjectName", sName)
@@ -136,7 +138,7 @@ Public Class TestInstance
             col.SetAttribute("ObjectID", nObjectID.ToString)
             col.SetAttribute("ColumnName", c(0))
             col.SetAttribute("DataType", c(1))
-            md.InsertColumn(col, sMessage)
+            ColumnIDs(sName & "." & c(0)) = md.InsertColumn(col, sMessage)
         Next
         Return nObjectID
     End Function
@@ -148,6 +150,12 @@ Public Class TestInstance
         Dim ctx As New DatabaseContext
         ctx.Init()
         Return ctx
+    End Function
+
+    ''' <summary>The key of a registered column in a report's data structure ("ObjectID.ColumnID").</summary>
+    Public Function ColumnKey(ByVal sTableColumn As String) As String
+        Dim sTable As String = sTableColumn.Split("."c)(0)
+        Return If(sTable = "Orders", OrdersID, CustomersID).ToString & "." & ColumnIDs(sTableColumn).ToString
     End Function
 
     Public Function FilePath(ByVal ParamArray parts As String()) As String
