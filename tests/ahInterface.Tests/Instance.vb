@@ -4,11 +4,11 @@ Imports MySql.Data.MySqlClient
 
 ''' <summary>
 ''' The instance folder that ships with braviRen (002_braviRen/instance), copied to a temporary
-''' folder with its settings pointed at the test databases: the metadata database made from
-''' braviRen's schema script and the report source database (connection 1) made from its example
-''' script, and its scheduler server at a free port. The server and account come from AHINTERFACE_DB_HOST, AHINTERFACE_DB_USER and
-''' AHINTERFACE_DB_PASSWORD (default localhost, ci, ci); the databases are ahinterface_meta_test
-''' and ahinterface_src_test.
+''' folder with its settings pointed at the test databases (the metadata database made from
+''' braviRen's schema script, the report source database, connection 1, from its example script)
+''' and its scheduler server at a free port. The server and account come from AHINTERFACE_DB_HOST,
+''' AHINTERFACE_DB_USER and AHINTERFACE_DB_PASSWORD (default localhost, ci, ci); the databases are
+''' ahinterface_meta_test and ahinterface_src_test.
 ''' </summary>
 Public Class Instance
     Implements IDisposable
@@ -82,16 +82,6 @@ Public Class Instance
         xml.Load(SettingsFile)
         Return xml
     End Function
-
-    ''' <summary>
-    ''' Runs a statement on the report source database.
-    ''' </summary>
-    Public Shared Sub ExecuteOnSource(ByVal sSQL As String)
-        Using con As New MySqlConnection(ConnectionString(SourceName))
-            con.Open()
-            Call New MySqlCommand(sSQL, con).ExecuteNonQuery()
-        End Using
-    End Sub
 
     ''' <summary>
     ''' Runs a statement on the metadata database (rows the tests need that no job writes).

@@ -55,7 +55,6 @@ Public Class ReportAndSettingTests
         md.MarkBrokenReport(nSharedID, braviRen.ahUtility.BreakType.B_Full, braviRen.ahUtility.BreakReasonType.BR_Object, "")
         Assert.False(ah.RebuildReport(nSharedID, sMessage))
         Assert.Contains("the report definition", sMessage)
-        Directory.CreateDirectory(Path.Combine(myInstance.Folder, "_Definitions", "_Reports"))
         File.WriteAllText(Path.Combine(myInstance.Folder, "_Definitions", "_Reports", "ahReport" & nSharedID & ".cyrefen"), "<Report />")
         Assert.True(ah.RebuildReport(nSharedID, sMessage), sMessage)
         Assert.Equal(0, CInt(md.GetReportInfo(nSharedID).Rows(0)("Broken")))
