@@ -1,4 +1,7 @@
 Imports System.IO
+Imports System.Web
+Imports System.Web.Hosting
+Imports System.Web.SessionState
 Imports System.Xml
 Imports MySql.Data.MySqlClient
 
@@ -103,6 +106,20 @@ Public Class Instance
         md.UpdateReport(nReportID, sName, "", 1, "1", "1", sObjects, sColumns, sRelationships, "", "", "", False, "", 255)
         Return nReportID
     End Function
+
+    ''' <summary>
+    ''' Plays the web host for code that reads the request or the session: a new request of a new
+    ''' session on the instance.
+    ''' </summary>
+    Public Sub NewHttpContext()
+        Dim sAppPath As String = Folder & Path.DirectorySeparatorChar
+        AppDomain.CurrentDomain.SetData(".appPath", sAppPath)
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        Dim ctx As New HttpContext(New SimpleWorkerRequest("/", sAppPath, "default.aspx", "", New StringWriter))
+        SessionStateUtility.AddHttpSessionStateToContext(ctx, New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), New SessionStateItemCollection,
+            New HttpStaticObjectsCollection, 20, True, HttpCookieMode.UseUri, SessionStateMode.InProc, False))
+        HttpContext.Current = ctx
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Web
 Imports System.Runtime.Remoting
 Imports System.Runtime.Remoting.Channels
 Imports System.Runtime.Remoting.Channels.Tcp
@@ -116,17 +117,52 @@ Public Class ReportAndSettingTests
         Assert.Contains(13, ah.GetAssignedRightsForPermission(1).Rows.Cast(Of DataRow).Select(Function(dr) CInt(dr("RightID"))))
         Assert.NotEqual(braviRen.ahUpgradeJAVA.E_MetaDBStatus.EM_Old, New braviRen.ahUpgradeJAVA().IsDBUpToDate())
 
-        Dim nReportID As Integer = Instance.AddReport("Old report", 1, 3, 0, "", "", "")
+        Dim nSavedID As Integer = SaveReportAsTheBuilderDoes()
+        Dim nMissingID As Integer = Instance.AddReport("Report without definition", 1, 3, 0, "", "", "")
+        Instance.ExecuteOnMetadata("UPDATE UserReport SET Version = '8.0.0' WHERE ID IN (" & nSavedID & ", " & nMissingID & ")")
         sMessage = ""
-        ah.UpgradeReports(sMessage, New ArrayList From {nReportID})
+        ah.UpgradeReports(sMessage, New ArrayList From {nSavedID, nMissingID})
         Assert.Equal("", sMessage)
-        Dim md As New braviRen.ahMetadata(braviRen.ahUtility.NewSettings().MetadataConnection)
-        Assert.Equal(1, CInt(md.GetReportInfo(nReportID).Rows(0)("Broken")))
         Dim sLog As String = File.ReadAllText(Directory.GetFiles(Path.Combine(myInstance.Folder, "Log"), "Reports_Upgrade_Log_*").Last)
-        Assert.Contains("(ahReport" & nReportID & ") is in the database, but the definition file cannot be found.", sLog)
+        Assert.Contains("(ahReport" & nSavedID & ") has been sucessfully upgraded.", sLog)
+        Assert.Contains("(ahReport" & nMissingID & ") is in the database, but the definition file cannot be found.", sLog)
+        Dim md As New braviRen.ahMetadata(braviRen.ahUtility.NewSettings().MetadataConnection)
+        Assert.NotEqual("8.0.0", md.GetReportInfo(nSavedID).Rows(0)("Version"))
+        Assert.Equal(0, CInt(md.GetReportInfo(nSavedID).Rows(0)("Broken")))
+        Assert.Equal(1, CInt(md.GetReportInfo(nMissingID).Rows(0)("Broken")))
         ah.UpgradeReports(sMessage, New ArrayList From {-1})
         Assert.Equal("None of the Reports require an upgrade.", sMessage)
     End Sub
+
+    ''' <summary>
+    ''' A report listing customers, saved by braviRen's report model on a request of the web host
+    ''' the test plays; returns its ID.
+    ''' </summary>
+    Private Function SaveReportAsTheBuilderDoes() As Integer
+        Dim sMessage As String = ""
+        Dim nObjectID As Integer = ah.InsertObject("Customers", "", "U", "", 1, Instance.SourceName, "", sMessage)
+        Dim col As XmlElement = New XmlDocument().CreateElement("Column")
+        col.SetAttribute("ObjectID", nObjectID.ToString)
+        col.SetAttribute("ColumnName", "CompanyName")
+        col.SetAttribute("DataType", "VarChar")
+        Dim nColumnID As Integer = ah.InsertColumn(col, sMessage)
+        myInstance.NewHttpContext()
+        Try
+            Dim ctx As New braviRen.DatabaseContext
+            ctx.Init()
+            Dim md As New braviRen.ngReportMetadata(ctx)
+            md.DefaultDatabaseConnectionID = 1
+            md.LoadDefaultStructure("1")
+            md.Name = "Customers"
+            Assert.True(md.AddNewContent(braviRen.ahUtility.ContentType.CT_Table, sMessage), sMessage)
+            md.AddObject(nObjectID.ToString)
+            md.AddTableColumn(nObjectID & "." & nColumnID)
+            md.Save(1, 1, myInstance.Folder, Nothing)
+            Return md.ID
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Function
 
     <Fact>
     Public Sub A17_SchedulerChecksAndThePasswordOfTheWindowsScheduler()
