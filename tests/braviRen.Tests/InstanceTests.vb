@@ -1,0 +1,59 @@
+Imports System.Xml
+Imports braviRen
+
+''' <summary>
+''' B1 instance context and connection discovery, B2 settings.
+''' </summary>
+Public Class InstanceTests
+
+    <Fact>
+    Public Sub ContextFindsTheMetadataAndTheSourceConnectionsOfTheInstance()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+
+        Assert.True(ctx.IsInitialized)
+        Assert.Equal(ahUtility.ConnectionType.CN_TYPE_MYSQL, ctx.MetadataConnection.dbConnectionType)
+        Assert.Equal("1", ctx.GetConnectionIDList())
+        Assert.Equal("Sales", ctx.MainConnection.Label)
+        Assert.True(ctx.MainConnection.SchedulingFlag)
+    End Sub
+
+    <Fact>
+    Public Sub ContextRefusesAnUnknownUserAndSettingsWithoutMetadataConnection()
+        Dim inst As New TestInstance(False)
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Call New DatabaseContext().WebInit("Nobody"))
+        Assert.Contains("Nobody", ex.Message)
+
+        Dim xml As New XmlDocument
+        xml.Load(inst.SettingsFile)
+        Dim meta As XmlElement = xml.SelectSingleNode("//Connection[@ID='ahMetadata']")
+        meta.ParentNode.RemoveChild(meta)
+        xml.Save(inst.SettingsFile)
+        inst.NewHttpContext()
+        ex = Assert.ThrowsAny(Of Exception)(Sub() Call New DatabaseContext().Init())
+        Assert.Contains("ahMetadata", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub SettingsAreWrittenToTheInstanceFileAndReadBack()
+        Dim inst As New TestInstance(False)
+        Dim settings As New ahSettings()
+        settings.SetConstant("Archival", "False", 1)
+        settings.SetConstant("Scheduling", "True", 2)
+        settings.SetAdHocSetting("ahRowsPerPage", "50")
+        settings.SetSchedulerPassword("s3cret")
+        settings.SaveConnectionWithID("User=ci;Password=ci;Server=localhost;Database=archive;Port=3307;", "2", "Archive",
+                                      ahUtility.DatabaseType.DB_TYPE_MYSQL, ahUtility.ConnectionType.CN_TYPE_MYSQL)
+
+        Dim raw As String = IO.File.ReadAllText(inst.SettingsFile)
+        Assert.DoesNotContain("s3cret", raw)
+        Dim reread As New ahSettings()
+        Assert.Equal("False", reread.GetConstant("Archival", 1))
+        Assert.Equal("True", reread.GetConstant("Scheduling", 2))
+        Assert.Equal("50", reread.RowsPerPage)
+        Assert.Equal("s3cret", reread.SchedulerPassword)
+        Assert.Equal("User=ci;Password=ci;Server=localhost;Database=archive;Port=3307;", reread.SourceConnections.Find("2").ConnectionString)
+        Assert.Equal("", reread.GetConstant("Archival", 3))
+    End Sub
+
+End Class
