@@ -86,18 +86,16 @@ namespace ElviRa.Setup
     /// <summary>Where the database steps send their statements: a server and the instance's database.</summary>
     public class Connection
     {
-        public Connection(string server, string database, string user, string password)
+        public Connection(string server, string database, string user)
         {
             ServerName = server;
             Database = database;
             User = user;
-            Password = password;
         }
 
         public string ServerName { get; private set; }
         public string Database { get; private set; }
         public string User { get; private set; }
-        public string Password { get; private set; }
         public SqlServer Server { get { return SqlServer.Connect(ServerName); } }
 
         public override string ToString()

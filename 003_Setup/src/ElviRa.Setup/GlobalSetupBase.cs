@@ -144,7 +144,7 @@ namespace ElviRa.Setup
         }
         public static string DbUser { get; set; }
         public static string DbPassword { get; set; }
-        public static Connection Connection { get { return new Connection(DbServer, DbName, DbUser, DbPassword); } }
+        public static Connection Connection { get { return new Connection(DbServer, DbName, DbUser); } }
         public static DatabasePermissions Permissions { get { return new DatabasePermissions(Connection); } }
         public static IDictionary ServerInfo { get { return Connection.Server.Info; } }
 

@@ -141,10 +141,7 @@ namespace ElviRa.Setup.Install
         public ExecutePhaseErrors(IList<Exception> errors)
             : base(string.Join("\n", new[] { "Setup failed; its changes were rolled back." }.Concat(errors.Skip(1).Select(e => "Rollback error: " + e.Message))), errors[0])
         {
-            Errors = errors;
         }
-
-        public IList<Exception> Errors { get; private set; }
     }
 
     /// <summary>Every step ran, but some could not be finished.</summary>
@@ -153,9 +150,6 @@ namespace ElviRa.Setup.Install
         public CommitPhaseErrors(IList<Exception> errors)
             : base("Setup made its changes, but could not finish them all:\n" + string.Join("\n", errors.Select(e => e.Message)))
         {
-            Errors = errors;
         }
-
-        public IList<Exception> Errors { get; private set; }
     }
 }
