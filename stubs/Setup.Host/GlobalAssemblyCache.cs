@@ -17,8 +17,6 @@ namespace Setup.Host
             return doc.Root.Elements("Assembly").FirstOrDefault(e => (string)e.Attribute("name") == fullName);
         }
 
-        public static bool IsInstalled(string fullName) { return Assembly(HostState.Load(File, "Gac"), fullName) != null; }
-
         public static void Install(string file, string fullName, string reference)
         {
             var doc = HostState.Load(File, "Gac");
@@ -49,11 +47,6 @@ namespace Setup.Host
                 asm.Remove();
             }
             HostState.Save(File, doc);
-        }
-
-        public static bool IsNativeImageInstalled(string name, int bits)
-        {
-            return HostState.Load(File, "Gac").Root.Elements("NativeImage").Any(e => (string)e.Attribute("name") == name && (int)e.Attribute("bits") == bits);
         }
 
         public static void InstallNativeImage(string name, string rootFile, int bits)

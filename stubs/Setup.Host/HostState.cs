@@ -1,8 +1,7 @@
 // Stand-in support: where the host stand-ins (IIS, SQL Server, GAC/ngen, Add/Remove Programs) keep their
-// state. The folder is the SETUP_HOST_STATE environment variable, else the "SetupHostState" appSetting,
-// else "ElviRa.Setup.Host" under this machine's temp folder. Each stand-in keeps one XML file there.
+// state. The folder is the SETUP_HOST_STATE environment variable, else "ElviRa.Setup.Host" under this
+// machine's temp folder. Each stand-in keeps one XML file there.
 using System;
-using System.Configuration;
 using System.IO;
 using System.Xml.Linq;
 
@@ -15,7 +14,6 @@ namespace Setup.Host
             get
             {
                 string folder = Environment.GetEnvironmentVariable("SETUP_HOST_STATE")
-                    ?? ConfigurationManager.AppSettings["SetupHostState"]
                     ?? Path.Combine(Path.GetTempPath(), "ElviRa.Setup.Host");
                 Directory.CreateDirectory(folder);
                 return folder;

@@ -37,8 +37,6 @@ namespace ElviRa.Setup.Utility.IIS
             return vdir != null ? (string)vdir.Attribute("physicalPath")
                 : Path.Combine(PhysicalPath, virtualPath.Trim('/').Replace('/', Path.DirectorySeparatorChar));
         }
-
-        public override string ToString() { return Name; }
     }
 
     public static class IisServer
