@@ -4,7 +4,6 @@ using System.IO;
 using System.Linq;
 using System.Xml.Linq;
 using ElviRa.Setup;
-using ElviRa.Setup.Utility;
 using ElviRa.Setup.Utility.IIS;
 using Setup.Configuration;
 
@@ -58,7 +57,7 @@ namespace Setup
         public static string SharedStatic { get; set; }
         public static bool IsUseExistingUser { get; set; }
         public static bool CanInstallSecureUser { get { return Connection.Server.HasPermission("CanInstallSecureUser"); } }
-        public static bool IsSecureUserInstalled { get { return IsInstanceInstalled && Reg.Default.GetValue(InstanceKey, "SecureUser") != null; } }
+        public static bool IsSecureUserInstalled { get { return StoredValue("SecureUser") != null; } }
 
         //-------------------------------------------------------------------
         // Values saved to the database and web.config
@@ -133,16 +132,15 @@ namespace Setup
 
         public static void OnInstanceChanged(object sender, EventArgs e)
         {
-            Func<string, string> stored = name => IsInstanceInstalled ? (string)Reg.Default.GetValue(InstanceKey, name) : null;
-            AuthKey = _oldAuthKey = stored("AuthMode");
+            AuthKey = _oldAuthKey = StoredValue("AuthMode");
             AuthKey = AuthKey ?? "V1";
-            OldProduct = FindProduct(stored("Product"));
-            EditionKey = stored("Edition");
-            AdminUsername = stored("AdminUsername");
+            OldProduct = FindProduct(StoredValue("Product"));
+            EditionKey = StoredValue("Edition");
+            AdminUsername = StoredValue("AdminUsername");
             UpdateAdminUsername = false;
-            SharedStatic = stored("SharedStatic");
-            IsUseExistingUser = stored("UseExistingUser") == bool.TrueString;
-            EstimablyServerUrl = stored("EstimablyServerUrl");
+            SharedStatic = StoredValue("SharedStatic");
+            IsUseExistingUser = StoredValue("UseExistingUser") == bool.TrueString;
+            EstimablyServerUrl = StoredValue("EstimablyServerUrl");
         }
 
         public static new void LoadParameters(ISetupContext ctx)

@@ -57,16 +57,15 @@ namespace ElviRa.Setup
             set
             {
                 _instance = value;
-                Func<string, string> stored = name => IsInstanceInstalled ? (string)Reg.Default.GetValue(InstanceKey, name) : null;
-                OldAppVersion = stored("Version") == null ? null : new Version(stored("Version"));
+                OldAppVersion = StoredValue("Version") == null ? null : new Version(StoredValue("Version"));
                 if (IsInstanceInstalled)
-                    _webSite = IisServer.Sites.FirstOrDefault(s => s.RootPath == stored("WebSite"));
-                _webApp = stored("WebApp");
-                _webDir = stored("WebDir");
-                RootDeployment = stored("RootDeployment") == bool.TrueString;
-                _dbServer = stored("DbServer");
-                _dbName = stored("DbName");
-                DbUser = stored("DbUser");
+                    _webSite = IisServer.Sites.FirstOrDefault(s => s.RootPath == StoredValue("WebSite"));
+                _webApp = StoredValue("WebApp");
+                _webDir = StoredValue("WebDir");
+                RootDeployment = StoredValue("RootDeployment") == bool.TrueString;
+                _dbServer = StoredValue("DbServer");
+                _dbName = StoredValue("DbName");
+                DbUser = StoredValue("DbUser");
                 if (InstanceChanged != null)
                     InstanceChanged(null, EventArgs.Empty);
             }
@@ -76,6 +75,9 @@ namespace ElviRa.Setup
         public static string InstanceKey { get { return Instance == null ? null : InstancesKey + @"\" + Instance; } }
         public static bool IsInstanceInstalled { get { return Instance != null && Reg.Default.KeyExists(InstanceKey); } }
         public static string UninstallKey { get { return "ElviRa_" + Instance; } }
+
+        /// <summary>A value under the installed instance's key; null when the instance is not installed.</summary>
+        protected static string StoredValue(string name) { return IsInstanceInstalled ? (string)Reg.Default.GetValue(InstanceKey, name) : null; }
 
         public static Version OldAppVersion { get; private set; }
         public static Version NewAppVersion { get { return typeof(GlobalSetupBase).Assembly.GetName().Version; } }
