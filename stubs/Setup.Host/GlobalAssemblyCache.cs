@@ -1,8 +1,7 @@
 // Stand-in for the Windows global assembly cache (gacutil) and the native image generator (ngen).
-// An installed assembly is copied to gac/ under HostState.Folder and listed, with the references that
-// hold it, in gac.xml; it leaves the cache when its last reference is removed. Native images are only
-// listed (name, root file, 32 or 64 bits); nothing is compiled.
-using System.IO;
+// An installed assembly is listed, with its file and the references that hold it, in gac.xml under
+// HostState.Folder; it leaves the list when its last reference is removed. Native images are only
+// listed (name, root file, 32 or 64 bits); nothing is copied or compiled.
 using System.Linq;
 using System.Xml.Linq;
 
@@ -22,13 +21,7 @@ namespace Setup.Host
             var doc = HostState.Load(File, "Gac");
             var asm = Assembly(doc, fullName);
             if (asm == null)
-            {
-                string folder = Path.Combine(HostState.PathOf("gac"), string.Join("_", fullName.Split(Path.GetInvalidFileNameChars().Concat(new[] { ' ', ',' }).ToArray())));
-                Directory.CreateDirectory(folder);
-                string copy = Path.Combine(folder, Path.GetFileName(file));
-                System.IO.File.Copy(file, copy, true);
-                doc.Root.Add(asm = new XElement("Assembly", new XAttribute("name", fullName), new XAttribute("file", copy)));
-            }
+                doc.Root.Add(asm = new XElement("Assembly", new XAttribute("name", fullName), new XAttribute("file", file)));
             if (!asm.Elements("Reference").Any(r => (string)r.Attribute("name") == reference))
                 asm.Add(new XElement("Reference", new XAttribute("name", reference)));
             HostState.Save(File, doc);
@@ -42,10 +35,7 @@ namespace Setup.Host
                 return;
             asm.Elements("Reference").Where(r => (string)r.Attribute("name") == reference).Remove();
             if (!asm.Elements("Reference").Any())
-            {
-                Directory.Delete(Path.GetDirectoryName((string)asm.Attribute("file")), true);
                 asm.Remove();
-            }
             HostState.Save(File, doc);
         }
 
