@@ -83,7 +83,8 @@ namespace Setup.Tests
                 var error = process.StandardError.ReadToEndAsync();
                 string output = process.StandardOutput.ReadToEnd();
                 Assert.True(process.WaitForExit(120000), "Setup did not finish");
-                return new Result { ExitCode = process.ExitCode, Out = output, Error = error.Result };
+                // Mono's Windows Forms may write this X warning to standard error before Setup does.
+                return new Result { ExitCode = process.ExitCode, Out = output, Error = error.Result.Replace("Could not set X locale modifiers\n", "") };
             }
         }
 

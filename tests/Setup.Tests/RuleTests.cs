@@ -15,7 +15,7 @@ namespace Setup.Tests
         void Refused(Machine.Result result, string message)
         {
             Assert.Equal(3, result.ExitCode);
-            Assert.StartsWith(message + "\n", result.Error.Replace("Could not set X locale modifiers\n", ""));
+            Assert.StartsWith(message + "\n", result.Error);
         }
 
         [Fact]
