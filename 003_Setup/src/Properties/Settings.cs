@@ -1,8 +1,4 @@
+// The program's settings and resources namespace (Global.cs imports it); Setup keeps no settings or resources.
 namespace Setup.Properties
 {
-    /// <summary>The program's settings class; Setup keeps no user settings.</summary>
-    internal sealed class Settings : System.Configuration.ApplicationSettingsBase
-    {
-        public static Settings Default { get; } = (Settings)Synchronized(new Settings());
-    }
 }
