@@ -652,7 +652,7 @@ Public Class GarlanixSchedulerInfo
 	Public Sub DisableTask(ByVal TaskID As String, ByVal bDisabled As Boolean)
 		Try
 			Dim task As rdScheduler.ScheduledTask = Scheduler.GetTask(TaskID)
-			task.IsDisabled = True
+			task.IsDisabled = bDisabled
 			task.Save()
 		Catch ex As Exception
 		End Try
