@@ -97,8 +97,8 @@ Partial Public Class ahMetadata
     End Sub
 
     ''' <summary>
-    ''' The definition of one element: &lt;Type ElementID="id"&gt; with its row as the attributes of
-    ''' a Data element, child rows as Child elements, the elements it refers to under
+    ''' The definition of one element: &lt;Type ElementID="id"&gt; with its row as its attributes
+    ''' (the names the package's results show), child rows as Child elements, the elements it refers to under
     ''' Dependencies, and for a report its definition file. Nothing when the element does not
     ''' exist.
     ''' </summary>
@@ -108,9 +108,8 @@ Partial Public Class ahMetadata
         If IsNothing(dr) Then Return Nothing
         Dim ele As XmlElement = xmlDoc.CreateElement(sElement)
         ele.SetAttribute("ElementID", ElementID.ToString)
-        Dim eleData As XmlElement = xmlDoc.CreateElement("Data")
+        Dim eleData As XmlElement = ele
         WriteRow(eleData, dr)
-        ele.AppendChild(eleData)
         Dim eleDependencies As XmlElement = xmlDoc.CreateElement("Dependencies")
         For Each ref As String() In st.References
             If ref(1) = "Column" Then
@@ -147,10 +146,21 @@ Partial Public Class ahMetadata
     ''' Applies one element of a package, its dependencies first. An element already present in the
     ''' destination (same name, or for rows without a name the same references) is updated only
     ''' when the task's OverwriteExisting option is True; otherwise it is only mapped. The
-    ''' destination ID is noted on the element (DestinationID) for the elements that refer to it.
+    ''' destination ID is noted on the element (DestinationID) for the elements that refer to it,
+    ''' and what was done as Action (Insert, Update, None) and Result (Success, or Failure with
+    ''' ErrorMessage) for the package's results.
     ''' </summary>
     Public Sub SynchronizeElementWithDependencies(ByVal sElement As String, ByVal ElementID As String, ByVal xmlPackage As XmlDocument)
-        SynchronizeElement(sElement, ToInt(ElementID), xmlPackage, False)
+        Try
+            SynchronizeElement(sElement, ToInt(ElementID), xmlPackage, False)
+        Catch ex As Exception
+            Dim ele As XmlElement = CType(xmlPackage.SelectSingleNode("SynchronizationPackage/Tasks/Task[@Type='" & sElement & "']/" & sElement & "[@ElementID='" & ToInt(ElementID).ToString & "']"), XmlElement)
+            If Not IsNothing(ele) Then
+                ele.SetAttribute("Result", "Failure")
+                ele.SetAttribute("ErrorMessage", ex.Message)
+            End If
+            Throw
+        End Try
     End Sub
 
     Private Function SynchronizeElement(ByVal sElement As String, ByVal nElementID As Integer, ByVal xmlPackage As XmlDocument, ByVal bDependency As Boolean) As Integer
@@ -167,7 +177,7 @@ Partial Public Class ahMetadata
             SynchronizeElement(eleDependency.GetAttribute("Type"), ToInt(eleDependency.GetAttribute("ID")), xmlPackage, True)
         Next
 
-        Dim eleData As XmlElement = CType(ele.SelectSingleNode("Data"), XmlElement)
+        Dim eleData As XmlElement = ele
         Dim values As Dictionary(Of String, Object) = TranslateRow(eleData, st.References, xmlPackage)
         Dim eleOptions As XmlElement = CType(eleTask.SelectSingleNode("SynchronizationOptions"), XmlElement)
         Dim sOverwrite As String = If(bDependency, "OverwriteExistingDependencies", "OverwriteExisting")
@@ -176,13 +186,16 @@ Partial Public Class ahMetadata
         Dim nDestinationID As Integer = FindExisting(st, values)
         If nDestinationID > 0 Then
             If bOverwrite Then WriteValues(st, values, nDestinationID)
+            ele.SetAttribute("Action", If(bOverwrite, "Update", "None"))
         ElseIf st.Table = "SourceDatabase" Then
             nDestinationID = ToInt(eleData.GetAttribute("DatabaseID"))
             values("DatabaseID") = nDestinationID
             WriteValues(st, values, 0)
+            ele.SetAttribute("Action", "Insert")
         Else
             nDestinationID = WriteValues(st, values, 0)
             bOverwrite = True
+            ele.SetAttribute("Action", "Insert")
         End If
         ele.SetAttribute("DestinationID", nDestinationID.ToString)
 
@@ -208,6 +221,7 @@ Partial Public Class ahMetadata
                 File.WriteAllText(sPath & "ahReport" & nDestinationID.ToString & ".cyrefen", ele.SelectSingleNode("Definition").InnerText)
             End If
         End If
+        ele.SetAttribute("Result", "Success")
         Return nDestinationID
     End Function
 

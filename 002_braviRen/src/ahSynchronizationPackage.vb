@@ -198,6 +198,16 @@ Public Class ahSynchronizationPackage
         SetSynchronizationOption("Role", "OverwriteExisting", False)
         SetSynchronizationOption("Role", "OverwriteExistingDependencies", False)
 
+        SetSynchronizationOption("Organization", "SelectAll", False)
+        SetSynchronizationOption("Organization", "OverwriteExisting", False)
+        SetSynchronizationOption("Organization", "OverwriteExistingDependencies", False)
+
+        SetSynchronizationOption("Database", "SelectAll", False)
+        SetSynchronizationOption("Database", "OverwriteExisting", False)
+        SetSynchronizationOption("Database", "OverwriteExistingDependencies", False)
+        SetSynchronizationOption("Database", "CopyThisConnection", False)
+        SetSynchronizationOption("Database", "CopyConnectionString", False)
+
         SetSynchronizationOption("OrganizationSessionParameter", "SelectAll", False)
         SetSynchronizationOption("OrganizationSessionParameter", "OverwriteExisting", False)
         SetSynchronizationOption("OrganizationSessionParameter", "OverwriteExistingDependencies", False)
@@ -832,7 +842,8 @@ Public Class ahSynchronizationPackage
             Dim eleRoot As XmlElement = xmlDoc.CreateElement("Error")
             eleRoot.SetAttribute("ErrorMessage", sMessage)
             xmlDoc.AppendChild(eleRoot)
-            xmlDoc.Save(sFilename)
+            ' Written beside the results of a run: the log folder, the results name, ".xml".
+            xmlDoc.Save(ahUtility.GetInstancePhysicalPath() & FileManager.GetLogFolder(ahUtility.GetInstancePhysicalPath()) & sFilename & ".xml")
         Catch ex As Exception
         End Try
     End Sub

@@ -24,14 +24,15 @@ Public Class MetadataDatabase
     End Function
 
     ''' <summary>
-    ''' Drops and recreates the database and runs the schema script on it.
+    ''' Drops and recreates the database (by default Name) and runs the schema script on it.
     ''' </summary>
-    Public Shared Sub Create()
+    Public Shared Sub Create(Optional ByVal sName As String = Nothing)
+        sName = If(sName, Name)
         Dim sScript As String = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ahMetadata_CreateUpdate_MySQL.sql"))
         Using con As New MySqlConnection(ServerConnectionString())
             con.Open()
-            Call New MySqlCommand("DROP DATABASE IF EXISTS `" & Name & "`; CREATE DATABASE `" & Name & "`;", con).ExecuteNonQuery()
-            con.ChangeDatabase(Name)
+            Call New MySqlCommand("DROP DATABASE IF EXISTS `" & sName & "`; CREATE DATABASE `" & sName & "`;", con).ExecuteNonQuery()
+            con.ChangeDatabase(sName)
             Call New MySqlScript(con, sScript).Execute()
         End Using
     End Sub
@@ -39,12 +40,12 @@ Public Class MetadataDatabase
     ''' <summary>
     ''' The metadata connection as the settings file would describe it (Type mysql).
     ''' </summary>
-    Public Shared Function Connection() As braviRen.DatabaseConnection
+    Public Shared Function Connection(Optional ByVal sName As String = Nothing) As braviRen.DatabaseConnection
         Dim db As New braviRen.DatabaseConnection
         db.ID = "ahMetadata"
         db.ConnectionTypeString = "mysql"
         db.AdHocDBType = "MYSQL"
-        db.ConnectionString = ServerConnectionString() & "Database=" & Name & ";"
+        db.ConnectionString = ServerConnectionString() & "Database=" & If(sName, Name) & ";"
         Return db
     End Function
 

@@ -16,6 +16,8 @@ Imports braviRen
 Public Class TestInstance
 
     Public ReadOnly Path As String
+    ''' <summary>The name of this instance's metadata database.</summary>
+    Public ReadOnly MetaName As String
     Public Property CustomersID As Integer
     Public Property OrdersID As Integer
     ''' <summary>Column IDs of the registered source tables by "Table.Column".</summary>
@@ -40,11 +42,12 @@ Public Class TestInstance
     ''' With bRegisterSource the source tables are registered in the metadata as the admin tool
     ''' does it (ahMetadata.InsertObject/InsertColumn).
     ''' </summary>
-    Public Sub New(Optional ByVal bRegisterSource As Boolean = True)
+    Public Sub New(Optional ByVal bRegisterSource As Boolean = True, Optional ByVal sMetaName As String = Nothing)
+        MetaName = If(sMetaName, MetadataDatabase.Name)
         ' The databases are made before the request exists: the MySQL client reads its
         ' configuration once, and outside a web host it must not look for a web.config.
         HttpContext.Current = Nothing
-        MetadataDatabase.Create()
+        MetadataDatabase.Create(MetaName)
         If Not bSourceCreated Then
             CreateSourceDatabase()
             bSourceCreated = True
@@ -81,7 +84,7 @@ Public Class TestInstance
             con.SetAttribute("MySqlServer", Setting("BRAVIREN_DB_HOST", "localhost"))
             con.SetAttribute("MySqlUser", Setting("BRAVIREN_DB_USER", "ci"))
             con.SetAttribute("MySqlPassword", Setting("BRAVIREN_DB_PASSWORD", "ci"))
-            con.SetAttribute("MySqlDatabase", If(sID = "1", SourceName, MetadataDatabase.Name))
+            con.SetAttribute("MySqlDatabase", If(sID = "1", SourceName, MetaName))
         Next
         xml.Save(SettingsFile)
     End Sub
@@ -116,11 +119,11 @@ Public Class TestInstance
     ''' Registers the source database (ID 1) and its two tables with their columns.
     ''' </summary>
     Private Sub RegisterSource()
-        Using con As New MySqlConnection(MetadataDatabase.Connection().ConnectionString)
+        Using con As New MySqlConnection(MetadataDatabase.Connection(MetaName).ConnectionString)
             con.Open()
             Call New MySqlCommand("INSERT INTO SourceDatabase (DatabaseID, Description) VALUES (1, 'Sales')", con).ExecuteNonQuery()
         End Using
-        Dim md As New ahMetadata(MetadataDatabase.Connection())
+        Dim md As New ahMetadata(MetadataDatabase.Connection(MetaName))
         CustomersID = AddTable(md, "Customers", {"CustomerID", "Integer"}, {"CompanyName", "VarChar"}, {"Country", "VarChar"}, {"CreditLimit", "Decimal"})
         OrdersID = AddTable(md, "Orders", {"OrderID", "Integer"}, {"CustomerID", "Integer"}, {"OrderDate", "DBDate"}, {"Amount", "Decimal"})
     End Sub
