@@ -440,15 +440,15 @@ Public Class FileManager
 
         If RootPath <> "" Then
             If bMobile Then
-                FolderPath = RootPath + REPORT_FOLDER
-            Else
                 FolderPath = RootPath + MOBILE_REPORT_FOLDER
+            Else
+                FolderPath = RootPath + REPORT_FOLDER
             End If
         Else
             If bMobile Then
-                FolderPath = GetRootPath() + REPORT_FOLDER
-            Else
                 FolderPath = GetRootPath() + MOBILE_REPORT_FOLDER
+            Else
+                FolderPath = GetRootPath() + REPORT_FOLDER
             End If
         End If
 
