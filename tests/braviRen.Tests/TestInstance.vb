@@ -96,13 +96,32 @@ Public Class TestInstance
         Dim sAppPath As String = Path & IO.Path.DirectorySeparatorChar
         AppDomain.CurrentDomain.SetData(".appPath", sAppPath)
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        Dim ctx As New HttpContext(New SimpleWorkerRequest("/", sAppPath, "default.aspx", "", New StringWriter))
+        Dim ctx As New HttpContext(New HostRequest(sAppPath))
         Dim session As New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), New SessionStateItemCollection, New HttpStaticObjectsCollection,
                                                      20, True, HttpCookieMode.UseUri, SessionStateMode.InProc, False)
         SessionStateUtility.AddHttpSessionStateToContext(ctx, session)
         HttpContext.Current = ctx
         ctx.Application("rdInputValueDelimiter") = ","
     End Sub
+
+    ''' <summary>
+    ''' A request for the application's root page; virtual paths map into the instance folder, as
+    ''' the web host maps them (the configuration system asks for them).
+    ''' </summary>
+    Private Class HostRequest
+        Inherits SimpleWorkerRequest
+
+        Private ReadOnly myAppPath As String
+
+        Public Sub New(ByVal sAppPath As String)
+            MyBase.New("/", sAppPath, "default.aspx", "", New StringWriter)
+            myAppPath = sAppPath
+        End Sub
+
+        Public Overrides Function MapPath(ByVal virtualPath As String) As String
+            Return IO.Path.Combine(myAppPath, If(virtualPath, "").TrimStart("/"c).Replace("/"c, IO.Path.DirectorySeparatorChar))
+        End Function
+    End Class
 
     Private Shared Sub CreateSourceDatabase()
         Dim sScript As String = File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SourceDatabase_MySQL.sql"))
