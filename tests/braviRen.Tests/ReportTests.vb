@@ -92,4 +92,76 @@ Public Class ReportTests
         Assert.Contains("@Request.ahGroupByValue~", detail.SelectSingleNode("//DataTable/DataLayer").Attributes("Source").Value)
     End Sub
 
+    <Fact>
+    Public Sub CrosstabWithTwoLabelColumnsWritesARollupLayer()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        md.AddTableColumn(inst.ColumnKey("Customers.CustomerID"))
+        md.Save(1, 1, inst.Path, Nothing)
+        ' The designer's crosstab: credit limits by country, rows by company, then by customer.
+        Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
+        Dim saved As New XmlDocument
+        saved.Load(sFile)
+        Dim content As XmlElement = saved.SelectSingleNode("//Contents/Content")
+        content.SetAttribute("ContentID", CInt(ahUtility.ContentType.CT_Crosstab).ToString)
+        content.SetAttribute("ContentName", "Crosstab")
+        Dim sObject As String = inst.CustomersID.ToString
+        content.InnerXml = "<Data DataStructureID=""1"" />" &
+            "<Crosstab Caption="""" CrosstabColumnID=""" & inst.ColumnIDs("Customers.Country") & """ CrosstabObjectKey=""" & sObject & """ CrosstabColumnHeader="""">" &
+            "<LabelColumn LabelColumnID=""" & inst.ColumnIDs("Customers.CompanyName") & """ LabelObjectKey=""" & sObject & """ IsLinked=""False"" />" &
+            "<LabelColumn LabelColumnID=""" & inst.ColumnIDs("Customers.CustomerID") & """ LabelObjectKey=""" & sObject & """ IsLinked=""False"" />" &
+            "<ValueColumn ValueColumnID=""" & inst.ColumnIDs("Customers.CreditLimit") & """ ValueObjectKey=""" & sObject & """ ValueFunction=""Sum"" " &
+            "IncludeSummaryRow=""False"" IncludeSummaryColumn=""False"" /></Crosstab>"
+        saved.Save(sFile)
+
+        Dim crosstab As New ngReportMetadata(ctx)
+        Dim sLoad As String = crosstab.Load(md.ID, 1, "1")
+        Assert.True(sLoad = "", sLoad)
+        Call New NewReportBuilder(False, crosstab, ",").Build(New ahMetadata(ctx.MetadataConnection), inst.Path, Nothing)
+
+        Dim main As New XmlDocument
+        main.Load(sFile)
+        Dim filter As XmlElement = main.SelectSingleNode("//CrosstabTable/DataLayer/CrosstabFilter")
+        Assert.Equal("Sum", filter.GetAttribute("CrosstabValueFunction"))
+        Assert.NotEqual("", filter.GetAttribute("CrosstabColumn"))
+        Assert.True(IO.File.Exists(inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & "_1sub.cyrefen")))
+    End Sub
+
+    <Fact>
+    Public Sub BarChartGroupsItsDataLayerByTheLabelColumn()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        md.Save(1, 1, inst.Path, Nothing)
+        ' The designer's chart: the sum of credit limits by country as bars.
+        Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
+        Dim saved As New XmlDocument
+        saved.Load(sFile)
+        Dim content As XmlElement = saved.SelectSingleNode("//Contents/Content")
+        content.SetAttribute("ContentID", CInt(ahUtility.ContentType.CT_Chart).ToString)
+        content.SetAttribute("ContentName", "Chart")
+        content.SetAttribute("ChartType", "200")
+        Dim sObject As String = inst.CustomersID.ToString
+        content.InnerXml = "<Data DataStructureID=""1"" />" &
+            "<Chart ID=""1"" Type=""Bar"" Is3D=""False"" UseCrosstab=""False"" UseRelevance=""False"" ShowChartValues=""False"" LabelColumnID=""" & inst.ColumnIDs("Customers.Country") & """ LabelObjectKey=""" & sObject & """ " &
+            "DataColumnID=""" & inst.ColumnIDs("Customers.CreditLimit") & """ DataObjectKey=""" & sObject & """ AggregateFunction=""Sum"" ahChartType=""200"" />"
+        saved.Save(sFile)
+
+        Dim chart As New ngReportMetadata(ctx)
+        Dim sLoad As String = chart.Load(md.ID, 1, "1")
+        Assert.True(sLoad = "", sLoad)
+        Call New NewReportBuilder(False, chart, ",").Build(New ahMetadata(ctx.MetadataConnection), inst.Path, Nothing)
+
+        Dim main As New XmlDocument
+        main.Load(sFile)
+        ' The instance shows charts as chart canvases (the session flag NewSettings sets).
+        Dim chartElement As XmlElement = main.SelectSingleNode("//Division[@ID='DataSection']/ChartCanvas")
+        Assert.Equal("Bar", chartElement.GetAttribute("XYChartType"))
+        Dim group As XmlElement = chartElement.SelectSingleNode("DataLayer[@ID='ahDataLayer']/GroupFilter")
+        Assert.Equal(chartElement.GetAttribute("ChartLabelColumn"), group.GetAttribute("GroupColumn"))
+        Assert.Equal("Sum", CType(group.SelectSingleNode("GroupAggregateColumn"), XmlElement).GetAttribute("AggregateFunction"))
+        Assert.Null(chartElement.SelectSingleNode("DataLayer/CrosstabFilter"))
+    End Sub
+
 End Class
