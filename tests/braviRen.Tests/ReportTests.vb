@@ -164,4 +164,25 @@ Public Class ReportTests
         Assert.Null(chartElement.SelectSingleNode("DataLayer/CrosstabFilter"))
     End Sub
 
+    <Fact>
+    Public Sub PreviewsAreWrittenForTheSessionWithThePreviewRowLimit()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        Dim dbInfo As New ahMetadata(ctx.MetadataConnection)
+        Dim sSession As String = HttpContext.Current.Session.SessionID
+
+        Call New NewReportBuilder(True, md, ",").Build(dbInfo, inst.Path, Nothing, True)
+        Dim preview As New XmlDocument
+        preview.Load(inst.FilePath("_Definitions", "_Reports", "ahPreview" & sSession & ".cyrefen"))
+        Assert.NotNull(preview.SelectSingleNode("//Label[@ID='ahlblPreview']"))
+        Assert.EndsWith(" LIMIT 100 ", CType(preview.SelectSingleNode("//DataTable/DataLayer"), XmlElement).GetAttribute("Source"))
+
+        Call New NewReportBuilder(True, md, ",").BuildPart(dbInfo, inst.Path, True)
+        Dim data As New XmlDocument
+        data.Load(inst.FilePath("_Definitions", "_Reports", "ahPreview" & sSession & "_DS" & md.ActiveItemID & ".cyrefen"))
+        Assert.Equal(4, data.SelectNodes("//DataTable/DataTableColumn[@ID!='ahDataTableColumnPrototype']").Count)
+        Assert.EndsWith(" LIMIT 100 ", CType(data.SelectSingleNode("//DataTable/DataLayer"), XmlElement).GetAttribute("Source"))
+    End Sub
+
 End Class
