@@ -402,9 +402,9 @@ End Class
                     ' Fixed names have one underscore and the others have two, so the two forms
                     ' never collide. For example, collection 2 and ID 5 give "RP2_5" when Fixed
                     ' and "RP2_2_5" otherwise.
-                    RuntimeParameterName = String.Concat("RP", myCollectionID, "_", myID)
+                    RuntimeParameterName = String.Concat("RP", myCollectionID.ToString(), "_", myID.ToString())
                 Else
-                    RuntimeParameterName = String.Concat("RP2_", myCollectionID, "_", myID)
+                    RuntimeParameterName = String.Concat("RP2_", myCollectionID.ToString(), "_", myID.ToString())
                 End If
             End Get
         End Property

@@ -185,4 +185,34 @@ Public Class ReportTests
         Assert.EndsWith(" LIMIT 100 ", CType(data.SelectSingleNode("//DataTable/DataLayer"), XmlElement).GetAttribute("Source"))
     End Sub
 
+    <Fact>
+    Public Sub AskedParameterBecomesARequestTokenAndAnInputOfTheReport()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        md.Save(1, 1, inst.Path, Nothing)
+        ' The designer's filter step: the country is asked, Canada by default.
+        Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
+        Dim saved As New XmlDocument
+        saved.Load(sFile)
+        Dim country As String() = inst.ColumnKey("Customers.Country").Split("."c)
+        saved.SelectSingleNode("//DataStructure/Parameter").InnerXml =
+            "<Column ParamType=""0"" ID=""1"" ColumnID=""" & country(1) & """ ObjectKey=""" & country(0) & """ Operator=""Equal to"" ControlType=""tb"" " &
+            "Ask=""True"" Caption=""Country"" BitCmd=""And"" ParamDisplayMode=""1"" Level=""0""><Value Value=""Canada"" ValueType=""0"" /></Column>"
+        saved.Save(sFile)
+
+        Dim asked As New ngReportMetadata(ctx)
+        Dim sLoad As String = asked.Load(md.ID, 1, "1")
+        Assert.True(sLoad = "", sLoad)
+        Call New NewReportBuilder(False, asked, ",").Build(New ahMetadata(ctx.MetadataConnection), inst.Path, Nothing)
+
+        Dim built As New XmlDocument
+        built.Load(sFile)
+        Dim sSource As String = CType(built.SelectSingleNode("//DataTable/DataLayer"), XmlElement).GetAttribute("Source")
+        Assert.Contains("@Request.", sSource)
+        Assert.NotNull(built.SelectSingleNode("/Report/Body/Division[@ID='ParameterSection']/Division[@ID='Parameters']/*"))
+        Assert.Equal("""@Request.FirstTime~"" = ""False""", CType(built.SelectSingleNode("/Report/Body/Division[@ID='Report']"), XmlElement).GetAttribute("Condition"))
+        Assert.NotNull(built.SelectSingleNode("//DefaultRequestParams"))
+    End Sub
+
 End Class
