@@ -92,4 +92,127 @@ Public Class ReportTests
         Assert.Contains("@Request.ahGroupByValue~", detail.SelectSingleNode("//DataTable/DataLayer").Attributes("Source").Value)
     End Sub
 
+    <Fact>
+    Public Sub CrosstabWithTwoLabelColumnsWritesARollupLayer()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        md.AddTableColumn(inst.ColumnKey("Customers.CustomerID"))
+        md.Save(1, 1, inst.Path, Nothing)
+        ' The designer's crosstab: credit limits by country, rows by company, then by customer.
+        Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
+        Dim saved As New XmlDocument
+        saved.Load(sFile)
+        Dim content As XmlElement = saved.SelectSingleNode("//Contents/Content")
+        content.SetAttribute("ContentID", CInt(ahUtility.ContentType.CT_Crosstab).ToString)
+        content.SetAttribute("ContentName", "Crosstab")
+        Dim sObject As String = inst.CustomersID.ToString
+        content.InnerXml = "<Data DataStructureID=""1"" />" &
+            "<Crosstab Caption="""" CrosstabColumnID=""" & inst.ColumnIDs("Customers.Country") & """ CrosstabObjectKey=""" & sObject & """ CrosstabColumnHeader="""">" &
+            "<LabelColumn LabelColumnID=""" & inst.ColumnIDs("Customers.CompanyName") & """ LabelObjectKey=""" & sObject & """ IsLinked=""False"" />" &
+            "<LabelColumn LabelColumnID=""" & inst.ColumnIDs("Customers.CustomerID") & """ LabelObjectKey=""" & sObject & """ IsLinked=""False"" />" &
+            "<ValueColumn ValueColumnID=""" & inst.ColumnIDs("Customers.CreditLimit") & """ ValueObjectKey=""" & sObject & """ ValueFunction=""Sum"" " &
+            "IncludeSummaryRow=""False"" IncludeSummaryColumn=""False"" /></Crosstab>"
+        saved.Save(sFile)
+
+        Dim crosstab As New ngReportMetadata(ctx)
+        Dim sLoad As String = crosstab.Load(md.ID, 1, "1")
+        Assert.True(sLoad = "", sLoad)
+        Call New NewReportBuilder(False, crosstab, ",").Build(New ahMetadata(ctx.MetadataConnection), inst.Path, Nothing)
+
+        Dim main As New XmlDocument
+        main.Load(sFile)
+        Dim filter As XmlElement = main.SelectSingleNode("//CrosstabTable/DataLayer/CrosstabFilter")
+        Assert.Equal("Sum", filter.GetAttribute("CrosstabValueFunction"))
+        Assert.NotEqual("", filter.GetAttribute("CrosstabColumn"))
+        Assert.True(IO.File.Exists(inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & "_1sub.cyrefen")))
+    End Sub
+
+    <Fact>
+    Public Sub BarChartGroupsItsDataLayerByTheLabelColumn()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        md.Save(1, 1, inst.Path, Nothing)
+        ' The designer's chart: the sum of credit limits by country as bars.
+        Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
+        Dim saved As New XmlDocument
+        saved.Load(sFile)
+        Dim content As XmlElement = saved.SelectSingleNode("//Contents/Content")
+        content.SetAttribute("ContentID", CInt(ahUtility.ContentType.CT_Chart).ToString)
+        content.SetAttribute("ContentName", "Chart")
+        content.SetAttribute("ChartType", "200")
+        Dim sObject As String = inst.CustomersID.ToString
+        content.InnerXml = "<Data DataStructureID=""1"" />" &
+            "<Chart ID=""1"" Type=""Bar"" Is3D=""False"" UseCrosstab=""False"" UseRelevance=""False"" ShowChartValues=""False"" LabelColumnID=""" & inst.ColumnIDs("Customers.Country") & """ LabelObjectKey=""" & sObject & """ " &
+            "DataColumnID=""" & inst.ColumnIDs("Customers.CreditLimit") & """ DataObjectKey=""" & sObject & """ AggregateFunction=""Sum"" ahChartType=""200"" />"
+        saved.Save(sFile)
+
+        Dim chart As New ngReportMetadata(ctx)
+        Dim sLoad As String = chart.Load(md.ID, 1, "1")
+        Assert.True(sLoad = "", sLoad)
+        Call New NewReportBuilder(False, chart, ",").Build(New ahMetadata(ctx.MetadataConnection), inst.Path, Nothing)
+
+        Dim main As New XmlDocument
+        main.Load(sFile)
+        ' The instance shows charts as chart canvases (the session flag NewSettings sets).
+        Dim chartElement As XmlElement = main.SelectSingleNode("//Division[@ID='DataSection']/ChartCanvas")
+        Assert.Equal("Bar", chartElement.GetAttribute("XYChartType"))
+        Dim group As XmlElement = chartElement.SelectSingleNode("DataLayer[@ID='ahDataLayer']/GroupFilter")
+        Assert.Equal(chartElement.GetAttribute("ChartLabelColumn"), group.GetAttribute("GroupColumn"))
+        Assert.Equal("Sum", CType(group.SelectSingleNode("GroupAggregateColumn"), XmlElement).GetAttribute("AggregateFunction"))
+        Assert.Null(chartElement.SelectSingleNode("DataLayer/CrosstabFilter"))
+    End Sub
+
+    <Fact>
+    Public Sub PreviewsAreWrittenForTheSessionWithThePreviewRowLimit()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        Dim dbInfo As New ahMetadata(ctx.MetadataConnection)
+        Dim sSession As String = HttpContext.Current.Session.SessionID
+
+        Call New NewReportBuilder(True, md, ",").Build(dbInfo, inst.Path, Nothing, True)
+        Dim preview As New XmlDocument
+        preview.Load(inst.FilePath("_Definitions", "_Reports", "ahPreview" & sSession & ".cyrefen"))
+        Assert.NotNull(preview.SelectSingleNode("//Label[@ID='ahlblPreview']"))
+        Assert.EndsWith(" LIMIT 100 ", CType(preview.SelectSingleNode("//DataTable/DataLayer"), XmlElement).GetAttribute("Source"))
+
+        Call New NewReportBuilder(True, md, ",").BuildPart(dbInfo, inst.Path, True)
+        Dim data As New XmlDocument
+        data.Load(inst.FilePath("_Definitions", "_Reports", "ahPreview" & sSession & "_DS" & md.ActiveItemID & ".cyrefen"))
+        Assert.Equal(4, data.SelectNodes("//DataTable/DataTableColumn[@ID!='ahDataTableColumnPrototype']").Count)
+        Assert.EndsWith(" LIMIT 100 ", CType(data.SelectSingleNode("//DataTable/DataLayer"), XmlElement).GetAttribute("Source"))
+    End Sub
+
+    <Fact>
+    Public Sub AskedParameterBecomesARequestTokenAndAnInputOfTheReport()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        md.Save(1, 1, inst.Path, Nothing)
+        ' The designer's filter step: the country is asked, Canada by default.
+        Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
+        Dim saved As New XmlDocument
+        saved.Load(sFile)
+        Dim country As String() = inst.ColumnKey("Customers.Country").Split("."c)
+        saved.SelectSingleNode("//DataStructure/Parameter").InnerXml =
+            "<Column ParamType=""0"" ID=""1"" ColumnID=""" & country(1) & """ ObjectKey=""" & country(0) & """ Operator=""Equal to"" ControlType=""tb"" " &
+            "Ask=""True"" Caption=""Country"" BitCmd=""And"" ParamDisplayMode=""1"" Level=""0""><Value Value=""Canada"" ValueType=""0"" /></Column>"
+        saved.Save(sFile)
+
+        Dim asked As New ngReportMetadata(ctx)
+        Dim sLoad As String = asked.Load(md.ID, 1, "1")
+        Assert.True(sLoad = "", sLoad)
+        Call New NewReportBuilder(False, asked, ",").Build(New ahMetadata(ctx.MetadataConnection), inst.Path, Nothing)
+
+        Dim built As New XmlDocument
+        built.Load(sFile)
+        Dim sSource As String = CType(built.SelectSingleNode("//DataTable/DataLayer"), XmlElement).GetAttribute("Source")
+        Assert.Contains("@Request.", sSource)
+        Assert.NotNull(built.SelectSingleNode("/Report/Body/Division[@ID='ParameterSection']/Division[@ID='Parameters']/*"))
+        Assert.Equal("""@Request.FirstTime~"" = ""False""", CType(built.SelectSingleNode("/Report/Body/Division[@ID='Report']"), XmlElement).GetAttribute("Condition"))
+        Assert.NotNull(built.SelectSingleNode("//DefaultRequestParams"))
+    End Sub
+
 End Class
