@@ -89,9 +89,6 @@ Partial Public Class ahMetadata
 
     Private Shared Sub AddDependency(ByVal Dependencies As XmlElement, ByVal sType As String, ByVal nID As Integer)
         If nID <= 0 Then Return
-        ' The database and organization are the destination's, named when the package runs
-        ' (DestinationAttributeValue), so the package carries neither.
-        If sType = ahSynchElementEnum.DATABASECONNECTION OrElse sType = ahSynchElementEnum.ORGANIZATIONS Then Return
         If Not IsNothing(Dependencies.SelectSingleNode("Dependency[@Type='" & sType & "' and @ID='" & nID.ToString & "']")) Then Return
         Dim eleDependency As XmlElement = Dependencies.OwnerDocument.CreateElement("Dependency")
         eleDependency.SetAttribute("Type", sType)
@@ -167,6 +164,10 @@ Partial Public Class ahMetadata
     End Sub
 
     Private Function SynchronizeElement(ByVal sElement As String, ByVal nElementID As Integer, ByVal xmlPackage As XmlDocument, ByVal bDependency As Boolean) As Integer
+        ' The database and organization the run names (DestinationAttributeValue) stand for the
+        ' package's own; the package's element is applied only when the run asks for a new one (0).
+        Dim nNamed As Integer = NamedDestination(sElement, xmlPackage)
+        If nNamed > 0 Then Return nNamed
         Dim st As SynchType = GetSynchType(sElement)
         Dim eleTask As XmlElement = CType(xmlPackage.SelectSingleNode("SynchronizationPackage/Tasks/Task[@Type='" & sElement & "']"), XmlElement)
         If IsNothing(eleTask) Then Return DestinationFallback(sElement, nElementID, xmlPackage)
@@ -229,17 +230,19 @@ Partial Public Class ahMetadata
     End Function
 
     ''' <summary>
-    ''' An element the package does not carry: the destination database and organization come
-    ''' from DestinationAttributeValue; anything else keeps its ID when the destination has it.
+    ''' An element the package does not carry keeps its ID when the destination has it.
     ''' </summary>
     Private Function DestinationFallback(ByVal sElement As String, ByVal nElementID As Integer, ByVal xmlPackage As XmlDocument) As Integer
-        Dim eleValues As XmlElement = CType(xmlPackage.SelectSingleNode("SynchronizationPackage/DestinationAttributeValue"), XmlElement)
-        If Not IsNothing(eleValues) Then
-            If sElement = ahSynchElementEnum.DATABASECONNECTION AndAlso ToInt(eleValues.GetAttribute("DatabaseID")) > 0 Then Return ToInt(eleValues.GetAttribute("DatabaseID"))
-            If sElement = ahSynchElementEnum.ORGANIZATIONS AndAlso ToInt(eleValues.GetAttribute("GroupID")) > 0 Then Return ToInt(eleValues.GetAttribute("GroupID"))
-        End If
         Dim st As SynchType = GetSynchType(sElement)
         If GetInteger("SELECT COUNT(*) FROM " & st.Table & " WHERE " & st.Key & " = @ID", "ID", nElementID) > 0 Then Return nElementID
+        Return 0
+    End Function
+
+    Private Shared Function NamedDestination(ByVal sElement As String, ByVal xmlPackage As XmlDocument) As Integer
+        Dim eleValues As XmlElement = CType(xmlPackage.SelectSingleNode("SynchronizationPackage/DestinationAttributeValue"), XmlElement)
+        If IsNothing(eleValues) Then Return 0
+        If sElement = ahSynchElementEnum.DATABASECONNECTION Then Return ToInt(eleValues.GetAttribute("DatabaseID"))
+        If sElement = ahSynchElementEnum.ORGANIZATIONS Then Return ToInt(eleValues.GetAttribute("GroupID"))
         Return 0
     End Function
 
