@@ -20,7 +20,19 @@ public class PostgreSqlSchema : ILocatorFor<IDataStore>
 
     public PostgreSqlSchema()
     {
-        var server = new NpgsqlConnectionStringBuilder(ConnectionString);
+        Load(ConnectionString);
+        AddMember(101, "alice", "secret", "alice@example.com");
+        AddMember(102, "bob", "hunter2", "bob@example.com", disabled: true);
+        AddMember(20, "admin", "root", "admin@example.com");
+    }
+
+    /// <summary>
+    /// Creates the database the connection names when it is missing and loads the schema into it
+    /// afresh.
+    /// </summary>
+    public static void Load(string connectionString)
+    {
+        var server = new NpgsqlConnectionStringBuilder(connectionString);
         var database = server.Database;
         server.Database = "postgres";
         using (var connection = new NpgsqlConnection(server.ToString()))
@@ -32,16 +44,13 @@ public class PostgreSqlSchema : ILocatorFor<IDataStore>
                 new NpgsqlCommand("CREATE DATABASE " + PostgreSqlRenderer.Quote(database), connection).ExecuteNonQuery();
         }
         var schema = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema");
-        using (var connection = new NpgsqlConnection(ConnectionString))
+        using (var connection = new NpgsqlConnection(connectionString))
         {
             connection.Open();
             new NpgsqlCommand("DROP SCHEMA IF EXISTS public CASCADE; DROP SCHEMA IF EXISTS dbo CASCADE; CREATE SCHEMA public;", connection).ExecuteNonQuery();
             foreach (var file in new[] { "Tables.sql", "Procedures.sql" })
                 new NpgsqlCommand(File.ReadAllText(Path.Combine(schema, file)), connection).ExecuteNonQuery();
         }
-        AddMember(101, "alice", "secret", "alice@example.com");
-        AddMember(102, "bob", "hunter2", "bob@example.com", disabled: true);
-        AddMember(20, "admin", "root", "admin@example.com");
     }
 
     public IDataStore Store { get { return new PostgreSqlDataStore(ConnectionString); } }
