@@ -67,7 +67,11 @@ namespace ElviRa
             references.Add(reference);
         }
 
-        private static JToken ToJson(object value)
+        /// <summary>
+        /// An attribute value as JSON: an Oid as its token, a list as an array, an enum or any
+        /// other object that is not a plain value as its text.
+        /// </summary>
+        internal static JToken ToJson(object value)
         {
             switch (value)
             {
@@ -80,8 +84,11 @@ namespace ElviRa
                     return new JValue(text);
                 case IEnumerable values:
                     return new JArray(values.Cast<object>().Select(ToJson));
+                case DateTime _:
+                case bool _:
+                    return new JValue(value);
                 default:
-                    return JToken.FromObject(value);
+                    return value is IConvertible && !(value is Enum) ? new JValue(value) : new JValue(value.ToString());
             }
         }
 

@@ -1,5 +1,4 @@
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
@@ -54,7 +53,7 @@ namespace ElviRa.AssetRepository
                 {
                     var json = new JObject { ["_oid"] = asset.Oid.Momentless.Token };
                     foreach (var attribute in asset.Attributes)
-                        json[attribute.Definition.Name] = ToJson(attribute.Value);
+                        json[attribute.Definition.Name] = AssetBase.ToJson(attribute.Value);
                     assets.Add(json);
                 }
                 documents.Add(assets);
@@ -96,27 +95,6 @@ namespace ElviRa.AssetRepository
         private static IEnumerable<string> Values(YamlMappingNode node, string key)
         {
             return node.Children.TryGetValue(new YamlScalarNode(key), out var value) ? value.GetScalarValuesFromNode() : Enumerable.Empty<string>();
-        }
-
-        private static JToken ToJson(object value)
-        {
-            switch (value)
-            {
-                case null:
-                case DBNull _:
-                    return JValue.CreateNull();
-                case Oid oid:
-                    return oid.IsNull ? JValue.CreateNull() : new JValue(oid.Token);
-                case string text:
-                    return new JValue(text);
-                case IEnumerable values:
-                    return new JArray(values.Cast<object>().Select(ToJson));
-                case DateTime _:
-                case bool _:
-                    return new JValue(value);
-                default:
-                    return value is IConvertible && !(value is Enum) ? new JValue(value) : new JValue(value.ToString());
-            }
         }
     }
 }
