@@ -74,28 +74,22 @@ namespace ElviRa.Example
             // The relational store: the administrator (member 20) signs in and the ticket verifies.
             var connectionString = Environment.GetEnvironmentVariable("ELVIRA_PG") ?? "Host=localhost;Username=ci;Password=ci;Database=elvira_test";
             var dataStore = new PostgreSqlDataStore(connectionString);
+            Locator.Register<IDataStore>(() => dataStore);
             LoadSchema(connectionString);
             if (new LoginGetService(dataStore).GetUserById(20).MemberId == null)
                 AddAdministrator(dataStore, "admin", "admin-password");
             var signingKey = Guid.NewGuid().ToByteArray();
-            var authenticator = new RelationalAuthenticator(new StoreLocator(dataStore), "ElviRa.Example", signingKey, TimeSpan.FromMinutes(20));
+            var authenticator = new RelationalAuthenticator(new LocatorFor<IDataStore>(), "ElviRa.Example", signingKey, TimeSpan.FromMinutes(20));
             var ticket = authenticator.Authenticate("admin", "admin-password");
             Console.WriteLine("Ticket for member " + ticket.MemberID + " (" + ticket.Principal + ") valid: " + authenticator.IsValid(new Ticket(ticket.ToBinary())));
 
             // The blob store: content saved under its SHA-1 hash and read back by it.
-            var blobs = new RelationalBlobStore(new StoreLocator(dataStore));
+            var blobs = new RelationalBlobStore(new LocatorFor<IDataStore>());
             var content = System.Text.Encoding.UTF8.GetBytes("Hello from the blob store");
             var identity = blobs.Save(new MemoryStream(content), content.Length, "text/plain");
             var blob = blobs.Retrieve(System.Text.Hex.Encode(identity.Hash));
             Console.WriteLine("Blob " + System.Text.Hex.Encode(identity.Hash) + " (" + blob.ContentType + "): " + new StreamReader(blob.Data).ReadToEnd());
             return 0;
-        }
-
-        private class StoreLocator : ILocatorFor<IDataStore>
-        {
-            private readonly IDataStore _store;
-            public StoreLocator(IDataStore store) { _store = store; }
-            public IDataStore Resolve() { return _store; }
         }
 
         private static void LoadSchema(string connectionString)
