@@ -22,8 +22,6 @@ namespace ElviRa.Meta
 
         public IEnumerable<AssetRecord> Records => _records.Values;
 
-        public IList<Audit> Audits => _audits;
-
         public AssetRecord Find(Oid oid)
         {
             return !oid.IsNull && oid.Key is int key && _records.TryGetValue(key, out var record) && record.AssetType.Is(oid.AssetType) ? record : null;

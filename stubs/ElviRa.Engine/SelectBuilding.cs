@@ -109,7 +109,7 @@ namespace ElviRa.Meta
             MainTable.OnFieldEqual("ID", groupkey);
         }
 
-        /// <param name="projection">True for the join a projection reads its details through.</param>
+        /// <param name="projection">True for the join a projection reads its details through; the stand-in builds both alike.</param>
         public AssetJoin(AssetType assettype, SelectStatement statement, FromClause correlation, SelectBuilder builder, Expression momentslice, Func<Expression> getIdentity, bool projection)
         {
             AssetType = assettype;
@@ -117,7 +117,6 @@ namespace ElviRa.Meta
             _builder = builder;
             MomentSlice = momentslice;
             _getIdentity = getIdentity;
-            IsProjection = projection;
             MainTable = correlation == null
                 ? statement.From(assettype.Token, builder.Generate.Alias(assettype.Token))
                 : correlation.LeftJoin(assettype.Token, builder.Generate.Alias(assettype.Token));
@@ -130,7 +129,6 @@ namespace ElviRa.Meta
         public Expression MomentSlice { get; }
         public Expression JoinMomentSlice => MomentSlice;
         public Expression Identity => _getIdentity();
-        public bool IsProjection { get; }
         public bool IsFullHistorical { get; set; }
         public bool ConsiderActivityStream { get; set; }
         public bool AlreadySecure { get; set; }

@@ -33,7 +33,6 @@ namespace ElviRa.Relational
 		public void OnFieldEqual(string columnname, Expression value) { On(Predicate.Equal(this[columnname], value)); }
 
 		public JoinClause Join(string tablename) { return AddJoin(new Table(tablename), null, true); }
-		public JoinClause Join(string tablename, string alias) { return AddJoin(new Table(tablename), alias, true); }
 		public JoinClause Join(Source source, string alias) { return AddJoin(source, alias, true); }
 		public JoinClause InnerJoin(string tablename, string alias) { return AddJoin(new Table(tablename), alias, true); }
 		public JoinClause LeftJoin(string tablename) { return AddJoin(new Table(tablename), null, false); }

@@ -21,10 +21,8 @@ namespace ElviRa.Relational
 		}
 
 		private static readonly Predicate _true = new Predicate(PredicateType.Constant, true);
-		private static readonly Predicate _false = new Predicate(PredicateType.Constant, false);
 
 		public static Predicate True() { return _true; }
-		public static Predicate False() { return _false; }
 
 		public static LogicPredicate And(params Predicate[] terms) { return new LogicPredicate(PredicateType.And, true, terms); }
 		public static LogicPredicate Or(params Predicate[] terms) { return new LogicPredicate(PredicateType.Or, true, terms); }

@@ -38,8 +38,6 @@ namespace ElviRa.Relational
 		public int IndexOf(Statement statement) { return _statements.IndexOf(statement); }
 		public void Insert(int index, Statement statement) { _statements.Insert(index, statement); }
 		public void RemoveAt(int index) { _statements.RemoveAt(index); }
-		public int Count { get { return _statements.Count; } }
-		public Statement this[int index] { get { return _statements[index]; } }
 
 		public IEnumerator<Statement> GetEnumerator() { return _statements.GetEnumerator(); }
 		IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
@@ -52,8 +50,6 @@ namespace ElviRa.Relational
 	/// </summary>
 	public class Batch
 	{
-		private readonly List<Variable> _variables = new List<Variable>();
-
 		public Batch()
 		{
 			Statements = new StatementCollection();
@@ -62,22 +58,15 @@ namespace ElviRa.Relational
 
 		public StatementCollection Statements { get; private set; }
 		public IList<Table> TempTables { get; private set; }
-		public IList<Variable> Variables { get { return _variables; } }
 
-		public Variable InputParameter(string name, DbType dbtype, object value) { return Declare(new Variable(name, dbtype, value, null)); }
-		public Variable OutputParameter(string name, DbType dbtype) { return Declare(new Variable(name, dbtype, DBNull.Value, null)); }
-		public Variable Variable(string name, DbType dbtype) { return Declare(new Variable(name, dbtype, DBNull.Value, null)); }
+		public Variable InputParameter(string name, DbType dbtype, object value) { return new Variable(name, dbtype, value, null); }
+		public Variable OutputParameter(string name, DbType dbtype) { return new Variable(name, dbtype, DBNull.Value, null); }
+		public Variable Variable(string name, DbType dbtype) { return new Variable(name, dbtype, DBNull.Value, null); }
 		/// <summary>
 		/// The initial expression is evaluated where the variable is used, so it sees the values
 		/// that earlier statements assigned.
 		/// </summary>
-		public Variable Variable(string name, DbType dbtype, Expression initial) { return Declare(new Variable(name, dbtype, DBNull.Value, initial)); }
-
-		private Variable Declare(Variable variable)
-		{
-			_variables.Add(variable);
-			return variable;
-		}
+		public Variable Variable(string name, DbType dbtype, Expression initial) { return new Variable(name, dbtype, DBNull.Value, initial); }
 
 		public static void Comment(string text)
 		{

@@ -86,10 +86,7 @@ namespace ElviRa.Relational
 		public ProcedureStatement(string name) : base(StatementType.Procedure)
 		{
 			Name = name;
-			ErrorChecking = true;
 		}
-
-		public bool ErrorChecking { get; private set; }
 
 		public ProcedureStatement Parameter(Expression value)
 		{
@@ -104,11 +101,11 @@ namespace ElviRa.Relational
 		}
 
 		/// <summary>
-		/// The procedure's return code is not checked.
+		/// The procedure's return code is not checked. The procedures are functions here, which
+		/// have none: a failing one raises an error.
 		/// </summary>
 		public ProcedureStatement NoErrorChecking()
 		{
-			ErrorChecking = false;
 			return this;
 		}
 	}
