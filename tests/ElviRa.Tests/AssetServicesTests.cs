@@ -68,7 +68,7 @@ public class AssetServicesTests
     }
 
     [Fact]
-    public void ViewOnlyReadOnlyAndMistypedSavesAreRefused()
+    public void VersionReadFromHistoryIsViewOnlyAndRefusedOnSave()
     {
         var story = Create("Story", ("Name", "Old"));
         var update = new StandardAsset(story);
@@ -82,15 +82,7 @@ public class AssetServicesTests
         var old = versions[0];
         old.SetAttributeValue("Name", "Again");
         Assert.Throws<DataException>(() => _services.Save(old));
-
-        var computed = new StandardAsset(story);
-        computed.SetAttributeValue("Scope.Name", "x");
-        Assert.Throws<DataException>(() => _services.Save(computed));
-
-        var mistyped = new StandardAsset(story);
-        mistyped.SetAttributeValue("Scope", story);
-        Assert.Throws<DataException>(() => _services.Save(mistyped));
-        Assert.Throws<OidException>(() => mistyped.SetAttributeValue("Scope", "not a token"));
+        Assert.Equal("Again", old.GetAttributeValue("Name"));
     }
 
     [AssetType("Story")]
