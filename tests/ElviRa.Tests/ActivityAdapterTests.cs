@@ -24,24 +24,16 @@ public class ActivityAdapterTests : IClassFixture<AssetDatabase>
         _database = database;
     }
 
-    private static StandardAsset Asset(IMetaModel meta, string type, params (string name, object value)[] values)
-    {
-        var asset = new StandardAsset(meta.GetAssetType(type));
-        foreach (var (name, value) in values)
-            asset.SetAttributeValue(name, value);
-        return asset;
-    }
-
     [Fact]
     public void MetaEventsBecomeActivitiesOnTheStreamsOfTheAssetItsRelationsAndRooms()
     {
         var store = _database.Store;
         var host = new AssetHost(store);
         var meta = host.Meta;
-        var ann = host.Services.Save(Asset(meta, "Member", ("Name", "Ann"), ("Email", "ann@example.test"))).Momentless;
-        var project = host.Services.Save(Asset(meta, "Scope", ("Name", "Project"))).Momentless;
-        var room = host.Services.Save(Asset(meta, "Room", ("Name", "Team room"), ("Scope", project))).Momentless;
-        var elsewhere = host.Services.Save(Asset(meta, "Room", ("Name", "Other room"), ("Scope", host.Services.Save(Asset(meta, "Scope", ("Name", "Other")))))).Momentless;
+        var ann = host.Services.Save(AssetHost.NewAsset(meta, "Member", ("Name", "Ann"), ("Email", "ann@example.test"))).Momentless;
+        var project = host.Services.Save(AssetHost.NewAsset(meta, "Scope", ("Name", "Project"))).Momentless;
+        var room = host.Services.Save(AssetHost.NewAsset(meta, "Room", ("Name", "Team room"), ("Scope", project))).Momentless;
+        var elsewhere = host.Services.Save(AssetHost.NewAsset(meta, "Room", ("Name", "Other room"), ("Scope", host.Services.Save(AssetHost.NewAsset(meta, "Scope", ("Name", "Other")))))).Momentless;
         var grant = new Batch();
         var acl = new InsertStatement("EffectiveACL");
         acl.Insert("ScopeID", Expression.Literal(project.Key, System.Data.DbType.Int32));
@@ -59,7 +51,7 @@ public class ActivityAdapterTests : IClassFixture<AssetDatabase>
             new MetaStreamSubscription(new ActivityAdapter(meta, activities), metaStream, new MetaStreamSubscriptionEventSource()), start);
 
         var services = new Services(meta, store, null, ann);
-        var story = services.Save(Asset(meta, "Story", ("Name", "First"), ("Scope", project))).Momentless;
+        var story = services.Save(AssetHost.NewAsset(meta, "Story", ("Name", "First"), ("Scope", project))).Momentless;
         audits.RunOnce();
         meta.GetOperation("Story.Close").Execute(story, services, null, "done");
         audits.CatchUp();

@@ -49,6 +49,17 @@ public class AssetHost : IPublishInternalMessages, TransactionTrace
         Locator.Register<IBulkAttributeTypeUpdater>(AttributeType.Rank.ToString(), () => new RankAttributeTypeUpdater(Meta, Services));
     }
 
+    /// <summary>
+    /// An unsaved asset of the type, with the values set.
+    /// </summary>
+    public static StandardAsset NewAsset(IMetaModel meta, string type, params (string name, object value)[] values)
+    {
+        var asset = new StandardAsset(meta.GetAssetType(type));
+        foreach (var (name, value) in values)
+            asset.SetAttributeValue(name, value);
+        return asset;
+    }
+
     public void Publish<T>(T message) where T : class => Published.Add(message);
 
     public void AddContext(string key, object value) => Traced[key] = value;

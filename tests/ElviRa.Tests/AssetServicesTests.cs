@@ -16,13 +16,7 @@ public class AssetServicesTests
         _services = new Services(_meta, null, null, Oid.Null);
     }
 
-    private Oid Create(string type, params (string name, object value)[] values)
-    {
-        var asset = new StandardAsset(_meta.GetAssetType(type));
-        foreach (var (name, value) in values)
-            asset.SetAttributeValue(name, value);
-        return _services.Save(asset).Momentless;
-    }
+    private Oid Create(string type, params (string name, object value)[] values) => _services.Save(AssetHost.NewAsset(_meta, type, values)).Momentless;
 
     private IAttributeDefinition Def(string token) => _meta.GetAttributeDefinition(token);
 

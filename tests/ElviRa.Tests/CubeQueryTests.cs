@@ -20,13 +20,7 @@ public class CubeQueryTests
 
     private IAttributeDefinition Def(string token) => _meta.GetAttributeDefinition(token);
 
-    private Oid Create(string type, params (string name, object value)[] values)
-    {
-        var asset = new StandardAsset(_meta.GetAssetType(type));
-        foreach (var (name, value) in values)
-            asset.SetAttributeValue(name, value);
-        return _services.Save(asset).Momentless;
-    }
+    private Oid Create(string type, params (string name, object value)[] values) => _services.Save(AssetHost.NewAsset(_meta, type, values)).Momentless;
 
     private AssetList Retrieve(Query2 query) => _services.Retrieve(query).Assets;
 

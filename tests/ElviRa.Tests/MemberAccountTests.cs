@@ -27,13 +27,7 @@ public class MemberAccountTests
 
     private Oid Save(StandardAsset asset) => _services.Save(asset).Momentless;
 
-    private Oid NewMember(params (string name, object value)[] values)
-    {
-        var member = new StandardAsset(_meta.GetAssetType("Member"));
-        foreach (var (name, value) in values)
-            member.SetAttributeValue(name, value);
-        return Save(member);
-    }
+    private Oid NewMember(params (string name, object value)[] values) => Save(AssetHost.NewAsset(_meta, "Member", values));
 
     [Fact]
     public void TrackerReadsAccountsAndForgetsThemWhenTheMemberChanges()
