@@ -269,7 +269,7 @@ namespace ElviRa.Retrieval {
 
         private static bool IsNull(object value) => value == null || value == DB.Null || (value is Oid oid && oid.IsNull);
 
-        private static string AsText(object value) => value is Oid oid ? oid.Token : Convert.ToString(value, CultureInfo.InvariantCulture);
+        internal static string AsText(object value) => value is Oid oid ? oid.Token : Convert.ToString(value, CultureInfo.InvariantCulture);
     }
 
     /// <summary>
@@ -296,8 +296,7 @@ namespace ElviRa.Retrieval {
                 _asset = asset;
             }
 
-            public string this[string key] => string.IsNullOrEmpty(key) ? _asset.Oid.Momentless.Token
-                : _asset.GetAttributeValue(key) is Oid oid ? oid.Token : Convert.ToString(_asset.GetAttributeValue(key), CultureInfo.InvariantCulture);
+            public string this[string key] => string.IsNullOrEmpty(key) ? _asset.Oid.Momentless.Token : MapConversionHelper.AsText(_asset.GetAttributeValue(key));
         }
     }
 }
