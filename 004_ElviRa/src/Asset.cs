@@ -110,8 +110,6 @@ namespace ElviRa
 
         public void RemoveAttributeValue(IAttributeDefinition attribdef, object value) => Multi(attribdef).RemoveValue(value);
 
-        public void RemoveAttributeValue(string name, object value) => RemoveAttributeValue(_assettype.GetAttributeDefinition(name), value);
-
         public void RemoveAttributeValues(IAttributeDefinition attribdef, IEnumerable values)
         {
             foreach (var value in values)

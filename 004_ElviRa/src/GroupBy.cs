@@ -19,8 +19,6 @@ namespace ElviRa
 
         public int Count => _terms.Count;
 
-        public IAttributeDefinition this[int index] => _terms[index];
-
         public string Token => string.Join(",", _terms.Select(term => term.Token));
     }
 }

@@ -41,8 +41,6 @@ namespace ElviRa.Meta
 
         internal AssetStore Store { get; }
 
-        internal IEnumerable<AssetType> AssetTypes => _assettypes.Values;
-
         private AssetType Find(string token)
         {
             return _assettypes.TryGetValue(token, out var assettype) ? assettype : throw new MetaException("Unknown asset type", token);
