@@ -214,10 +214,7 @@ namespace ElviRa.Core.Contract
         protected Attribute(IAttributeDefinition definition, Asset asset)
         {
             _definition = definition;
-            Asset = asset;
         }
-
-        protected Asset Asset { get; }
 
         public IAttributeDefinition Definition => _definition;
 

@@ -24,15 +24,14 @@ namespace ElviRa.Data
 	}
 
 	/// <summary>
-	/// Where a blob lives: the column of the row with the given ID, and the handle and size read
-	/// with it.
+	/// Where a blob lives: the column of the row with the given ID, and the size read with it. The
+	/// store reaches the blob by the row's ID, so the handle read with it is not kept.
 	/// </summary>
 	public class BlobInfo
 	{
 		public readonly string Table;
 		public readonly string Column;
 		public readonly int ID;
-		public readonly object Handle;
 		public readonly int Size;
 
 		public BlobInfo(string table, string column, int id, object handle, int size)
@@ -40,7 +39,6 @@ namespace ElviRa.Data
 			Table = table;
 			Column = column;
 			ID = id;
-			Handle = handle;
 			Size = size;
 		}
 	}
