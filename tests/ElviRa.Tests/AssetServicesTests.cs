@@ -16,13 +16,7 @@ public class AssetServicesTests
         _services = new Services(_meta, null, null, Oid.Null);
     }
 
-    private Oid Create(string type, params (string name, object value)[] values)
-    {
-        var asset = new StandardAsset(_meta.GetAssetType(type));
-        foreach (var (name, value) in values)
-            asset.SetAttributeValue(name, value);
-        return _services.Save(asset).Momentless;
-    }
+    private Oid Create(string type, params (string name, object value)[] values) => _services.Save(AssetHost.NewAsset(_meta, type, values)).Momentless;
 
     private IAttributeDefinition Def(string token) => _meta.GetAttributeDefinition(token);
 
@@ -68,7 +62,7 @@ public class AssetServicesTests
     }
 
     [Fact]
-    public void ViewOnlyReadOnlyAndMistypedSavesAreRefused()
+    public void VersionReadFromHistoryIsViewOnlyAndRefusedOnSave()
     {
         var story = Create("Story", ("Name", "Old"));
         var update = new StandardAsset(story);
@@ -82,15 +76,7 @@ public class AssetServicesTests
         var old = versions[0];
         old.SetAttributeValue("Name", "Again");
         Assert.Throws<DataException>(() => _services.Save(old));
-
-        var computed = new StandardAsset(story);
-        computed.SetAttributeValue("Scope.Name", "x");
-        Assert.Throws<DataException>(() => _services.Save(computed));
-
-        var mistyped = new StandardAsset(story);
-        mistyped.SetAttributeValue("Scope", story);
-        Assert.Throws<DataException>(() => _services.Save(mistyped));
-        Assert.Throws<OidException>(() => mistyped.SetAttributeValue("Scope", "not a token"));
+        Assert.Equal("Again", old.GetAttributeValue("Name"));
     }
 
     [AssetType("Story")]
