@@ -11,7 +11,7 @@ Partial Public Class ahMetadata
     ''' <summary>
     ''' True when the user holds role 1, which reaches every database and object.
     ''' </summary>
-    Friend Function IsSystemAdministrator(ByVal UserID As Integer) As Boolean
+    Private Function IsSystemAdministrator(ByVal UserID As Integer) As Boolean
         Return GetInteger("SELECT COUNT(*) FROM UserRoles WHERE UserID = @UserID AND RoleID = 1", "UserID", UserID) > 0
     End Function
 

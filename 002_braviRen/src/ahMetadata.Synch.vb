@@ -108,12 +108,11 @@ Partial Public Class ahMetadata
         If IsNothing(dr) Then Return Nothing
         Dim ele As XmlElement = xmlDoc.CreateElement(sElement)
         ele.SetAttribute("ElementID", ElementID.ToString)
-        Dim eleData As XmlElement = ele
-        WriteRow(eleData, dr)
+        WriteRow(ele, dr)
         Dim eleDependencies As XmlElement = xmlDoc.CreateElement("Dependencies")
         For Each ref As String() In st.References
             If ref(1) = "Column" Then
-                WriteColumnReference(eleData, ref(0), eleDependencies)
+                WriteColumnReference(ele, ref(0), eleDependencies)
             ElseIf Not (ref(1) = sElement AndAlso ToInt(dr(ref(0))) = ElementID) Then
                 AddDependency(eleDependencies, ref(1), ToInt(dr(ref(0))))
             End If
@@ -181,8 +180,7 @@ Partial Public Class ahMetadata
             SynchronizeElement(eleDependency.GetAttribute("Type"), ToInt(eleDependency.GetAttribute("ID")), xmlPackage, True)
         Next
 
-        Dim eleData As XmlElement = ele
-        Dim values As Dictionary(Of String, Object) = TranslateRow(eleData, st.References, xmlPackage)
+        Dim values As Dictionary(Of String, Object) = TranslateRow(ele, st.References, xmlPackage)
         Dim eleOptions As XmlElement = CType(eleTask.SelectSingleNode("SynchronizationOptions"), XmlElement)
         Dim sOverwrite As String = If(bDependency, "OverwriteExistingDependencies", "OverwriteExisting")
         Dim bOverwrite As Boolean = Not IsNothing(eleOptions) AndAlso String.Equals(eleOptions.GetAttribute(sOverwrite), "True", StringComparison.OrdinalIgnoreCase)
@@ -192,7 +190,7 @@ Partial Public Class ahMetadata
             If bOverwrite Then WriteValues(st, values, nDestinationID)
             ele.SetAttribute("Action", If(bOverwrite, "Update", "None"))
         ElseIf st.Table = "SourceDatabase" Then
-            nDestinationID = ToInt(eleData.GetAttribute("DatabaseID"))
+            nDestinationID = ToInt(ele.GetAttribute("DatabaseID"))
             values("DatabaseID") = nDestinationID
             WriteValues(st, values, 0)
             ele.SetAttribute("Action", "Insert")
@@ -219,7 +217,7 @@ Partial Public Class ahMetadata
                 WriteValues(New SynchType(child(0), child(1), "", {}), childValues, 0)
             Next
             If sElement = ahSynchElementEnum.REPORTS AndAlso Not IsNothing(ele.SelectSingleNode("Definition")) Then
-                Dim sFolder As String = If(ToInt(eleData.GetAttribute("Mobile")) = 1, FileManager.MOBILE_REPORT_FOLDER, FileManager.REPORT_FOLDER)
+                Dim sFolder As String = If(ToInt(ele.GetAttribute("Mobile")) = 1, FileManager.MOBILE_REPORT_FOLDER, FileManager.REPORT_FOLDER)
                 Dim sPath As String = ahUtility.GetInstancePhysicalPath().TrimEnd("\"c, "/"c) & sFolder
                 Directory.CreateDirectory(sPath)
                 File.WriteAllText(sPath & "ahReport" & nDestinationID.ToString & ".cyrefen", ele.SelectSingleNode("Definition").InnerText)

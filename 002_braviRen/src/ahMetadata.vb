@@ -18,12 +18,6 @@ Partial Public Class ahMetadata
         myConnection = MetadataConnection
     End Sub
 
-    Public ReadOnly Property Connection() As DatabaseConnection
-        Get
-            Return myConnection
-        End Get
-    End Property
-
 #Region "Data access helpers"
 
     Private Shared ReadOnly ParameterMarker As New Regex("@(\w+)")
@@ -100,7 +94,7 @@ Partial Public Class ahMetadata
     ''' <summary>
     ''' Runs a query on the metadata database and returns its rows in a table named sTableName.
     ''' </summary>
-    Friend Function GetTable(ByVal sSQL As String, ByVal sTableName As String, ByVal ParamArray Args() As Object) As DataTable
+    Private Function GetTable(ByVal sSQL As String, ByVal sTableName As String, ByVal ParamArray Args() As Object) As DataTable
         Dim con As ahConnection = OpenConnection()
         Try
             Return FillTable(NewCommand(sSQL, con, Args), con, sTableName)
@@ -122,7 +116,7 @@ Partial Public Class ahMetadata
         Return dt.Rows(0)
     End Function
 
-    Friend Function Execute(ByVal sSQL As String, ByVal ParamArray Args() As Object) As Integer
+    Private Function Execute(ByVal sSQL As String, ByVal ParamArray Args() As Object) As Integer
         Dim con As ahConnection = OpenConnection()
         Try
             Return NewCommand(sSQL, con, Args).ExecuteNonQuery()
@@ -131,7 +125,7 @@ Partial Public Class ahMetadata
         End Try
     End Function
 
-    Friend Function GetScalar(ByVal sSQL As String, ByVal ParamArray Args() As Object) As Object
+    Private Function GetScalar(ByVal sSQL As String, ByVal ParamArray Args() As Object) As Object
         Dim con As ahConnection = OpenConnection()
         Try
             Dim o As Object = NewCommand(sSQL, con, Args).ExecuteScalar()
