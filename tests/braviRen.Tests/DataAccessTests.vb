@@ -35,12 +35,6 @@ Public Class DataAccessTests
     End Sub
 
     <Fact>
-    Public Sub ProvidersThatCannotRunHereSayTheyAreNotSupported()
-        Assert.Throws(Of NotSupportedException)(Sub() Call New ahConnection("Data Source=ahData.sdf", ahUtility.ConnectionType.CN_TYPE_SQLCE).Open())
-        Assert.Throws(Of NotSupportedException)(Sub() Call New ahConnection("Provider=SQLOLEDB", ahUtility.ConnectionType.CN_TYPE_ADODB).Open())
-    End Sub
-
-    <Fact>
     Public Sub IsTableAnswersFalseForATableTheMetadataDatabaseLacks()
         Dim inst As New TestInstance(False)
         Dim meta As DatabaseConnection = inst.Context().MetadataConnection

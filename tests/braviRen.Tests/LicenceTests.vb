@@ -4,8 +4,9 @@ Imports System.Xml
 Imports braviRen
 
 ''' <summary>
-''' B15 licensing and encryption. No licence file or key is made here: the only licence file is
-''' the trial the code itself writes when the instance has none.
+''' B15 licensing (the encryption of the scheduler password is checked with the settings, B2). No
+''' licence file or key is made here: the only licence file is the trial the code itself writes
+''' when the instance has none.
 ''' </summary>
 Public Class LicenceTests
 
@@ -42,16 +43,6 @@ Public Class LicenceTests
 
         Assert.Throws(Of LicenseException)(Function() cyrefenLicense10.IsOkToRun(GarlanixProducts.AdHoc))
         Assert.Contains("assignment key and license key do not match", cyrefenLicense10.GetError())
-    End Sub
-
-    <Fact>
-    Public Sub PasswordsAreEncryptedAndDecrypted()
-        Dim sEncrypted As String = ahUtility.GetEncryptedWindowsSchedulerPassword("Schedule 4 me")
-        Assert.NotEqual("Schedule 4 me", sEncrypted)
-        Assert.Equal(sEncrypted, ahUtility.GetEncryptedWindowsSchedulerPassword("Schedule 4 me"))
-        Dim inst As New TestInstance(False)
-        Call New ahSettings().SetConstant("SchedulerPassword", "[" & sEncrypted & "]")
-        Assert.Equal("Schedule 4 me", New ahSettings().SchedulerPassword)
     End Sub
 
     <Fact>
