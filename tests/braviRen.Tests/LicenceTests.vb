@@ -51,7 +51,7 @@ Public Class LicenceTests
         Dim sFile As String = inst.FilePath("users.lic.log")
         File.WriteAllText(sFile, "")
         For Each sUser As String In {"a1b2", "c3d4", "a1b2"}
-            Call New rdUserTracking(sFile, sUser, "110301_000001_Example_20991231").LogUserAuthentication()
+            Call New rdUserTracking(sFile, sUser, "tracked licence").LogUserAuthentication()
         Next
         Dim sContent As String = File.ReadAllText(sFile)
         Assert.Contains("UniqueUserCount=""2""", sContent)
