@@ -1,17 +1,13 @@
 Imports System.IO
 Imports System.Web
-Imports System.Web.Hosting
-Imports System.Web.SessionState
 Imports System.Xml
-Imports MySql.Data.MySqlClient
 
 ''' <summary>
-''' The instance folder that ships with braviRen (002_braviRen/instance), copied to a temporary
-''' folder with its settings pointed at the test databases (the metadata database made from
-''' braviRen's schema script, the report source database, connection 1, from its example script)
-''' and its scheduler server at a free port. The server and account come from AHINTERFACE_DB_HOST,
-''' AHINTERFACE_DB_USER and AHINTERFACE_DB_PASSWORD (default localhost, ci, ci); the databases are
-''' ahinterface_meta_test and ahinterface_src_test.
+''' The instance folder that ships with braviRen (002_braviRen/instance), set up by braviRen's test
+''' host (TestInstance): a temporary copy with its settings pointed at the metadata database made
+''' from braviRen's schema script and at the report source database (connection 1) made from its
+''' example script, here ahinterface_meta_test and ahinterface_src_test, and its scheduler server
+''' at a free port.
 ''' </summary>
 Public Class Instance
     Implements IDisposable
@@ -19,70 +15,30 @@ Public Class Instance
     Public Const MetadataName As String = "ahinterface_meta_test"
     Public Const SourceName As String = "ahinterface_src_test"
 
-    Public ReadOnly Property Folder As String
-
-    Private Shared Function Setting(ByVal sName As String, ByVal sDefault As String) As String
-        Dim s As String = Environment.GetEnvironmentVariable(sName)
-        Return If(String.IsNullOrEmpty(s), sDefault, s)
-    End Function
-
-    Public Shared ReadOnly Property Host As String = Setting("AHINTERFACE_DB_HOST", "localhost")
-    Public Shared ReadOnly Property User As String = Setting("AHINTERFACE_DB_USER", "ci")
-    Public Shared ReadOnly Property Password As String = Setting("AHINTERFACE_DB_PASSWORD", "ci")
-
-    Public Shared Function ConnectionString(ByVal sDatabase As String) As String
-        Return "Server=" & Host & ";User=" & User & ";Password=" & Password & ";" & If(sDatabase Is Nothing, "", "Database=" & sDatabase & ";")
-    End Function
+    Private ReadOnly myHost As TestInstance
 
     Public Sub New()
-        Dim sBase As String = AppDomain.CurrentDomain.BaseDirectory
-        Using con As New MySqlConnection(ConnectionString(Nothing))
-            con.Open()
-            Call New MySqlCommand("DROP DATABASE IF EXISTS " & MetadataName & "; CREATE DATABASE " & MetadataName & ";" &
-                                  "DROP DATABASE IF EXISTS " & SourceName & "; CREATE DATABASE " & SourceName & ";", con).ExecuteNonQuery()
-            con.ChangeDatabase(MetadataName)
-            Call New MySqlScript(con, File.ReadAllText(Path.Combine(sBase, "ahMetadata_CreateUpdate_MySQL.sql"))).Execute()
-            con.ChangeDatabase(SourceName)
-            Call New MySqlScript(con, File.ReadAllText(Path.Combine(sBase, "SourceDatabase_MySQL.sql"))).Execute()
-        End Using
-
-        _Folder = Path.Combine(Path.GetTempPath(), "ahInterface.Tests." & Guid.NewGuid().ToString("N"))
-        CopyFolder(Path.Combine(sBase, "instance"), Folder)
+        myHost = New TestInstance(False, MetadataName, SourceName)
+        ' ahInterface's own code runs without a web host; a test that needs one starts a request.
+        HttpContext.Current = Nothing
         Dim xml As XmlDocument = Settings()
-        For Each sID As String In New String() {"ahMetadata", "1"}
-            Dim con As XmlElement = xml.SelectSingleNode("//Connection[@ID='" & sID & "']")
-            con.SetAttribute("MySqlServer", Host)
-            con.SetAttribute("MySqlUser", User)
-            con.SetAttribute("MySqlPassword", Password)
-            con.SetAttribute("MySqlDatabase", If(sID = "1", SourceName, MetadataName))
-        Next
         ' The scheduler server the test serves listens on a port free on this machine.
         Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         listener.Start()
         CType(xml.SelectSingleNode("//Connection[@ID='GarlanixSchedulerService']"), XmlElement).SetAttribute("Port", CType(listener.LocalEndpoint, Net.IPEndPoint).Port.ToString)
         listener.Stop()
-        xml.Save(SettingsFile)
+        xml.Save(myHost.SettingsFile)
     End Sub
 
-    Private Shared Sub CopyFolder(ByVal sFrom As String, ByVal sTo As String)
-        Directory.CreateDirectory(sTo)
-        For Each sFile As String In Directory.GetFiles(sFrom)
-            File.Copy(sFile, Path.Combine(sTo, Path.GetFileName(sFile)))
-        Next
-        For Each sDir As String In Directory.GetDirectories(sFrom)
-            CopyFolder(sDir, Path.Combine(sTo, Path.GetFileName(sDir)))
-        Next
-    End Sub
-
-    Public ReadOnly Property SettingsFile As String
+    Public ReadOnly Property Folder As String
         Get
-            Return Path.Combine(Folder, "_Definitions", "_Settings.cyrefen")
+            Return myHost.Path
         End Get
     End Property
 
     Public Function Settings() As XmlDocument
         Dim xml As New XmlDocument
-        xml.Load(SettingsFile)
+        xml.Load(myHost.SettingsFile)
         Return xml
     End Function
 
@@ -90,10 +46,7 @@ Public Class Instance
     ''' Runs a statement on the metadata database (rows the tests need that no job writes).
     ''' </summary>
     Public Shared Sub ExecuteOnMetadata(ByVal sSQL As String)
-        Using con As New MySqlConnection(ConnectionString(MetadataName))
-            con.Open()
-            Call New MySqlCommand(sSQL, con).ExecuteNonQuery()
-        End Using
+        MetadataDatabase.Execute(MetadataDatabase.Connection(MetadataName), sSQL)
     End Sub
 
     ''' <summary>
@@ -112,13 +65,7 @@ Public Class Instance
     ''' session on the instance.
     ''' </summary>
     Public Sub NewHttpContext()
-        Dim sAppPath As String = Folder & Path.DirectorySeparatorChar
-        AppDomain.CurrentDomain.SetData(".appPath", sAppPath)
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        Dim ctx As New HttpContext(New SimpleWorkerRequest("/", sAppPath, "default.aspx", "", New StringWriter))
-        SessionStateUtility.AddHttpSessionStateToContext(ctx, New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), New SessionStateItemCollection,
-            New HttpStaticObjectsCollection, 20, True, HttpCookieMode.UseUri, SessionStateMode.InProc, False))
-        HttpContext.Current = ctx
+        myHost.NewHttpContext()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

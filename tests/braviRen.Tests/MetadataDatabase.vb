@@ -7,7 +7,7 @@ Imports MySql.Data.MySqlClient
 ''' </summary>
 Public Class MetadataDatabase
 
-    Private Shared Function Setting(ByVal sName As String, ByVal sDefault As String) As String
+    Friend Shared Function Setting(ByVal sName As String, ByVal sDefault As String) As String
         Dim s As String = Environment.GetEnvironmentVariable(sName)
         Return If(String.IsNullOrEmpty(s), sDefault, s)
     End Function
@@ -24,11 +24,12 @@ Public Class MetadataDatabase
     End Function
 
     ''' <summary>
-    ''' Drops and recreates the database (by default Name) and runs the schema script on it.
+    ''' Drops and recreates the database (by default Name) and runs a script of the test's folder on
+    ''' it (by default the schema script).
     ''' </summary>
-    Public Shared Sub Create(Optional ByVal sName As String = Nothing)
+    Public Shared Sub Create(Optional ByVal sName As String = Nothing, Optional ByVal sScriptFile As String = "ahMetadata_CreateUpdate_MySQL.sql")
         sName = If(sName, Name)
-        Dim sScript As String = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ahMetadata_CreateUpdate_MySQL.sql"))
+        Dim sScript As String = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, sScriptFile))
         Using con As New MySqlConnection(ServerConnectionString())
             con.Open()
             Call New MySqlCommand("DROP DATABASE IF EXISTS `" & sName & "`; CREATE DATABASE `" & sName & "`;", con).ExecuteNonQuery()
@@ -48,5 +49,15 @@ Public Class MetadataDatabase
         db.ConnectionString = ServerConnectionString() & "Database=" & If(sName, Name) & ";"
         Return db
     End Function
+
+    ''' <summary>
+    ''' Runs statements on a database of the server (rows or changes a test needs that no job makes).
+    ''' </summary>
+    Public Shared Sub Execute(ByVal db As braviRen.DatabaseConnection, ByVal sSql As String)
+        Using con As New MySqlConnection(db.ConnectionString)
+            con.Open()
+            Call New MySqlCommand(sSql, con).ExecuteNonQuery()
+        End Using
+    End Sub
 
 End Class

@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Xml
-Imports MySql.Data.MySqlClient
 Imports braviRen
 
 ''' <summary>
@@ -51,10 +50,7 @@ Public Class StorageTests
     Public Sub ExternalDefinitionStoreKeepsTheReportsBuiltDefinition()
         Dim inst As New TestInstance()
         Dim ctx As DatabaseContext = inst.Context()
-        Using con As New MySqlConnection(ctx.MetadataConnection.ConnectionString)
-            con.Open()
-            Call New MySqlCommand("CREATE TABLE ReportDefinitions (ReportID VARCHAR(100) NOT NULL PRIMARY KEY, ReportDef LONGTEXT)", con).ExecuteNonQuery()
-        End Using
+        MetadataDatabase.Execute(ctx.MetadataConnection, "CREATE TABLE ReportDefinitions (ReportID VARCHAR(100) NOT NULL PRIMARY KEY, ReportDef LONGTEXT)")
         Dim xml As New XmlDocument
         xml.Load(inst.SettingsFile)
         Dim defs As XmlElement = xml.CreateElement("ExternalDefs")

@@ -3,13 +3,12 @@ Imports System.Web
 Imports System.Web.Hosting
 Imports System.Web.SessionState
 Imports System.Xml
-Imports MySql.Data.MySqlClient
 Imports braviRen
 
 ''' <summary>
 ''' Plays the host's part for a test: copies the instance folder that ships with braviRen to a new
 ''' temporary folder, points its settings at the test databases (metadata database from
-''' MetadataDatabase, source database BRAVIREN_SRC_NAME, default braviren_src_test), sets
+''' MetadataDatabase, source database by default BRAVIREN_SRC_NAME, else braviren_src_test), sets
 ''' ahUtility.InstancePhysicalPath to the copy and gives the thread an HttpContext whose
 ''' application path is the copy, with a session and application state.
 ''' </summary>
@@ -18,39 +17,31 @@ Public Class TestInstance
     Public ReadOnly Path As String
     ''' <summary>The name of this instance's metadata database.</summary>
     Public ReadOnly MetaName As String
+    ''' <summary>The name of the report source database (connection 1).</summary>
+    Public ReadOnly SourceName As String
     Public Property CustomersID As Integer
     Public Property OrdersID As Integer
     ''' <summary>Column IDs of the registered source tables by "Table.Column".</summary>
     Public ReadOnly ColumnIDs As New Dictionary(Of String, Integer)
 
-    Private Shared bSourceCreated As Boolean = False
-
-    Public Shared ReadOnly Property SourceName As String
-        Get
-            Dim s As String = Environment.GetEnvironmentVariable("BRAVIREN_SRC_NAME")
-            Return If(String.IsNullOrEmpty(s), "braviren_src_test", s)
-        End Get
-    End Property
-
-    Private Shared Function Setting(ByVal sName As String, ByVal sDefault As String) As String
-        Dim s As String = Environment.GetEnvironmentVariable(sName)
-        Return If(String.IsNullOrEmpty(s), sDefault, s)
-    End Function
+    ''' <summary>The source databases made in this run.</summary>
+    Private Shared ReadOnly ourSources As New List(Of String)
 
     ''' <summary>
     ''' A fresh instance copy and metadata database; the source database is made once per run.
     ''' With bRegisterSource the source tables are registered in the metadata as the admin tool
     ''' does it (ahMetadata.InsertObject/InsertColumn).
     ''' </summary>
-    Public Sub New(Optional ByVal bRegisterSource As Boolean = True, Optional ByVal sMetaName As String = Nothing)
+    Public Sub New(Optional ByVal bRegisterSource As Boolean = True, Optional ByVal sMetaName As String = Nothing, Optional ByVal sSourceName As String = Nothing)
         MetaName = If(sMetaName, MetadataDatabase.Name)
+        SourceName = If(sSourceName, MetadataDatabase.Setting("BRAVIREN_SRC_NAME", "braviren_src_test"))
         ' The databases are made before the request exists: the MySQL client reads its
         ' configuration once, and outside a web host it must not look for a web.config.
         HttpContext.Current = Nothing
         MetadataDatabase.Create(MetaName)
-        If Not bSourceCreated Then
-            CreateSourceDatabase()
-            bSourceCreated = True
+        If Not ourSources.Contains(SourceName) Then
+            MetadataDatabase.Create(SourceName, "SourceDatabase_MySQL.sql")
+            ourSources.Add(SourceName)
         End If
         If bRegisterSource Then RegisterSource()
         Path = IO.Path.Combine(IO.Path.GetTempPath(), "braviren_" & Guid.NewGuid().ToString("N"))
@@ -81,9 +72,9 @@ Public Class TestInstance
         xml.Load(SettingsFile)
         For Each sID As String In New String() {"ahMetadata", "1"}
             Dim con As XmlElement = xml.SelectSingleNode("//Connection[@ID='" & sID & "']")
-            con.SetAttribute("MySqlServer", Setting("BRAVIREN_DB_HOST", "localhost"))
-            con.SetAttribute("MySqlUser", Setting("BRAVIREN_DB_USER", "ci"))
-            con.SetAttribute("MySqlPassword", Setting("BRAVIREN_DB_PASSWORD", "ci"))
+            con.SetAttribute("MySqlServer", MetadataDatabase.Setting("BRAVIREN_DB_HOST", "localhost"))
+            con.SetAttribute("MySqlUser", MetadataDatabase.Setting("BRAVIREN_DB_USER", "ci"))
+            con.SetAttribute("MySqlPassword", MetadataDatabase.Setting("BRAVIREN_DB_PASSWORD", "ci"))
             con.SetAttribute("MySqlDatabase", If(sID = "1", SourceName, MetaName))
         Next
         xml.Save(SettingsFile)
@@ -123,25 +114,11 @@ Public Class TestInstance
         End Function
     End Class
 
-    Private Shared Sub CreateSourceDatabase()
-        Dim sScript As String = File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SourceDatabase_MySQL.sql"))
-        Using con As New MySqlConnection("Server=" & Setting("BRAVIREN_DB_HOST", "localhost") & ";User=" & Setting("BRAVIREN_DB_USER", "ci") &
-                                         ";Password=" & Setting("BRAVIREN_DB_PASSWORD", "ci") & ";")
-            con.Open()
-            Call New MySqlCommand("DROP DATABASE IF EXISTS `" & SourceName & "`; CREATE DATABASE `" & SourceName & "`;", con).ExecuteNonQuery()
-            con.ChangeDatabase(SourceName)
-            Call New MySqlScript(con, sScript).Execute()
-        End Using
-    End Sub
-
     ''' <summary>
     ''' Registers the source database (ID 1) and its two tables with their columns.
     ''' </summary>
     Private Sub RegisterSource()
-        Using con As New MySqlConnection(MetadataDatabase.Connection(MetaName).ConnectionString)
-            con.Open()
-            Call New MySqlCommand("INSERT INTO SourceDatabase (DatabaseID, Description) VALUES (1, 'Sales')", con).ExecuteNonQuery()
-        End Using
+        MetadataDatabase.Execute(MetadataDatabase.Connection(MetaName), "INSERT INTO SourceDatabase (DatabaseID, Description) VALUES (1, 'Sales')")
         Dim md As New ahMetadata(MetadataDatabase.Connection(MetaName))
         CustomersID = AddTable(md, "Customers", {"CustomerID", "Integer"}, {"CompanyName", "VarChar"}, {"Country", "VarChar"}, {"CreditLimit", "Decimal"})
         OrdersID = AddTable(md, "Orders", {"OrderID", "Integer"}, {"CustomerID", "Integer"}, {"OrderDate", "DBDate"}, {"Amount", "Decimal"})
