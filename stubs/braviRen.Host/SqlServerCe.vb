@@ -12,10 +12,6 @@ Namespace Global.System.Data.SqlServerCe
 
         Private myConnectionString As String
 
-        Public Sub New()
-            Me.New("")
-        End Sub
-
         Public Sub New(ByVal connectionString As String)
             myConnectionString = connectionString
         End Sub
@@ -82,9 +78,6 @@ Namespace Global.System.Data.SqlServerCe
         Public Property Connection As SqlCeConnection
         Public Property CommandTimeout As Integer = 30
         Public Property CommandType As CommandType = CommandType.Text
-
-        Public Sub New()
-        End Sub
 
         Public Sub New(ByVal commandText As String, ByVal connection As SqlCeConnection)
             Me.CommandText = commandText

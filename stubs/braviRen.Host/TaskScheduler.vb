@@ -16,10 +16,6 @@ Namespace TaskScheduler
     Public Class ScheduledTasks
         Private ReadOnly myFolder As String
 
-        Public Sub New()
-            Me.New("", "", "")
-        End Sub
-
         Public Sub New(ByVal accountName As String, ByVal password As String)
             Me.New("", accountName, password)
         End Sub
