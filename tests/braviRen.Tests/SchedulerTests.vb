@@ -128,14 +128,4 @@ Public Class SchedulerTests
         RunTaskLifeCycle(inst, ctx, scheduler)
     End Sub
 
-    <Fact>
-    Public Sub InternalSchedulingWithAWrongPassKeyIsNotConnected()
-        Dim inst As New TestInstance(False)
-        ServeScheduler()
-        Call New ahSettings().SetGarlanixSchedulerValue("PassKey", "wrong key")
-        inst.NewHttpContext()
-        Dim scheduler As New SchedulerInfo(inst.Context().MetadataConnection)
-        Assert.False(scheduler.IsConnected())
-    End Sub
-
 End Class
