@@ -89,19 +89,26 @@ namespace Setup
 
         public static bool ForceDbUpgrade { get; set; }
 
-        /// <summary>The thumbprint the database's dbo.Thumbprint() returns; null where there is none.</summary>
-        public static string OldThumbprint
+        // The database as it was before this run changed it: read on the first question, which
+        // MakeDatabaseUpgrade asks while the install sequence is being built.
+        static readonly Lazy<bool> _databaseExisted = new Lazy<bool>(() => DatabaseExists(DbName));
+        static readonly Lazy<string> _oldThumbprint = new Lazy<string>(ReadThumbprint);
+
+        /// <summary>Whether the database existed before the sequences ran.</summary>
+        public static bool DatabaseExisted { get { return _databaseExisted.Value; } }
+
+        /// <summary>The thumbprint dbo.Thumbprint() returned before the sequences ran; null where there was none.</summary>
+        public static string OldThumbprint { get { return _oldThumbprint.Value; } }
+
+        static string ReadThumbprint()
         {
-            get
+            try
             {
-                try
-                {
-                    return DatabaseExists(DbName) ? (string)Connection.Server.Scalar(DbName, "select dbo.Thumbprint()") : null;
-                }
-                catch (InvalidOperationException)
-                {
-                    return null;
-                }
+                return DatabaseExisted ? (string)Connection.Server.Scalar(DbName, "select dbo.Thumbprint()") : null;
+            }
+            catch (InvalidOperationException)
+            {
+                return null;
             }
         }
 
@@ -190,6 +197,7 @@ namespace Setup
         public bool DoUpgrade { get { return GlobalSetupBase.DoUpgrade; } }
         public Product NewProduct { get { return EnterpriseSetupBase.NewProduct; } }
         public string DbName { get { return GlobalSetupBase.DbName; } }
-        public bool DatabaseExists(string db) { return GlobalSetupBase.DatabaseExists(db); }
+        /// <summary>For this run's database, whether it existed before the sequences ran.</summary>
+        public bool DatabaseExists(string db) { return db == DbName ? EnterpriseSetupBase.DatabaseExisted : GlobalSetupBase.DatabaseExists(db); }
     }
 }

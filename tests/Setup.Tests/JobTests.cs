@@ -45,6 +45,8 @@ namespace Setup.Tests
             Assert.Equal("/LM/W3SVC/1/ROOT", (string)_m.State("iis.xml").Element("Application").Attribute("site"));
             Assert.Equal("1.0.0.0", (string)_m.State("arp.xml").Element("Entry").Attribute("DisplayVersion"));
             Assert.Contains("create database", _m.SqlLog);
+            Assert.Contains("create fulltext catalog", _m.SqlLog);
+            Assert.Null(_m.Setting("s3", "LandingPage.Completed"));
         }
 
         [Fact]
@@ -71,6 +73,20 @@ namespace Setup.Tests
             var result = _m.Setup("s4b", "/Quiet", "/Upgrade");
             Assert.Equal(0, result.ExitCode);
             Assert.DoesNotContain("Build database", result.Out);
+            Assert.DoesNotContain("Configure full-text search", result.Out);
+        }
+
+        [Fact]
+        public void S4_UpgradeFromAnotherThumbprintBuildsTheDatabaseAndConfiguresFullTextSearch()
+        {
+            _m.Install("s4c");
+            var state = _m.State("sqlserver.xml");
+            state.Descendants("Database").Single(d => (string)d.Attribute("name") == "s4c").Element("Function").SetAttributeValue("value", "elvira-db-0");
+            _m.SaveState("sqlserver.xml", state);
+            var result = _m.Setup("s4c", "/Quiet", "/Upgrade");
+            Assert.Equal(0, result.ExitCode);
+            Assert.Contains("Build database s4c", result.Out);
+            Assert.Contains("Configure full-text search", result.Out);
         }
 
         [Fact]
