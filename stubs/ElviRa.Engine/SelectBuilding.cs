@@ -36,8 +36,6 @@ namespace ElviRa.Meta
         public virtual AssetJoin ProjectionMain => SelectionMain;
         public virtual FromClause Correlation => null;
 
-        public IList<SelectedAttribute> SelectedAttributes => _selected;
-
         /// <summary>
         /// Where the selection writes its keys for the projection; made on first use.
         /// </summary>
