@@ -99,6 +99,15 @@ sort: [-Name]
     }
 
     [Fact]
+    public void PlainValuesInAnUpdateAreSet()
+    {
+        Run("AssetType: Story\nName: Plain\n");
+        var result = Run("oid: " + Only("Story", "Plain").Oid.Momentless.Token + "\nupdate:\n  Description: set plainly\n");
+        Assert.Equal(1, (int)result["AssetsModified"]["Count"]);
+        Assert.Equal("set plainly", Only("Story", "Plain", "Description").GetAttributeValue("Description"));
+    }
+
+    [Fact]
     public void FailuresAreReportedPerCommandAndTheRestRuns()
     {
         var result = Run(@"

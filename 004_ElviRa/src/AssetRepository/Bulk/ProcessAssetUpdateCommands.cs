@@ -73,6 +73,10 @@ namespace ElviRa.AssetRepository.Bulk
                 {
                     ProcessTypeSpecificUpdates(asset.Oid, attribDef, valueNode, services, metaModel);
                 }
+                else
+                {
+                    valuesToAdd.AddRange(valueNode.GetScalarValuesFromNode());
+                }
 
                 // Adds run before removes, so a value listed in both ends up removed.
                 AddAttributeValues(asset, valuesToAdd, attribDef, services, metaModel);
