@@ -16,7 +16,7 @@ namespace ElviRa
         private readonly IDictionary<Pair<IAssetType, IAssetType>, Entry> _entries;
 
         public ContextMap(string token, IMetaModel meta) =>
-            _entries = ((token == null) ? null : token.Split('|').Select(s => new Entry(s, meta)).ToDictionary(entry => entry.Key())) ?? EmptyDictionary<Pair<IAssetType, IAssetType>, Entry>.Default;
+            _entries = (string.IsNullOrEmpty(token) ? null : token.Split('|').Select(s => new Entry(s, meta)).ToDictionary(entry => entry.Key())) ?? EmptyDictionary<Pair<IAssetType, IAssetType>, Entry>.Default;
 
         public IAttributeDefinition this[IAssetType contextType, IAssetType targetType] =>
             _entries.TryGetValue(new Pair<IAssetType, IAssetType>(contextType, targetType), out var result) ?
