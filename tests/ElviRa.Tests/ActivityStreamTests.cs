@@ -66,6 +66,10 @@ public class ActivityStreamTests
         var anchor = activities[1].Body.id;
         Assert.Equal(new[] { "Created Story:6" }, Summaries(service.GetActivities("Story:6", anchor, DirectionFilter.Back, 10, new Verb[0], Member(101))));
         Assert.Equal(new[] { "Closed Story:6", "Updated Story:6" }, Summaries(service.GetActivities("Story:6", anchor, DirectionFilter.Forward, 10, new Verb[0], Member(101))));
+
+        // Saved after the anchor, but it happened before it.
+        service.SaveActivities("Story:6", new[] { Activity(Verb.Created, 0, "Story:6") });
+        Assert.Equal(new[] { "Created Story:6", "Created Story:6" }, Summaries(service.GetActivities("Story:6", anchor, DirectionFilter.Back, 10, new Verb[0], Member(101))));
     }
 
     [Fact]

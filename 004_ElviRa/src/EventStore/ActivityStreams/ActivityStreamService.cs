@@ -88,11 +88,11 @@ namespace ElviRa.EventStore.ActivityStreams {
 			if(activityStreamId != null) {
 				if(direction == DirectionFilter.Back) {
 					select.Where(activityStream["DateOccurred"] <= anchorDate);
-					select.Where(activityStream["ActivityStreamId"] < activityStreamId.Value);
+					select.Where(Predicate.Or(activityStream["DateOccurred"] < anchorDate, activityStream["ActivityStreamId"] < activityStreamId.Value));
 				}
 				else {
 					select.Where(activityStream["DateOccurred"] >= anchorDate);
-					select.Where(activityStream["ActivityStreamId"] > activityStreamId.Value);
+					select.Where(Predicate.Or(activityStream["DateOccurred"] > anchorDate, activityStream["ActivityStreamId"] > activityStreamId.Value));
 				}
 			}
 			else {
