@@ -304,9 +304,9 @@ namespace ElviRa.EventStore.MetaStream {
         }
 
         private IAttributeDefinition GetDisplayAttr(IAttributeDefinition attr) {
-            // Single-value attributes return DisplayByAttribute, which may be null; callers filter
-            // or then fall back to the attribute itself.
-            if (!attr.IsMultivalue) return attr.DisplayByAttribute;
+            // Single-value attributes return DisplayByAttribute, or the attribute itself when none
+            // is defined.
+            if (!attr.IsMultivalue) return attr.DisplayByAttribute ?? attr;
             return attr.RelatedAssetType == null
                     ? attr.DisplayByAttribute ?? attr
                     : attr.AssetType.GetAttributeDefinition(attr.Name + "." + attr.RelatedAssetType.DefaultDisplayByAttribute.Name);
