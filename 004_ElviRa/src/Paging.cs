@@ -124,7 +124,7 @@ namespace ElviRa
                     return 1;
                 }
 
-                return (Total + Size - 1) / Size;
+                return (int)(((long)Total + Size - 1) / Size);
             }
         }
 
