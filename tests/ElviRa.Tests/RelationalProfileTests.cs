@@ -35,6 +35,7 @@ public class RelationalProfileTests
         Assert.Equal("3", loaded["Board/Columns"].Value);
         Assert.Equal("dark", loaded["Theme"].Value);
         Assert.Null(Load("/Member/8").RootProfile["Theme"].Value);
+        Assert.Equal("dark", Load("/").RootProfile["Member/7/Theme"].Value);
     }
 
     [Fact]

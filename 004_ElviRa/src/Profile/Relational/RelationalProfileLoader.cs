@@ -22,7 +22,7 @@ namespace ElviRa.Profile.Relational {
             _root = root;
             _rootDepth = 0;
             foreach (var c in root) {
-                if (c == '/')
+                if (c == '/' && root.Length > 1)
                     ++_rootDepth;
             }
         }
