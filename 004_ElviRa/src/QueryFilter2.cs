@@ -30,7 +30,7 @@ namespace ElviRa
             var term = (IQueryFilterTerm)value;
             // A child group of the other kind is wrapped in parentheses so its separators do not
             // mix with this group's; attribute terms and groups of the same kind print bare.
-            return (term.TermType != TermType && term.TermType != TermType.Entry) ? "(" + term.Token + ")" : term.Token;
+            return (term.TermType != TermType && term.TermType != TermType.Attribute) ? "(" + term.Token + ")" : term.Token;
         }
 
         public void AddExistsTerm(bool polarity, IAttributeDefinition attribdef) =>

@@ -12,7 +12,7 @@ public class QueryBuildingTests
     [Fact]
     public void QueryPartsReadFromTokensAndWriteBackUnchanged()
     {
-        const string filter = "Name='a\\'b','c'&(Estimate<'3')|(-Owners)&Scope.Name~='x'";
+        const string filter = "Name='a\\'b','c'&Estimate<'3'|-Owners&Scope.Name~='x'";
         Assert.Equal(filter, new QueryFilter2(filter, Story).Token);
         Assert.Equal("-Story.Estimate,Story.Name", OrderBy.FromToken("-Story.Estimate,Story.Name", Story).Token);
         Assert.Equal("10,5,23", new Paging("10,5,23").Token);
@@ -46,7 +46,7 @@ public class QueryBuildingTests
         var or = Assert.Single(filter.Terms);
         Assert.Equal(TermType.Or, or.TermType);
         Assert.Equal(TermType.And, Assert.IsAssignableFrom<IQueryFilter>(or).Terms.First().TermType);
-        const string written = "((Name='a')&(Estimate>'1'))|(Number='B-1')";
+        const string written = "(Name='a'&Estimate>'1')|Number='B-1'";
         Assert.Equal(written, filter.Token);
         Assert.Equal(written, new QueryFilter2(written, Story).Token);
     }
