@@ -168,7 +168,7 @@ namespace ElviRa
             if (Values == null)
                 return true;
 
-            // Compares as sets in one direction only; order and counts are ignored.
+            // Compares as sets in both directions; order and counts are ignored.
             foreach (var val in Values)
             {
                 if (!values.Values.Contains(val))
@@ -177,10 +177,18 @@ namespace ElviRa
                 }
             }
 
+            foreach (var val in values.Values)
+            {
+                if (!Values.Contains(val))
+                {
+                    return false;
+                }
+            }
+
             return true;
         }
 
-        public override int GetHashCode() => HashCode.Hash(Polarity, HashCode.HashAll(Values));
+        public override int GetHashCode() => HashCode.Hash(Polarity, Values == null ? 0 : 1);
     }
 
     public class QueryFind
