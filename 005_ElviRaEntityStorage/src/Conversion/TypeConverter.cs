@@ -52,9 +52,10 @@ namespace ElviRa.EntityStorage.Conversion {
 		}
 
 		public TypeConverter(List<Assembly> assemblies) {
-			_assemblies = assemblies;
-			// Adds to the caller's list, so the caller sees the list change.
+			_assemblies = new List<Assembly>();
+			// Copies the caller's list; this assembly is scanned first, so the caller's converters can override the built-ins.
 			_assemblies.Add(Assembly.GetExecutingAssembly());
+			_assemblies.AddRange(assemblies);
 		}
 
 		private IDictionary<Type, IConverter> Map {
@@ -118,8 +119,7 @@ namespace ElviRa.EntityStorage.Conversion {
 
 		public string ToString(object input) {
 			try {
-				// A null input throws here, and the catch then throws again while reading
-				// input.GetType().
+				// A null input throws here, and the catch reports it as a conversion error.
 				for(Type curr = input.GetType(); curr != null; curr = curr.BaseType) {
 					if(Map.ContainsKey(curr)) {
 						return Map[curr].ToString(input);
@@ -128,7 +128,7 @@ namespace ElviRa.EntityStorage.Conversion {
 
 				throw new KeyNotFoundException(input.GetType().FullName + " and base types not found in type-map");
 			} catch(Exception e) {
-				throw new ConversionException(input.GetType().Name + " cannot be converted to string", e);
+				throw new ConversionException((input == null ? "null" : input.GetType().Name) + " cannot be converted to string", e);
 			}
 		}
 	}
