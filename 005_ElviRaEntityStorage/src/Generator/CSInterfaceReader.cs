@@ -19,8 +19,8 @@ namespace ElviRa.EntityStorage.Generator {
 		private CompilerResults _interfaceResults;
 
 		/// <summary>
-		/// Cached after first access; AddCode and AddFile clear the compiled assembly but not this
-		/// list, so types read earlier are returned again.
+		/// Cached after first access; AddCode, AddFile and AddNamespace clear the compiled assembly
+		/// and this list, so the types are read again.
 		/// </summary>
 		public IEnumerable<Type> Types {
 			get {
@@ -45,6 +45,7 @@ namespace ElviRa.EntityStorage.Generator {
 		/// Registering an assembly also adds it and its dependencies as compiler references.
 		/// </summary>
 		public void AddNamespace(Assembly asm, string ns) {
+			MarkInterfaceAssemblyDirty();
 			ReferenceManager.AddReference(asm);
 			_namespaces.Add(new KeyValuePair<Assembly, string>(asm, ns));
 		}
@@ -84,6 +85,7 @@ namespace ElviRa.EntityStorage.Generator {
 
 		private void MarkInterfaceAssemblyDirty() {
 			_interfaceResults = null;
+			_types = null;
 		}
 
 		private IList<Type> GetCompiledTypes(CompilerResults results) {
