@@ -47,5 +47,13 @@ namespace ElviRa.EntityStorage.Generator
             return inputType.FullName;
         }
 
+        /// <summary>
+        /// Escapes backslashes and double quotes so the text can stand inside a C# string literal.
+        /// </summary>
+        protected static string EscapeLiteral(string text)
+        {
+            return text.Replace("\\", "\\\\").Replace("\"", "\\\"");
+        }
+
     }
 }

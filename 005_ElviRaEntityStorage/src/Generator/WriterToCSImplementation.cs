@@ -67,6 +67,22 @@ namespace ElviRa.EntityStorage.Generator
             return type.ID;
         }
 
+        private static IEnumerable<TypeDef> GetAllBases(TypeDef type)
+        {
+            var bases = new List<TypeDef>();
+            foreach (var baseType in type.Bases)
+            {
+                if (!bases.Contains(baseType))
+                    bases.Add(baseType);
+                foreach (var ancestor in GetAllBases(baseType))
+                {
+                    if (!bases.Contains(ancestor))
+                        bases.Add(ancestor);
+                }
+            }
+            return bases;
+        }
+
         /// <summary>
         /// Collects the type's own properties first and then those of every base, recursively, so
         /// the class implements every inherited member.
@@ -143,18 +159,18 @@ namespace ElviRa.EntityStorage.Generator
             interfaces.Add(GetFullName(type));
             interfaces.Add(GetBackdoorName(type));
 
-            // Each base type adds both its public interface and its backdoor interface, so casts
-            // to a base's backdoor in other generated code succeed on this class.
-            foreach (var baseType in type.Bases)
+            // Each base type, direct or inherited, adds both its public interface and its backdoor
+            // interface, so casts to a base's backdoor in other generated code succeed on this class.
+            foreach (var baseType in GetAllBases(type))
             {
                 interfaces.Add(GetFullName(baseType));
                 interfaces.Add(GetBackdoorName(baseType));
             }
             writer.WriteLine("[ElviRa.EntityStorage.ImplementsEntity(typeof({0}))]", GetFullName(type));
             if (!string.IsNullOrEmpty(type.Description))
-                writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", type.Description);
+                writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", EscapeLiteral(type.Description));
             if (!string.IsNullOrEmpty(type.Category))
-                writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", type.Category);
+                writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", EscapeLiteral(type.Category));
 
             writer.WriteLine("internal sealed class {0} : {1}", GetImplementationName(type), string.Join(",", interfaces.ToArray()));
             writer.WriteLine("{");
@@ -264,9 +280,9 @@ namespace ElviRa.EntityStorage.Generator
 
             writer.WriteLine("private {0} _{1};", typeName, prop.Name);
             if (!string.IsNullOrEmpty(prop.Description))
-                writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", prop.Description);
+                writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", EscapeLiteral(prop.Description));
             if (!string.IsNullOrEmpty(prop.Category))
-                writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", prop.Category);
+                writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", EscapeLiteral(prop.Category));
 
             writer.WriteLine("public {0} {1}", typeName, prop.Name);
             writer.WriteLine("{");
@@ -312,9 +328,9 @@ namespace ElviRa.EntityStorage.Generator
 
             writer.WriteLine("private ElviRa.EntityStorage.Impl.ValueVector<{0}> _{1};", typeName, prop.Name);
             if (!string.IsNullOrEmpty(prop.Description))
-                writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", prop.Description);
+                writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", EscapeLiteral(prop.Description));
             if (!string.IsNullOrEmpty(prop.Category))
-                writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", prop.Category);
+                writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", EscapeLiteral(prop.Category));
 
             writer.WriteLine("public ElviRa.EntityStorage.Vector<{0}> {1}", typeName, prop.Name);
             writer.WriteLine("{");
@@ -329,9 +345,9 @@ namespace ElviRa.EntityStorage.Generator
 
             writer.WriteLine("private {0} _{1};", GetFullName(prop.RelatedType), prop.Name);
             if (!string.IsNullOrEmpty(prop.Description))
-                writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", prop.Description);
+                writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", EscapeLiteral(prop.Description));
             if (!string.IsNullOrEmpty(prop.Category))
-                writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", prop.Category);
+                writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", EscapeLiteral(prop.Category));
 
             writer.WriteLine("public {0} {1}", GetFullName(prop.RelatedType), prop.Name);
             writer.WriteLine("{");
@@ -395,9 +411,9 @@ namespace ElviRa.EntityStorage.Generator
             // call the reciprocal member belonging to this property.
             writer.WriteLine("private readonly {0}Vector _{0};", prop.Name);
             if (!string.IsNullOrEmpty(prop.Description))
-                writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", prop.Description);
+                writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", EscapeLiteral(prop.Description));
             if (!string.IsNullOrEmpty(prop.Category))
-                writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", prop.Category);
+                writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", EscapeLiteral(prop.Category));
             writer.WriteLine("public ElviRa.EntityStorage.Vector<{0}> {1}", GetFullName(prop.ContainedEntityType), prop.Name);
             writer.WriteLine("{");
             writer.WriteLine("get {{ return _{0}; }}", prop.Name);
@@ -448,9 +464,9 @@ namespace ElviRa.EntityStorage.Generator
 
             writer.WriteLine("private {0}Index _{0};", prop.Name);
             if (!string.IsNullOrEmpty(prop.Description))
-                writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", prop.Description);
+                writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", EscapeLiteral(prop.Description));
             if (!string.IsNullOrEmpty(prop.Category))
-                writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", prop.Category);
+                writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", EscapeLiteral(prop.Category));
 
             var keyTypeName = ResolveTypeName(prop.Key.ValueType);
 
