@@ -67,12 +67,12 @@ namespace ElviRa.EntityStorage.Generator {
 				bases.Add("ElviRa.EntityStorage.IEntity");
 
 			writer.WriteLine("[ElviRa.EntityStorage.Entity]");
-			// Description, category and names are inserted between quotes as they stand, so a
-			// quote or backslash in them yields source that will not compile.
+			// Description and category are escaped before they are inserted between quotes; names
+			// are inserted as they stand.
 			if(!string.IsNullOrEmpty(type.Description))
-				writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", type.Description);
+				writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", EscapeLiteral(type.Description));
 			if(!string.IsNullOrEmpty(type.Category))
-				writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", type.Category);
+				writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", EscapeLiteral(type.Category));
 			if(type.ShortHand.Count > 0) {
 				var tmp=new List<PropDef>(type.ShortHand);
 				var shortNames = new List<string>();
@@ -111,17 +111,17 @@ namespace ElviRa.EntityStorage.Generator {
 			if(prop.Indexes.Count > 0)
 				writer.WriteLine("[ElviRa.EntityStorage.Indexable]");
 			if(!string.IsNullOrEmpty(prop.Description))
-				writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", prop.Description);
+				writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", EscapeLiteral(prop.Description));
 			if(!string.IsNullOrEmpty(prop.Category))
-				writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", prop.Category);
+				writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", EscapeLiteral(prop.Category));
 			writer.WriteLine("{0} {1} {{ get; set; }}", ResolveTypeName(prop.ValueType), prop.Name);
 		}
 
 		private static void Write(ValueVectorPropDef prop, TextWriter writer) {
 			if (!string.IsNullOrEmpty(prop.Description))
-				writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", prop.Description);
+				writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", EscapeLiteral(prop.Description));
 			if (!string.IsNullOrEmpty(prop.Category))
-				writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", prop.Category);
+				writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", EscapeLiteral(prop.Category));
 			writer.WriteLine("ElviRa.EntityStorage.Vector<{0}> {1} {{ get; }}", ResolveTypeName(prop.ContainedType), prop.Name);
 		}
 
@@ -129,9 +129,9 @@ namespace ElviRa.EntityStorage.Generator {
 			if(prop.Reciprocal != null)
 				writer.WriteLine("[ElviRa.EntityStorage.Reciprocal(\"{0}\")]", prop.Reciprocal.Name);
 			if (!string.IsNullOrEmpty(prop.Description))
-				writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", prop.Description);
+				writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", EscapeLiteral(prop.Description));
 			if (!string.IsNullOrEmpty(prop.Category))
-				writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", prop.Category);
+				writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", EscapeLiteral(prop.Category));
 			writer.WriteLine("{0} {1} {{ get; set; }}", GetFullName(prop.RelatedType), prop.Name);
 		}
 
@@ -139,9 +139,9 @@ namespace ElviRa.EntityStorage.Generator {
 			if(prop.Reciprocal != null)
 				writer.WriteLine("[ElviRa.EntityStorage.Reciprocal(\"{0}\")]", prop.Reciprocal.Name);
 			if (!string.IsNullOrEmpty(prop.Description))
-				writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", prop.Description);
+				writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", EscapeLiteral(prop.Description));
 			if (!string.IsNullOrEmpty(prop.Category))
-				writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", prop.Category);
+				writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", EscapeLiteral(prop.Category));
 			writer.WriteLine("ElviRa.EntityStorage.Vector<{0}> {1} {{ get; }}", GetFullName(prop.ContainedEntityType), prop.Name);
 		}
 
@@ -149,9 +149,9 @@ namespace ElviRa.EntityStorage.Generator {
 			if(prop.Reciprocal != null)
 				writer.WriteLine("[ElviRa.EntityStorage.Reciprocal(\"{0}\")]", prop.Reciprocal.Name);
 			if (!string.IsNullOrEmpty(prop.Description))
-				writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", prop.Description);
+				writer.WriteLine("[System.ComponentModel.Description(\"{0}\")]", EscapeLiteral(prop.Description));
 			if (!string.IsNullOrEmpty(prop.Category))
-				writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", prop.Category);
+				writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", EscapeLiteral(prop.Category));
 			// The index key name and its value type both come from the key property on the indexed
 			// type.
 			writer.WriteLine("[ElviRa.EntityStorage.IndexBy(\"{0}\")]", prop.Key.Name);
