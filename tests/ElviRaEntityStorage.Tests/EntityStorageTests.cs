@@ -276,6 +276,18 @@ public class EntityStorageTests
         Assert.Null(index.Key);
     }
 
+    [Fact]
+    public void InsertingAnItemBeforeItsLeftNeighbourMovesIt()
+    {
+        IEntitySpace space = new EntitySpace(Map);
+        var key = space.New<SimplePropDef>("k");
+        var indexes = new[] { "a", "b", "c" }.Select(id => space.New<EntityIndexPropDef>(id)).ToArray();
+        foreach (var index in indexes)
+            key.Indexes.Add(index);
+        key.Indexes.Insert(1, indexes[2]);
+        Assert.Equal(new[] { "a", "c", "b" }, key.Indexes.Select(index => index.ID));
+    }
+
     [Theory, InlineData(false), InlineData(true)]
     public void RenamedPropertyIsRekeyedInItsOwnersIndex(bool generated)
     {

@@ -78,9 +78,9 @@ namespace ElviRa.EntityStorage.Impl
 		{
 			if (value == null) throw new ArgumentNullException(nameof(value));
 			int existingValueIndex = IndexOf(value);
-			// An item already at index, or right after it, would end where it is, so nothing
+			// An item already at index, or right before it, would end where it is, so nothing
 			// changes and nothing is announced.
-			if (existingValueIndex == index || existingValueIndex == index + 1) return;
+			if (existingValueIndex == index || existingValueIndex == index - 1) return;
 			if (existingValueIndex >= 0)
 			{
 				RemoveAt(existingValueIndex);
