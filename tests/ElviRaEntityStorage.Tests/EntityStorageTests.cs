@@ -62,7 +62,7 @@ public class EntityStorageTests
         string.Join(",", builder.EntitySpace.Get<PropDef>().Select(p => p.ID).OrderBy(id => id));
 
     [Fact]
-    public void E1_MapsInterfaceNamesToImplementations()
+    public void MapsInterfaceNamesToImplementations()
     {
         Assert.True(typeof(TypeDef).IsAssignableFrom(Map.GetImplementation("TypeDef")));
         Assert.Throws<UnknownEntityTypeException>(() => Map.GetImplementation("Nope"));
@@ -70,7 +70,7 @@ public class EntityStorageTests
     }
 
     [Fact]
-    public void E2_SpaceStoresQueriesAndTracksChanges()
+    public void SpaceStoresQueriesAndTracksChanges()
     {
         IEntitySpace space = new EntitySpace(Map);
         var t = space.New<TypeDef>("t");
@@ -92,7 +92,7 @@ public class EntityStorageTests
     }
 
     [Fact]
-    public void E3_ParsesEsonIntoLinkedEntities()
+    public void ParsesEsonIntoLinkedEntities()
     {
         var t = Parse(Model).Get<TypeDef>("t");
         var title = (SimplePropDef)t.Properties["Title"];
@@ -102,7 +102,7 @@ public class EntityStorageTests
     }
 
     [Fact]
-    public void E4_WritesEntitiesAsEsonThatReadsBack()
+    public void WritesEntitiesAsEsonThatReadsBack()
     {
         string text = Write(Parse(Model));
         Assert.StartsWith("t=TypeDef{Name:Task", text);
@@ -112,7 +112,7 @@ public class EntityStorageTests
     enum Size { Small, [EnumAlternate("L")] Large }
 
     [Fact]
-    public void E5_ConvertsValuesBothWays()
+    public void ConvertsValuesBothWays()
     {
         Assert.Equal(42, Conv.FromString("42", typeof(int)));
         Assert.Null(Conv.FromString("", typeof(int?)));
@@ -126,7 +126,7 @@ public class EntityStorageTests
     }
 
     [Fact]
-    public void E6_BuildsTypeModelFromMetaXmlEsonAndInterfaces()
+    public void BuildsTypeModelFromMetaXmlEsonAndInterfaces()
     {
         var fromXml = new BuilderFromMetaXml(MetaXml, false);
         var task = fromXml.EntitySpace.Get<TypeDef>("M.Task");
@@ -145,7 +145,7 @@ public class EntityStorageTests
     }
 
     [Fact]
-    public void E7_GeneratesImplementationInterfacesAndMetaXmlFromAModel()
+    public void GeneratesImplementationInterfacesAndMetaXmlFromAModel()
     {
         var t = Parse(Model, map: GeneratedMap.Value).Get<TypeDef>("t");
         Assert.Same(t, t.Properties["Title"].Owner);
@@ -164,7 +164,7 @@ public class EntityStorageTests
     }
 
     [Fact]
-    public void E8_ViewsAListOfIdsAsEntities()
+    public void ViewsAListOfIdsAsEntities()
     {
         var space = Parse("u = TypeDef { Name: U } " + Model);
         var ids = new ValueVector<string>((IEntityRepository)space);

@@ -18,7 +18,7 @@ namespace Setup.Tests
         public void Dispose() { _m.Dispose(); }
 
         [Fact]
-        public void S2_QuietModeTakesItsValuesFromTheCommandLine()
+        public void QuietModeTakesItsValuesFromTheCommandLine()
         {
             var result = _m.Setup("s2", "/Quiet", "/Install", "/WebApp=pm", "/WebDir=" + _m.WebDir("s2"), "/DbName=s2db", "/HostName=pm.example", "/SmtpHostName=mail.example");
             Assert.Equal(0, result.ExitCode);
@@ -31,7 +31,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S3_InstallCopiesTheWebAppAndSetsUpDatabaseRegistryAndEntries()
+        public void InstallCopiesTheWebAppAndSetsUpDatabaseRegistryAndEntries()
         {
             _m.Install("s3");
             Assert.True(File.Exists(Path.Combine(_m.WebDir("s3"), "Default.aspx")));
@@ -50,7 +50,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S4_UpgradeKeepsStableValuesAndReplacesTheDatabaseUserAndBuild()
+        public void UpgradeKeepsStableValuesAndReplacesTheDatabaseUserAndBuild()
         {
             _m.Install("s4");
             string signingKey = _m.AppSetting("s4", "ElviRa.Web.Authenticator.SigningKey");
@@ -67,7 +67,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S4_UpgradeSkipsTheDatabaseBuildWhenThumbprintsMatch()
+        public void UpgradeSkipsTheDatabaseBuildWhenThumbprintsMatch()
         {
             _m.Install("s4b");
             var result = _m.Setup("s4b", "/Quiet", "/Upgrade");
@@ -77,7 +77,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S4_UpgradeFromAnotherThumbprintBuildsTheDatabaseAndConfiguresFullTextSearch()
+        public void UpgradeFromAnotherThumbprintBuildsTheDatabaseAndConfiguresFullTextSearch()
         {
             _m.Install("s4c");
             var state = _m.State("sqlserver.xml");
@@ -90,7 +90,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S5_UninstallRemovesEverythingTheInstallLeft()
+        public void UninstallRemovesEverythingTheInstallLeft()
         {
             _m.Install("s5");
             var result = _m.Setup("s5", "/Quiet", "/Uninstall", "/DeleteDatabase");
@@ -105,7 +105,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S6_DeploySharedStaticCopiesTheStaticContentFolders()
+        public void DeploySharedStaticCopiesTheStaticContentFolders()
         {
             var result = _m.Setup("/Quiet", "/DeploySharedStatic=shared");
             Assert.Equal(0, result.ExitCode);
@@ -116,7 +116,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S6_InstallWithSharedStaticPointsTheInstanceAtIt()
+        public void InstallWithSharedStaticPointsTheInstanceAtIt()
         {
             _m.Install("s6", "/SharedStatic=shared");
             Assert.Equal("shared/1.0.0.0", _m.AppSetting("s6", "SharedStatic"));
@@ -125,7 +125,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S7_IntegratedAuthSetsAdminAndAnUpgradeChangesIt()
+        public void IntegratedAuthSetsAdminAndAnUpgradeChangesIt()
         {
             _m.Install("s7", "/AuthMode=IIS", @"/AdminUsername=CORP\boss");
             Assert.Equal("Windows", (string)_m.WebConfig("s7").Descendants("authentication").Single().Attribute("mode"));
@@ -139,14 +139,14 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S8_FeatureGuidanceChoiceIsSavedToTheDatabase()
+        public void FeatureGuidanceChoiceIsSavedToTheDatabase()
         {
             _m.Install("s8", "/FeatureGuidanceEnabled");
             Assert.Equal("True", _m.Setting("s8", "FeatureGuidance.Enabled"));
         }
 
         [Fact]
-        public async Task S9_SampleDataIsPostedToTheInstalledWebApp()
+        public async Task SampleDataIsPostedToTheInstalledWebApp()
         {
             int port = new Random().Next(20000, 40000);
             _m.SaveState("iis.xml", new XElement("Iis", new XElement("Site", new XAttribute("id", 1), new XAttribute("name", "Default Web Site"),
@@ -172,14 +172,14 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S9_SampleDataFailureIsOnlyAWarning()
+        public void SampleDataFailureIsOnlyAWarning()
         {
             var result = _m.Install("s9b", "/LoadSampleData");
             Assert.Contains("WARNING: Failed to import sample data.  Setup will continue.", result.Out);
         }
 
         [Fact]
-        public void S10_SigningKeyFromTheCommandLineAndAGeneratedInstanceId()
+        public void SigningKeyFromTheCommandLineAndAGeneratedInstanceId()
         {
             _m.Install("s10", "/SigningKey=00ff00ff");
             Assert.Equal("00ff00ff", _m.AppSetting("s10", "ElviRa.Web.Authenticator.SigningKey"));
@@ -189,7 +189,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S11_ErrorLogGoesToFilesOrForHostedInstancesToTheDatabase()
+        public void ErrorLogGoesToFilesOrForHostedInstancesToTheDatabase()
         {
             _m.Install("s11");
             var errorLog = _m.WebConfig("s11").Descendants("errorLog").Single();
@@ -205,7 +205,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S12_GacAndNgenAreInstalledAndUninstalledWithTheLastInstance()
+        public void GacAndNgenAreInstalledAndUninstalledWithTheLastInstance()
         {
             _m.Install("s12", "/GacNgen");
             var gac = _m.State("gac.xml");
@@ -220,7 +220,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S13_EditionFixupsAndSchemaTagsComeFromTheConfigSections()
+        public void EditionFixupsAndSchemaTagsComeFromTheConfigSections()
         {
             _m.Install("s13");
             Assert.Equal("Enterprise", _m.AppSetting("s13", "Edition"));
@@ -229,7 +229,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S14_TrialLicenseStepRunsOnInstallButMakesNoLicense()
+        public void TrialLicenseStepRunsOnInstallButMakesNoLicense()
         {
             var result = _m.Install("s14");
             Assert.Contains("Install trial license", result.Out);
@@ -238,7 +238,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S15_AFailedStepRollsBackAndExitsWith3()
+        public void AFailedStepRollsBackAndExitsWith3()
         {
             File.WriteAllText(Path.Combine(_m.Root, "file"), "");
             var result = _m.Setup("s15", "/Quiet", "/Install", "/WebDir=" + Path.Combine(_m.Root, "file", "www"));

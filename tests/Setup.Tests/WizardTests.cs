@@ -75,7 +75,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S1_WizardShowsEveryInstallPageAndCancelExitsWith1()
+        public void WizardShowsEveryInstallPageAndCancelExitsWith1()
         {
             var pages = new List<string>();
             string ready;
@@ -92,7 +92,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S1_WizardShowsTheUpgradeAndUninstallPagesOfAnInstance()
+        public void WizardShowsTheUpgradeAndUninstallPagesOfAnInstance()
         {
             using (var key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(GlobalSetupBase.InstancesKey + @"\wizard2"))
             {
@@ -120,7 +120,7 @@ namespace Setup.Tests
         }
 
         [Fact]
-        public void S14_AgreementPageKeepsNextDisabledUntilAcceptedAndOnlyOnInstall()
+        public void AgreementPageKeepsNextDisabledUntilAcceptedAndOnlyOnInstall()
         {
             var agreement = new AgreementWizard(GlobalSetupBase.FormInfo, new EnterpriseSetupContext());
             var sequence = new Sequence("Setup");

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The metadata of the report source database: tables, views, virtual views, catalogs, role access
-''' to them and relationships (jobs A6-A12).
+''' to them and relationships.
 ''' </summary>
 <Collection("Instance")>
 Public Class DataObjectTests
@@ -40,7 +40,7 @@ Public Class DataObjectTests
     End Function
 
     <Fact>
-    Public Sub A6_UtilityChecks()
+    Public Sub UtilityChecks()
         Assert.False(ah.IsUnique("GroupName", "default", "GroupID", -1, "UserGroups"))
         Assert.True(ah.IsUnique("GroupName", "default", "GroupID", 1, "UserGroups"))
         Assert.False(ah.IsAdHocApp(myInstance.Folder))
@@ -56,7 +56,7 @@ Public Class DataObjectTests
     End Sub
 
     <Fact>
-    Public Sub A7_DatabaseMetadataIsReadBack()
+    Public Sub DatabaseMetadataIsReadBack()
         Dim ids() As Integer = AddTable("Customers", "CustomerID", "CompanyName")
         Assert.Contains(ah.GetDatabaseList().Rows.Cast(Of DataRow), Function(dr) CInt(dr("DatabaseID")) = 1)
         Assert.Contains(ah.GetObjects(1).Rows.Cast(Of DataRow), Function(dr) CInt(dr("ObjectID")) = ids(0))
@@ -70,7 +70,7 @@ Public Class DataObjectTests
     End Sub
 
     <Fact>
-    Public Sub A8_TablesAndTheirColumnsAreAddedChangedAndRemoved()
+    Public Sub TablesAndTheirColumnsAreAddedChangedAndRemoved()
         Dim sMessage As String = ""
         Dim ids() As Integer = AddTable("Orders", "OrderID", "Amount")
         ah.UpdateObject(ids(0), "Sales orders", "ord", "Every order", sMessage)
@@ -96,7 +96,7 @@ Public Class DataObjectTests
     End Sub
 
     <Fact>
-    Public Sub A9_RoleAccessToObjectsAndColumns()
+    Public Sub RoleAccessToObjectsAndColumns()
         Dim ids() As Integer = AddTable("Customers", "CustomerID", "CompanyName", "Country")
         Assert.Equal("Full", ah.GetObjectAccess(ids(0), 1))
         ah.RemoveColumnAccess(ids(3), 1)
@@ -113,7 +113,7 @@ Public Class DataObjectTests
     End Sub
 
     <Fact>
-    Public Sub A10_VirtualViewsAreDefinedByASelectOnTheSource()
+    Public Sub VirtualViewsAreDefinedByASelectOnTheSource()
         Dim sMessage As String = ""
         Const sQuery As String = "SELECT Country, COUNT(*) AS Customers FROM Customers GROUP BY Country"
         Assert.True(ah.TestVirtualViewQuery(sQuery, 1, sMessage), sMessage)
@@ -147,7 +147,7 @@ Public Class DataObjectTests
     End Sub
 
     <Fact>
-    Public Sub A11_CatalogsJoinObjectsThroughRelationships()
+    Public Sub CatalogsJoinObjectsThroughRelationships()
         Dim sMessage As String = ""
         Dim customers() As Integer = AddTable("Customers", "CustomerID", "CompanyName")
         Dim orders() As Integer = AddTable("Orders", "OrderID", "CustomerID")
@@ -190,7 +190,7 @@ Public Class DataObjectTests
     End Sub
 
     <Fact>
-    Public Sub A12_RelationshipsJoinColumnPairs()
+    Public Sub RelationshipsJoinColumnPairs()
         Dim sMessage As String = ""
         Dim customers() As Integer = AddTable("Customers", "CustomerID", "Country")
         Dim orders() As Integer = AddTable("Orders", "CustomerID", "OrderID")

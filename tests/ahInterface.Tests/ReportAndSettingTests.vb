@@ -5,8 +5,7 @@ Imports System.Runtime.Remoting.Channels
 Imports System.Runtime.Remoting.Channels.Tcp
 
 ''' <summary>
-''' Synchronization packages, reports and folders, upgrade, session parameters and the scheduler
-''' (jobs A13-A17).
+''' Synchronization packages, reports and folders, upgrade, session parameters and the scheduler.
 ''' </summary>
 <Collection("Instance")>
 Public Class ReportAndSettingTests
@@ -20,7 +19,7 @@ Public Class ReportAndSettingTests
     End Sub
 
     <Fact>
-    Public Sub A13_ASynchronizationPackageCarriesElementsIntoTheDestinationOrganization()
+    Public Sub ASynchronizationPackageCarriesElementsIntoTheDestinationOrganization()
         Dim sMessage As String = ""
         Dim nGroupID As Integer = ah.CreateOrganization("Head office", "", "", sMessage)
         Dim nBranchID As Integer = ah.CreateOrganization("Branch office", "", "", sMessage)
@@ -38,7 +37,7 @@ Public Class ReportAndSettingTests
     End Sub
 
     <Fact>
-    Public Sub A14_ReportsAndFoldersOfAUserAreListedAndBrokenReportsRebuilt()
+    Public Sub ReportsAndFoldersOfAUserAreListedAndBrokenReportsRebuilt()
         Dim sMessage As String = ""
         Instance.ExecuteOnMetadata("INSERT INTO Folders (FolderID, FolderName, ParentFolderID, FolderType, UserID, GroupID) VALUES " &
                                    "(901, 'Shared', 0, 3, 0, 0), (902, 'Mine', 0, 1, 1, 1), (903, 'Theirs', 0, 1, 999, 1)")
@@ -62,7 +61,7 @@ Public Class ReportAndSettingTests
     End Sub
 
     <Fact>
-    Public Sub A16_SessionParametersHaveDefaultsAndOrganizationAndUserValues()
+    Public Sub SessionParametersHaveDefaultsAndOrganizationAndUserValues()
         Dim sMessage As String = ""
         Dim bUsesDefault As Boolean
         Dim nID As Integer = ah.InsertGlobalSessionParameter("Region", "North", 2, sMessage)
@@ -108,7 +107,7 @@ Public Class ReportAndSettingTests
     End Sub
 
     <Fact>
-    Public Sub A15_UpgradeRestoresTheMetadataAndTheRightsAndGoesThroughTheReports()
+    Public Sub UpgradeRestoresTheMetadataAndTheRightsAndGoesThroughTheReports()
         Dim sMessage As String = ""
         Instance.ExecuteOnMetadata("DELETE FROM PermissionRights WHERE PermissionID = 1 AND RightID = 13; ALTER TABLE ReportSchedules DROP COLUMN Method")
         Assert.Equal(braviRen.ahUpgradeJAVA.E_MetaDBStatus.EM_Old, New braviRen.ahUpgradeJAVA().IsDBUpToDate())
@@ -165,7 +164,7 @@ Public Class ReportAndSettingTests
     End Function
 
     <Fact>
-    Public Sub A17_SchedulerChecksAndThePasswordOfTheWindowsScheduler()
+    Public Sub SchedulerChecksAndThePasswordOfTheWindowsScheduler()
         Dim sMessage As String = ""
         Dim eleScheduler As XmlElement = myInstance.Settings().SelectSingleNode("//Connection[@ID='GarlanixSchedulerService']")
         Dim sPort As String = eleScheduler.GetAttribute("Port")

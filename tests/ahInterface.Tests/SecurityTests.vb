@@ -1,5 +1,5 @@
 ''' <summary>
-''' Organizations, permissions, roles, users and the links between them (jobs A1-A5).
+''' Organizations, permissions, roles, users and the links between them.
 ''' </summary>
 <Collection("Instance")>
 Public Class SecurityTests
@@ -11,7 +11,7 @@ Public Class SecurityTests
     End Sub
 
     <Fact>
-    Public Sub A1_OrganizationsAreCreatedUpdatedListedAndRemoved()
+    Public Sub OrganizationsAreCreatedUpdatedListedAndRemoved()
         Dim sMessage As String = ""
         Dim nID As Integer = ah.CreateOrganization("North", "Northern office", "Blue", sMessage)
         Assert.True(nID > 1, sMessage)
@@ -23,7 +23,7 @@ Public Class SecurityTests
     End Sub
 
     <Fact>
-    Public Sub A2_PermissionPackagesHoldTheirRights()
+    Public Sub PermissionPackagesHoldTheirRights()
         Dim sMessage As String = ""
         Dim nID As Integer = ah.CreatePermission("Exporting", "Export only", New String() {"RB_XLS", "RB_PDF"}, sMessage)
         Assert.True(nID > 0, sMessage)
@@ -40,7 +40,7 @@ Public Class SecurityTests
     End Function
 
     <Fact>
-    Public Sub A3_RolesAreCreatedWithTheirLinksUpdatedAndRemoved()
+    Public Sub RolesAreCreatedWithTheirLinksUpdatedAndRemoved()
         Dim sMessage As String = ""
         Dim nGroupID As Integer = ah.CreateOrganization("Roles Org", "", "", sMessage)
         Dim nRoleID As Integer = ah.CreateRole("Analyst", "Reads reports", {"Report Viewing"}, {"Admin"}, {"1"}, {"Roles Org"}, sMessage)
@@ -56,7 +56,7 @@ Public Class SecurityTests
     End Sub
 
     <Fact>
-    Public Sub A4_UsersAreCreatedUpdatedAndRemoved()
+    Public Sub UsersAreCreatedUpdatedAndRemoved()
         Dim sMessage As String = ""
         Dim nGroupID As Integer = ah.CreateOrganization("Users Org", "", "", sMessage)
         Dim nRoleID As Integer = ah.CreateRole("Viewer", "", {"Report Viewing"}, {}, {}, {"Users Org"}, sMessage)
@@ -76,7 +76,7 @@ Public Class SecurityTests
     End Sub
 
     <Fact>
-    Public Sub A5_AvailableAndAssignedListsSplitByTheLinks()
+    Public Sub AvailableAndAssignedListsSplitByTheLinks()
         Dim sMessage As String = ""
         Dim nGroupID As Integer = ah.CreateOrganization("Links Org", "", "", sMessage)
         Dim nRoleID As Integer = ah.CreateRole("Linked", "", {"Report Design"}, {}, {}, {"Links Org"}, sMessage)

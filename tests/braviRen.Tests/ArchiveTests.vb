@@ -2,7 +2,7 @@ Imports System.IO
 Imports braviRen
 
 ''' <summary>
-''' B9 managed reports and report archives.
+''' Managed reports and report archives.
 ''' </summary>
 Public Class ArchiveTests
 

@@ -3,7 +3,7 @@ Imports System.Xml
 Imports braviRen
 
 ''' <summary>
-''' B8 dashboards: panels over saved reports, built into a definition and loaded back.
+''' Dashboards: panels over saved reports, built into a definition and loaded back.
 ''' </summary>
 Public Class DashboardTests
 

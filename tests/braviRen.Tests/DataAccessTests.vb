@@ -1,7 +1,7 @@
 Imports braviRen
 
 ''' <summary>
-''' B3 data access through the part's provider wrappers.
+''' Data access through the part's provider wrappers.
 ''' </summary>
 Public Class DataAccessTests
 

@@ -2,8 +2,8 @@ Imports System.Xml
 Imports braviRen
 
 ''' <summary>
-''' B1 instance context and connection discovery, B2 settings (with the scheduler password they
-''' keep encrypted, B15).
+''' Instance context and connection discovery, settings (with the scheduler password they
+''' keep encrypted).
 ''' </summary>
 Public Class InstanceTests
 

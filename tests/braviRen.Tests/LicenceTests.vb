@@ -4,7 +4,7 @@ Imports System.Xml
 Imports braviRen
 
 ''' <summary>
-''' B15 licensing (the encryption of the scheduler password is checked with the settings, B2). No
+''' Licensing (the encryption of the scheduler password is checked with the settings). No
 ''' licence file or key is made here: the only licence file is the trial the code itself writes
 ''' when the instance has none.
 ''' </summary>

@@ -5,7 +5,7 @@ Imports System.Xml
 Imports braviRen
 
 ''' <summary>
-''' B14 logging of user actions, the error log and the profile provider.
+''' Logging of user actions, the error log and the profile provider.
 ''' </summary>
 Public Class LoggingTests
 

@@ -3,7 +3,7 @@ Imports System.Xml
 Imports braviRen
 
 ''' <summary>
-''' B6 report definition model, B7 report definition building.
+''' Report definition model, report definition building.
 ''' </summary>
 Public Class ReportTests
 

@@ -7,7 +7,7 @@ Imports MySql.Data.MySqlClient
 Imports braviRen
 
 ''' <summary>
-''' B10 scheduling through SchedulerInfo: the Windows path on the task scheduler stand-in and the
+''' Scheduling through SchedulerInfo: the Windows path on the task scheduler stand-in and the
 ''' Internal path on the scheduler server stand-in, which the test serves over .NET Remoting TCP on
 ''' loopback with the port and pass key of the instance settings.
 ''' </summary>

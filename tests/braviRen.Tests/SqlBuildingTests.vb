@@ -2,7 +2,7 @@ Imports System.Data.OleDb
 Imports braviRen
 
 ''' <summary>
-''' B4 SQL building for the source databases, B5 the dialect SQL resources.
+''' SQL building for the source databases, the dialect SQL resources.
 ''' </summary>
 Public Class SqlBuildingTests
 

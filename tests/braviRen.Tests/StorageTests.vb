@@ -3,7 +3,7 @@ Imports System.Xml
 Imports braviRen
 
 ''' <summary>
-''' B13 file and definition storage: report definitions in the instance folder, and in a table of
+''' File and definition storage: report definitions in the instance folder, and in a table of
 ''' a database when the settings name an external definition store.
 ''' </summary>
 Public Class StorageTests

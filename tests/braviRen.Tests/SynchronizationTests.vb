@@ -3,7 +3,7 @@ Imports System.Xml
 Imports braviRen
 
 ''' <summary>
-''' B11 synchronization packages: an organization's user and report moved to another instance.
+''' Synchronization packages: an organization's user and report moved to another instance.
 ''' </summary>
 Public Class SynchronizationTests
 

@@ -3,7 +3,7 @@ Imports System.Xml
 Imports braviRen
 
 ''' <summary>
-''' B12 upgrade of the metadata database, the settings and the reports.
+''' Upgrade of the metadata database, the settings and the reports.
 ''' </summary>
 Public Class UpgradeTests
 
