@@ -82,7 +82,7 @@ Partial Public Class NewReportBuilder
                 arrLinkParams = LabelColumn.LinkParams
             End If
 
-            ' DE11617 - Making sure that if time period is on, the relevant column (which will be bound to a pattern) exists at the beginning of the sort order
+            ' Making sure that if time period is on, the relevant column (which will be bound to a pattern) exists at the beginning of the sort order
             If (ahUtility.GetDataCategory(.CrosstabColumn.DataType) = ahUtility.DataCategory.DateTime) AndAlso Not (String.IsNullOrEmpty(.CTHeaderTimePeriod)) Then
                 Dim tmpTimePeriodColumn As System.Xml.XmlElement
                 tmpTimePeriodColumn = xmlDoc.CreateElement("TimePeriodColumn")
@@ -268,7 +268,7 @@ Partial Public Class NewReportBuilder
             ctlMain = CType(ctlCrosstabTable.SelectSingleNode("CrosstabTableValueColumns"), System.Xml.XmlElement)
             Counter = 0
             For Each ValueColumn In .ValueColumns
-                ' DE9903 - Setting reference to the column XML in order to use it later for management of the first sort order and copying of the summary column properly.
+                ' Setting reference to the column XML in order to use it later for management of the first sort order and copying of the summary column properly.
                 divNew = CType(ctlMain.CloneNode(True), System.Xml.XmlElement)
                 divNew.SetAttribute("ID", "CValCol" & Counter.ToString)
                 ' Set the column alignment.
@@ -677,7 +677,7 @@ Partial Public Class NewReportBuilder
                 ctlCrosstabTable.RemoveChild(divNew2)
             End If
 
-            ' DE11011 - Changing the format for column name preservation.
+            ' Changing the format for column name preservation.
             divMiniNew = CType(ctlCrosstabTable.SelectSingleNode(".//CrosstabTableValueColumns[@Header='@Data.rdCrosstabColumn~']"), System.Xml.XmlElement)
             If Not IsNothing(divMiniNew) Then
                 If .CTHeaderTimePeriod = "FirstDayOfQuarter" Then
@@ -699,7 +699,7 @@ Partial Public Class NewReportBuilder
             ' needs more than one label column and ShowExpandCollapse.
             If .CrosstabTitle <> "" And Layer = 0 Then DefineContentTitle(.CrosstabTitle, "", divMainNew)
             If .LabelColumns.Count > 1 AndAlso Layer = 0 AndAlso Metadata.ShowExpandCollapse Then
-                ' Bug 12657 - Multi-level label columns are turned on, allow for expand/collapse.
+                ' Multi-level label columns are turned on, allow for expand/collapse.
                 Dim eltControls As System.Xml.XmlElement
                 eltControls = GetExpandCollapseAllOption(xmlDoc)
                 ' Nodes from xmlDoc belong to another document and must be imported into xmlRpt

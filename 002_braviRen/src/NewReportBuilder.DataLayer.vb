@@ -101,7 +101,6 @@ Partial Public Class NewReportBuilder
             End If
         Next
 
-        'PMT-975
         eleDataLayer.SetAttribute("HandleQuotesInTokens", "True")
 
         ' Only table content records its data source. Each ID is followed by a comma, so after IDs
@@ -353,7 +352,6 @@ Partial Public Class NewReportBuilder
         '
         'Runtime Parameters
 
-        ''Issue 8746 Define Datalayer logic does not handle Is Not Inque properly.
         Dim prms As ngParameterCollection = Metadata.Parameters
 
         For Each prm As ngParameter In prms
@@ -370,7 +368,7 @@ Partial Public Class NewReportBuilder
                     ' Informix parameters with control type "db" always ignore time, whatever
                     ' prm.IgnoreTime says.
                     If prm.Column.ParentObject.Database.DatabaseType = ahUtility.DatabaseType.DB_TYPE_INFORMIX And prm.ControlType = "db" Then
-                        'bug#14553 ignore Time is set as True for Informix DB
+                        'Ignore time is set as True for Informix DB
                         sql.AddCriterion(CalcColumn, sCompareAndClause, sOperator, ParamValues, False, True, True, sParamLevel, False)
                     Else
                         sql.AddCriterion(CalcColumn, sCompareAndClause, sOperator, ParamValues, False, True, prm.IgnoreTime, sParamLevel, False)
@@ -380,7 +378,7 @@ Partial Public Class NewReportBuilder
                     regCol.FriendlyName = prm.RuntimeParameterName
 
                     If prm.Column.ParentObject.Database.DatabaseType = ahUtility.DatabaseType.DB_TYPE_INFORMIX And prm.ControlType = "db" Then
-                        'bug#14553 ignore Time is set as True for Informix DB
+                        'Ignore time is set as True for Informix DB
                         sql.AddCriterion(regCol, sCompareAndClause, sOperator, ParamValues, False, True, True, sParamLevel, False)
                     Else
                         sql.AddCriterion(regCol, sCompareAndClause, sOperator, ParamValues, False, True, prm.IgnoreTime, sParamLevel, False)
@@ -446,8 +444,6 @@ Partial Public Class NewReportBuilder
         ' to sql.
         sSource = sql.Output(Nothing, False)
 
-        ' Fixed Bug 6029
-        ' Fixed Bug 10188
         Dim sqlParams As ArrayList
         sqlParams = sql.GetSQLParameters
         ' sql.UseParamValues decides how the parameters are written. They are placed relative to

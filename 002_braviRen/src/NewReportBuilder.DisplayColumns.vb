@@ -97,7 +97,7 @@ Partial Public Class NewReportBuilder
         End If
 
 
-        If IsMobile And dcol.Scale = "px" Then sWidth = "" 'when width is set in pixel, let the system use default width instead of set with value of width from designer. Otherwise the content would be too crammed on mobile devices. See Task #1367
+        If IsMobile And dcol.Scale = "px" Then sWidth = "" 'when width is set in pixel, let the system use default width instead of set with value of width from designer. Otherwise the content would be too crammed on mobile devices.
 
         Dim sFormat As String
         Dim sSortType As String
@@ -280,7 +280,7 @@ Partial Public Class NewReportBuilder
 
         ' Without a label, no Excel format, link, conditional style, cell chart or sort is added.
         If bIncludeLabel Then
-            eleLabel.SetAttribute("ID", sColAlias) 'Persist personalization settings in a customer layout - TT6403
+            eleLabel.SetAttribute("ID", sColAlias) 'Persist personalization settings in a customer layout
             eleLabel.SetAttribute("Caption", "@Data." & sColAlias & "~")
             Dim sDTCFormat As String = sFormat
             If Metadata.FormatExcel(sSortType) Then
@@ -398,7 +398,7 @@ Partial Public Class NewReportBuilder
                     End Select
                 End If
 
-                If bHasSort Then 'Both dBtnSort.Visible = and chkSort <> 0 ? Apparently not -- See #1721. Saved var's in Metadata.Column are unrelated to the UI.
+                If bHasSort Then 'Both dBtnSort.Visible = and chkSort <> 0 ? Apparently not. Saved var's in Metadata.Column are unrelated to the UI.
                     Dim eleInteractive As XmlElement = xmlDoc.CreateElement("DataColumnSort")
                     eleDTC.AppendChild(eleInteractive)
                     eleInteractive.SetAttribute("DataColumn", sColAlias)
@@ -415,7 +415,7 @@ Partial Public Class NewReportBuilder
     ''' </summary>
     Private Sub RemoveGroupDetail(Optional bRemoveMoreInfoRow As Boolean = True)
         Dim eleDT As XmlNode
-        Dim eleDTC As XmlNode 'Ts2674 Grouping and Aggregations - Default table content
+        Dim eleDTC As XmlNode 'Grouping and Aggregations - Default table content
         eleDT = xmlDoc.SelectSingleNode("//*/DataTable[@ahFeature='ahDataTable']")
         If IsNothing(eleDT) = True Then
             Throw New Exception("The DataTable element was not found in Definition xml.")

@@ -224,7 +224,7 @@ Partial Public Class NewReportBuilder
             DefineContentTitle(htm.Title, "", eleELT)
         End If
 
-        'RD-2851 Heatmap Map is too fuzzy, In-line report and widget actions add and image
+        'Heatmap Map is too fuzzy, In-line report and widget actions add and image
         Dim sIsEnhancedResolutionHeatmap As String
         sIsEnhancedResolutionHeatmap = ahUtility.NewSettings.GetConstant("rdShowChartAsChartCanvas", True)
         ' Any value other than "False" replaces the chart with the element returned by
@@ -236,7 +236,6 @@ Partial Public Class NewReportBuilder
 
         'import the element and add to the report
         eleELT.AppendChild(xmlRpt.ImportNode(eleChart, True))
-        'RD-4440
         'replace the ahCommentLineBreak with a single line break in the data section
         'straight import of the eleChart element replaces the ahCommentLineBreak in the data section 
         'with "ahCommentLineBreak from the chart element - no line break appends after the chart, and shows up as text
@@ -258,7 +257,7 @@ Partial Public Class NewReportBuilder
 
         Dim sID As String = gcol.ColumnAlias
         Dim sHeader As String = dcol.Header
-        '12/30/14 Added this for RD-4429 - Aggregate Column should honor aggregation label in group
+        'Aggregate Column should honor aggregation label in group
         'By default, we use the dcol.Header because gcol.AggregationLabel may be an empty value
         'It will get a value if the user has changed the aggregation name from SUM(Price) or sum(Price) to a custom label
         If gcol.AggregationLabel <> String.Empty Then sHeader = gcol.AggregationLabel
@@ -441,7 +440,6 @@ Partial Public Class NewReportBuilder
         Dim nSummaryIndex As Integer = 0
         Dim nAggregationCalcIndex As Integer = 0
         Dim eleLabel As XmlElement
-        '8/20/14 added header for RD-3959 and RD-3958 (Warehouse)
         Dim sColAlias As String
         Dim sID As String
         ' The alias is chosen in this order: an explicit ColAlias, then the calculation alias for
@@ -449,7 +447,7 @@ Partial Public Class NewReportBuilder
         If ColAlias <> String.Empty Then
             sColAlias = ColAlias
         Else
-            '12/08/14 For RD-4005, If the column is a calculation we need to use the CalcAlias
+            'If the column is a calculation we need to use the CalcAlias
             If dcol.ColumnType = AHDataSourceColumn.ColumnDefinitionType.CT_CALCULATED Then
                 sColAlias = dcol.CalculationColumnAlias
             Else
@@ -526,7 +524,6 @@ Partial Public Class NewReportBuilder
             Else  'End if Aggregation.Calculation
                 eleSmryAggregat = eleDataLayer.OwnerDocument.CreateElement("AggregateColumn")
                 eleSmryAggregat.SetAttribute("AggregateColumn", sColAlias)
-                'RD-5452
                 'need a special mapping for count distinct/unique/categories and mean deviations because SQL code requires something different
                 'also mean absolute deviation for Calculations uses the agg column though
                 'changed AggregateColumn.SQLAggregation to TranslateAggregation
@@ -588,13 +585,12 @@ Partial Public Class NewReportBuilder
         Dim nSummaryIndex As Integer = 0
         Dim nAggregationCalcIndex As Integer = 0
         Dim eleLabel As XmlElement
-        '8/20/14 Added header to this for RD-3959
         Dim sColAlias As String
         Dim sID As String
         If ColAlias <> String.Empty Then
             sColAlias = ColAlias
         Else
-            '12/08/14 For RD-4005, If the column is a calculation we need to use the CalcAlias
+            'If the column is a calculation we need to use the CalcAlias
             If dcol.ColumnType = AHDataSourceColumn.ColumnDefinitionType.CT_CALCULATED Then
                 sColAlias = dcol.CalculationColumnAlias
             Else
@@ -646,14 +642,13 @@ Partial Public Class NewReportBuilder
             Else  'End if Aggregation.Calculation
                 eleGrpAggregat = eleGroupFilter.OwnerDocument.CreateElement("GroupAggregateColumn")
                 eleGrpAggregat.SetAttribute("AggregateColumn", sColAlias)
-                'RD-5452
                 'changed AggregateColumn.SQLAggregation to TranslateAggregation
                 sAggregateFunc = TranslateAggregation(nSummary.Aggregation.ToString)
                 eleGrpAggregat.SetAttribute("AggregateFunction", sAggregateFunc)
                 Dim nColumnType As OleDbType = dcol.DataType
                 Dim sColType As String = System.Enum.GetName(GetType(IDisplayableColumn.SortType), ahUtility.TranslateDisplayDataType(nColumnType))
                 eleGrpAggregat.SetAttribute("DataType", sColType)
-                '12/8/14 Changed to use SortIndex for RD-4005
+                '12/8/14 Changed to use SortIndex
                 'And don't add Layer to it.  The ColumnIndex will correspond to the correct column on the layer because of the DataColumn summary column
 
                 sID = "gsmry" & Metadata.ActiveContentIndex.ToString & sColAlias & "_" & nColumnIndex.ToString & "_" & nSummaryIndex.ToString

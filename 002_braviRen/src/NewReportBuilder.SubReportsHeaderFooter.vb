@@ -92,7 +92,7 @@ Partial Public Class NewReportBuilder
 				End If
 
 			Case ahUtility.ContentType.CT_Crosstab
-				' Set the width of the crosstab rows to 100%. CC-4242
+				' Set the width of the crosstab rows to 100%.
 				Dim xCrosstabRows As XmlElement = xmlRpt.DocumentElement.SelectSingleNode("//*/Division[@ID='Report']/Rows[@Class='tblCenter']")
 				If Not IsNothing(xCrosstabRows) Then
 					xCrosstabRows.SetAttribute("Width", "100")
@@ -533,7 +533,7 @@ AddMsg:
 			Dim xDataSection As XmlElement = xmlRpt.DocumentElement.SelectSingleNode("//*/Division[@ID='DataSection']")
 			xDataSection.AppendChild(xmlRpt.ImportNode(xLblLabelParent, True))
 
-			'CR 25300: Add line break after each report element to eliminate scroll bar. Default styles set font-size of .5 which prevents line-height from defaulting to weird fonts across devices
+			'Add line break after each report element to eliminate scroll bar. Default styles set font-size of .5 which prevents line-height from defaulting to weird fonts across devices
 			xDataSection.AppendChild(xmlRpt.CreateElement("LineBreak"))
 		End If
 	End Sub
@@ -562,7 +562,7 @@ AddMsg:
 
 				'Add to the report
 				xDataSection.AppendChild(xmlRpt.ImportNode(xmlImgImageParent, True))
-				'CR 25300: Add line break after each report element to eliminate scroll bar. Default styles set font-size of .5 which prevents line-height from defaulting to weird fonts across devices
+				'Add line break after each report element to eliminate scroll bar. Default styles set font-size of .5 which prevents line-height from defaulting to weird fonts across devices
 				xDataSection.AppendChild(xmlRpt.CreateElement("LineBreak"))
 			End If
 		End If

@@ -118,9 +118,9 @@ Partial Public Class NewReportBuilder
                 Case ahUtility.ContentType.CT_Table
                     ' Drill-down layout needs at least one group layer; otherwise the table is
                     ' built flat below.
-                    If (Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN Or Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN_W_EXPAND) And Metadata.GetGroupLayerCount > 0 Then  'CR#1803, added expand check
+                    If (Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN Or Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN_W_EXPAND) And Metadata.GetGroupLayerCount > 0 Then
                         Dim hasDetailSubReport As Boolean = False
-                        If (Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN Or Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN_W_EXPAND) Then    'CR#1803, added expand check
+                        If (Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN Or Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN_W_EXPAND) Then
                             hasDetailSubReport = True
                             Dim tmpFeature As ahLayerFeatures = Metadata.GetLayerFeatures(1)
                             ' A first layer without drill-down or detail rows gets no sub-reports
@@ -230,7 +230,7 @@ Partial Public Class NewReportBuilder
                     ' FixShowModesForExpandedCrosstab.
                     fileSaved = True
 
-                Case ahUtility.ContentType.CT_HeatMap 'CR-1688
+                Case ahUtility.ContentType.CT_HeatMap
                     DefineHeatmap(DBInfo)
                 Case ahUtility.ContentType.CT_Exports
                     DefineFooter()
@@ -442,7 +442,7 @@ Partial Public Class NewReportBuilder
                         ' the loop.
                         hasAggregationRollups = True
 
-                    Case ahUtility.ContentType.CT_HeatMap  'CR-1688
+                    Case ahUtility.ContentType.CT_HeatMap
                         DefineHeatmap(DBInfo)
                     Case ahUtility.ContentType.CT_Exports
                         DefineFooter()

@@ -107,9 +107,6 @@ Partial Public Class ngReportMetadata
 			' every data structure.
 			myBaseDataset = DbInfo.V10GetBaseObjectsAndColumns(myModifiedUserID, myRoles, DefaultDatabaseConnectionID)
 			GetDSsAndContents(eleMetadata, DbInfo, myRoles)
-			'
-			' BUG 2211
-			'
 			Dim s As String
 			' GetSessionParameters receives the whole document text, including any elements
 			' appended above.
@@ -131,7 +128,7 @@ Partial Public Class ngReportMetadata
 				End If
 
 				'
-				'BUG 5647 - Setting print layout just values
+				'Setting print layout just values
 				'
 				PrintSettings.ShowPageNumber = (eleGeneral.GetAttribute("ShowPrintablePageNr") = "ON")
 				Dim s_PrintableSize As String = eleGeneral.GetAttribute("PrintablePageType")
