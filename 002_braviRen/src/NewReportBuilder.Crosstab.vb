@@ -25,13 +25,13 @@ Partial Public Class NewReportBuilder
         Dim strExcelCheckCaption As String, ctlExcelFormat As System.Xml.XmlElement
         Dim ctlCrosstabTable As System.Xml.XmlElement
         Dim ctlSummaryContent As System.Xml.XmlElement
-        Dim booSJW As Boolean
+        Dim bUseActiveSQL As Boolean
 
         xmlDoc = New System.Xml.XmlDocument
         xmlDoc = LoadDefinition("Crosstab")
-        booSJW = False
+        bUseActiveSQL = False
         If (ahUtility.NewSettings.GetAdHocSetting("ahUseActiveSQL", "") = "True") Then
-            booSJW = True
+            bUseActiveSQL = True
         End If
         ' The row-per-row result set setting is kept only for a plain crosstab: one label column,
         ' one value column, no summary column or row, and no statistical columns. Any of these
@@ -39,14 +39,14 @@ Partial Public Class NewReportBuilder
         If Metadata.GetCrosstab.LabelColumns.Count > 1 Or Metadata.GetCrosstab.ValueColumns.Count > 1 Or _
             Metadata.GetCrosstab.IncludeSummaryColumn Or Metadata.GetCrosstab.IncludeSummaryRow Or _
             Metadata.StatisticalColumns.Count > 0 Then
-            booSJW = False
+            bUseActiveSQL = False
         End If ' 1.2.74 - Only set on if it's expected to come back as a row per row result set.
         ' Layers above 0 pass their layer number and True to DefineDataLayer; layer 0 passes 0 and
         ' False.
         If Layer > 0 Then
-            DefineDataLayer(DBInfo, xmlDoc, ReportType.SINGLE_REPORT, Layer, True, booSJW, True)
+            DefineDataLayer(DBInfo, xmlDoc, ReportType.SINGLE_REPORT, Layer, True, bUseActiveSQL, True)
         Else
-            DefineDataLayer(DBInfo, xmlDoc, ReportType.SINGLE_REPORT, 0, False, booSJW, True)
+            DefineDataLayer(DBInfo, xmlDoc, ReportType.SINGLE_REPORT, 0, False, bUseActiveSQL, True)
         End If
         With Metadata.GetCrosstab
             ctlCrosstabTable = CType(xmlDoc.SelectSingleNode("//CrosstabTable"), System.Xml.XmlElement)
@@ -441,16 +441,16 @@ Partial Public Class NewReportBuilder
                 ' summary row is used. If there is none, the caption is empty.
                 If .MultipleSummaryRowCaptions = False Then
                     blnMultipleSrSummaryRows = False
-                    Dim STWC As String = ""
+                    Dim sSummaryRowCaption As String = ""
                     For Each ValueColumn In .ValueColumns
                         If (ValueColumn.IncludeSummaryRow = True And Not String.IsNullOrEmpty(ValueColumn.SummaryRowCaption)) Then
-                            STWC = ValueColumn.SummaryRowCaption
+                            sSummaryRowCaption = ValueColumn.SummaryRowCaption
                             Exit For
                         End If
                     Next
                     divCopy = CType(valCol.SelectSingleNode("Label"), System.Xml.XmlElement)
                     divCopy.SetAttribute("ID", "SumRowCaption" & Metadata.ActiveContentIndex)
-                    divCopy.SetAttribute("Caption", STWC)
+                    divCopy.SetAttribute("Caption", sSummaryRowCaption)
                 Else
                     ' Each value column with a summary row gets its own caption line, separated by
                     ' LineBreak. An empty caption is written as a non-breaking space in HTML

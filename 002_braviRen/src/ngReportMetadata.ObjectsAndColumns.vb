@@ -323,7 +323,7 @@ Partial Public Class ngReportMetadata
     ''' "-1", or oc stays Nothing and the return throws.
     ''' </summary>
     Public Function AddCalculatedColumn(ByRef DBinfo As ahMetadata, ByVal ColumnName As String, ByVal sPresentationFormula As String, ByVal sActualFormula As String, ByVal dtDataType As OleDbType) As String
-        Dim accs As Integer = myActiveDataStructure.AddCalculatedColumn(0, ColumnName, sActualFormula, sPresentationFormula, dtDataType, False)
+        Dim iNewColumnID As Integer = myActiveDataStructure.AddCalculatedColumn(0, ColumnName, sActualFormula, sPresentationFormula, dtDataType, False)
         Dim oc As AHDataSourceColumn
 
         Dim oObjectRow As DataRow = myActiveDataStructure.ObjectsAndColumns.Tables("Tb").Rows.Find("-1")
@@ -331,7 +331,7 @@ Partial Public Class ngReportMetadata
 
         Dim oColumnRow As DataRow
         For Each oColumnRow In oObjectRow.GetChildRows("ObjectsToColumns")
-            If CInt(oColumnRow.Item("ColumnID")) = accs Then
+            If CInt(oColumnRow.Item("ColumnID")) = iNewColumnID Then
                 oc = SharedFunctions.AddDSObjectColumn(oDSO, oColumnRow, 0)
                 oc.Restricted = False
                 Exit For
@@ -394,7 +394,7 @@ Partial Public Class ngReportMetadata
     ''' "-3".
     ''' </summary>
     Public Function AddCustomColumn(ByRef DBinfo As ahMetadata, ByVal ColumnName As String, ByVal sPresentationFormula As String, ByVal sActualFormula As String, ByVal dtDataType As OleDbType) As String
-        Dim accs As Integer = myActiveDataStructure.AddCustomColumn(0, ColumnName, sActualFormula, sPresentationFormula, dtDataType, False)
+        Dim iNewColumnID As Integer = myActiveDataStructure.AddCustomColumn(0, ColumnName, sActualFormula, sPresentationFormula, dtDataType, False)
         Dim oc As AHDataSourceColumn
 
         Dim oObjectRow As DataRow = myActiveDataStructure.ObjectsAndColumns.Tables("Tb").Rows.Find("-3")
@@ -402,7 +402,7 @@ Partial Public Class ngReportMetadata
 
         Dim oColumnRow As DataRow
         For Each oColumnRow In oObjectRow.GetChildRows("ObjectsToColumns")
-            If CInt(oColumnRow.Item("ColumnID")) = accs Then
+            If CInt(oColumnRow.Item("ColumnID")) = iNewColumnID Then
                 oc = SharedFunctions.AddDSObjectColumn(oDSO, oColumnRow, 0)
                 oc.Restricted = False
                 Exit For
@@ -466,13 +466,13 @@ Partial Public Class ngReportMetadata
         Dim sc As AHDataSourceColumn = GetColumnByKey(BaseColumnKey)
         If Not IsNothing(sc) Then
             Dim sckq As String = ahUtility.Bracket(sc.ParentObject.ObjectKey, sc.ColumnID.ToString)
-            Dim accs As Integer = myActiveDataStructure.AddStatisticalColumn(ColumnName, Formula, sckq, FunctionType, False, 0, sc.DataType, sc.DefaultFormat)
+            Dim iNewColumnID As Integer = myActiveDataStructure.AddStatisticalColumn(ColumnName, Formula, sckq, FunctionType, False, 0, sc.DataType, sc.DefaultFormat)
             Dim oObjectRow As DataRow = myActiveDataStructure.ObjectsAndColumns.Tables("Tb").Rows.Find("-2")
             Dim oDSO As AHDataSourceObject = SharedFunctions.CreateDataSourceObject(DBInfo, myActiveDataStructure, oObjectRow, Nothing)
 
             Dim oColumnRow As DataRow
             For Each oColumnRow In oObjectRow.GetChildRows("ObjectsToColumns")
-                If CInt(oColumnRow.Item("ColumnID")) = accs Then
+                If CInt(oColumnRow.Item("ColumnID")) = iNewColumnID Then
                     sc = SharedFunctions.AddDSObjectColumn(oDSO, oColumnRow, 0)
                     sc.Restricted = False
                     Exit For

@@ -574,14 +574,14 @@ Partial Public Class ngReportMetadata
 
     Public ReadOnly Property ActiveContentIsInData() As Boolean
         Get
-            Dim bias As Boolean = True
+            Dim bInData As Boolean = True
             If Not IsNothing(myActiveContent) Then
                 ' Returns True when no content is selected, because the data structure itself is
                 ' then the selection. A selected item counts as in data only when it has a
                 ' ContainerDataID.
-                bias = (myActiveContent.ContainerDataID <> String.Empty)
+                bInData = (myActiveContent.ContainerDataID <> String.Empty)
             End If
-            Return bias
+            Return bInData
         End Get
     End Property
 
@@ -982,15 +982,15 @@ Partial Public Class ngReportMetadata
 
     Public Property HasExcelLink() As Boolean
         Get
-            Dim bias As Boolean = False
+            Dim bHasExcelLink As Boolean = False
             Dim i As Integer = myContents.Count - 1
             If i >= 0 Then
                 ' The getter reads the flag from the last content item, not the active one. The
                 ' setter writes the active item, so the getter only shows a new value when the
                 ' active item is the last one. With no contents this returns False.
-                bias = DirectCast(myContents.Item(i), BaseReportContent).HasExcelLink
+                bHasExcelLink = DirectCast(myContents.Item(i), BaseReportContent).HasExcelLink
             End If
-            Return bias
+            Return bHasExcelLink
         End Get
         Set(ByVal Value As Boolean)
             myActiveContent.HasExcelLink = Value
