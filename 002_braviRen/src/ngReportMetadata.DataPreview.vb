@@ -229,8 +229,7 @@ Partial Public Class ngReportMetadata
         ' This is read only after every criterion and admin parameter has been added.
         alSQLParameters = Query.GetSQLParameters()
 
-        Dim sql As String = Query.Output(Nothing, False)
-        Return sql
+        Return Query.Output(Nothing, False)
     End Function
 
     ''' <summary>
@@ -447,8 +446,7 @@ Partial Public Class ngReportMetadata
 
         alSQLParameters = Query.GetSQLParameters()
 
-        Dim sql As String = Query.Output(Nothing, False)
-        Return sql
+        Return Query.Output(Nothing, False)
     End Function
 
     ''' <summary>
