@@ -44,7 +44,6 @@ Public Class AHDataSourceColumn
         Minimum = 9
         Maximum = 10
     End Enum
-    'Begin::AHTD-1403
     Public Enum CalculatedColumnParamType
         ''' <summary>
         ''' Each column variant is the matching scalar type shifted left four bits, e.g. PT_NUMBER 1
@@ -54,15 +53,12 @@ Public Class AHDataSourceColumn
         PT_TEXT = 2
         PT_DATE = 4
         PT_BOOLEAN = 8
-        'Begin::AHTD-1443
         PT_NUMBER_COLUMN = 16
         PT_TEXT_COLUMN = 32
         PT_DATE_COLUMN = 64
         PT_BOOLEAN_COLUMN = 128
-        'End::AHTD-1443
         PT_RANGE = 256
     End Enum
-    'End::AHTD-1403
 #End Region
 
 #Region " Public instance declarations "

@@ -8,7 +8,7 @@ Imports System.Data.OleDb
 ''' <remarks></remarks>
 ''' <history>
 '''     8/24/2007   Rename, Refactor and extract interface to be used in report server and analyzer.      
-'''     10/16/2013  Defect 18864 - Copy referenced from ahAnalyzer project to braviren layer.
+'''     10/16/2013  Copy referenced from ahAnalyzer project to braviren layer.
 ''' </history>
 <Serializable()> _
 Public Class DisplayColumn

@@ -488,7 +488,7 @@ Public Class GarlanixSchedulerInfo
 	''' MonthlyChoice.DayOfWeek and 4 means never.
 	''' </summary>
 	Public Function GetTaskData(ByVal TaskID As String, ByVal TaskName As String, ByVal ReportScheduleID As String, ByRef sMessage As String) As SchedulerTaskData.TaskRow
-		'bug 25323 - giving user a choice of actions if a broken schedule is deleted from the scheduler but still exists in the database
+		'giving user a choice of actions if a broken schedule is deleted from the scheduler but still exists in the database
 		sMessage = ""
 		mTaskData = GetDefaultTaskData(ReportScheduleID)
 

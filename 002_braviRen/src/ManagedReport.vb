@@ -47,13 +47,12 @@ Public Class ManagedReport
     ''' </remarks>
     ''' <history>
     '''  2006.09.06 - Created
-    '''  7/30/13 17208: New managed report object initialized with default values.
+    '''  7/30/13 New managed report object initialized with default values.
     ''' </history>
     Public Sub New(ByVal Context As DatabaseContext)
         ' myID is 0 until Load succeeds. Load rejects IDs below 1, so 0 means not loaded.
         myDBContext = Context
-        'ID value should be set independently, outside of loaders ( Load, LoadReportInfo...) Defect 17208. 
-        'Setting it here solves defect 17208.
+        'ID value should be set independently, outside of loaders ( Load, LoadReportInfo...)
         SetDefaultValues()
     End Sub
 
@@ -157,7 +156,7 @@ Public Class ManagedReport
     ''' </remarks>
     ''' <history>
     '''  2006.09.06 - Created
-    '''  7/30/13 17208: Sets ID value.
+    '''  7/30/13 Sets ID value.
     ''' </history>
     Public Sub Load(ByVal ReportID As Integer)
 

@@ -11,8 +11,8 @@ Imports System.Security.Cryptography
 ''' <history>
 '''  2005.05.05 - Created to manage the tasks scheduled on Garlanix servers 
 '''  2006.11.17 - Added GetTaskData method
-'''  2011-10-25 - bug 25878 - Account details may be invalid, must be set by business layer.
-'''  2011-11-24 - Issue 26448: Added CreateTask signature for WinInfo with base url param.
+'''  2011-10-25 - Account details may be invalid, must be set by business layer.
+'''  2011-11-24 - Added CreateTask signature for WinInfo with base url param.
 ''' </history>
 <Serializable()> Public Class SchedulerInfo
     ''' <summary>
@@ -323,7 +323,7 @@ Imports System.Security.Cryptography
                 End If
 
                 Try
-                    ' BUG 25764 - Support URL for task processing
+                    ' Support URL for task processing
                     Dim taskProcessingXML As XmlDocument = New XmlDocument()
                     ' The stored process XML must hold a ProcessTask element with a URL attribute
                     ' and a LinkParams element. If either is missing, the null reference throws
@@ -435,7 +435,7 @@ Imports System.Security.Cryptography
                 sOldParams = oldLGSchInfo.GetTaskProcessXML(dbReportSchedule("TaskID")).OuterXml
 
                 Try
-                    ' BUG 25764 - Support URL for task processing
+                    ' Support URL for task processing
                     Dim taskProcessingXML As XmlDocument = New XmlDocument()
                     ' The same XML rule applies as in PortSchedules: a missing ProcessTask/URL or
                     ' LinkParams skips the row.

@@ -808,17 +808,17 @@ End Class
                         pVal = CType(Me.Condition.Values(0), ngParamValue)
                         pVal1 = CType(Me.Condition.Values(1), ngParamValue)
                         sWhere = strNot & "((" & """@Data." & sAlias & "~""" & " >= " & """" & Me.GetValueString(pVal) & """" & ") AND (" & """@Data." & sAlias & "~""" & " <= " & """" & Me.GetValueString(pVal1) & """" & "))"
-                    Case ahOperators.OperatorType.OP_CONTAINS, ahOperators.OperatorType.OP_DOESNOTCONTAIN ' CQ# 12525
+                    Case ahOperators.OperatorType.OP_CONTAINS, ahOperators.OperatorType.OP_DOESNOTCONTAIN
                         pVal = CType(Me.Condition.Values(0), ngParamValue)
                         ' InStr is 1-based, so any position above 0 means the text was found.
                         sWhere = strNot & "(InStr(" & """@Data." & sAlias & "~""" & "," & """" & Me.GetValueString(pVal) & """" & ") > 0)"
-                    Case ahOperators.OperatorType.OP_ENDSWITH, ahOperators.OperatorType.OP_DOESNOTENDWITH ' CQ# 12424
+                    Case ahOperators.OperatorType.OP_ENDSWITH, ahOperators.OperatorType.OP_DOESNOTENDWITH
                         pVal = CType(Me.Condition.Values(0), ngParamValue)
                         ' The text ends with the value when its last index plus the value's length
                         ' equals the text's length. For example, "report.pdf" with ".pdf" gives 6
                         ' + 4 = 10.
                         sWhere = strNot & "((" & """@Data." & sAlias & "~""" & ".lastIndexOf(""" & Me.GetValueString(pVal) & """)" & " + """ & Me.GetValueString(pVal) & """.Length)" & " = " & """@Data." & sAlias & "~""" & ".Length)"
-                    Case ahOperators.OperatorType.OP_STARTSWITH, ahOperators.OperatorType.OP_DOESNOTSTARTWITH ' CQ # 12423
+                    Case ahOperators.OperatorType.OP_STARTSWITH, ahOperators.OperatorType.OP_DOESNOTSTARTWITH
                         pVal = CType(Me.Condition.Values(0), ngParamValue)
                         ' A position of exactly 1 means the value is at the very start.
                         sWhere = strNot & "(InStr(" & """@Data." & sAlias & "~""" & "," & """" & Me.GetValueString(pVal) & """" & ") = 1)"

@@ -8,7 +8,7 @@ Option Strict On
 Public Class ahListContent
 
 
-    'New 4/17/09 - Use this to replace authority in System Administration - Category Lists and Attributes (ticket #1532)
+    'New 4/17/09 - Use this to replace authority in System Administration - Category Lists and Attributes
 
     Private myKey As String
     Private myDescription As String

@@ -1935,7 +1935,6 @@ Public Class ahUtility
                 eleDebug = AddToDebugLog("Debug", "Populating List of Tables and Views for MySQL...", debugLog, eleMain)
             End If
 
-            ' Issue 12086
             Dim mySqlCmd As New MySql.Data.MySqlClient.MySqlCommand
 
             mySqlCmd.Connection = CType(cn, MySql.Data.MySqlClient.MySqlConnection)
@@ -2177,7 +2176,7 @@ Public Class ahUtility
         ElseIf connType = ahUtility.ConnectionType.CN_TYPE_SQLSERVER Then
 
             dt = New DataTable("Schema")
-            'Add definition to avoid bug 17654
+            'Add definition
             Dim col0 As DataColumn = New DataColumn("TABLE_CATALOG")
             col0.DataType = Type.GetType("System.String")
             dt.Columns.Add(col0)
@@ -2193,7 +2192,6 @@ Public Class ahUtility
             Dim col3 As DataColumn = New DataColumn("TABLE_TYPE")
             col3.DataType = Type.GetType("System.String")
             dt.Columns.Add(col3)
-            ' end of fix for bug 17654
 
             Dim sqlCmd As New SqlClient.SqlCommand
             sqlCmd.CommandText = "SELECT TABLE_CATALOG, TABLE_SCHEMA, TABLE_NAME, TABLE_TYPE FROM INFORMATION_SCHEMA.TABLES"
@@ -2730,7 +2728,7 @@ Public Class ahUtility
                     Return DatabaseType.DB_TYPE_SQLSERVER
                 Case "SYBASE"
                     Return DatabaseType.DB_TYPE_SYBASE
-                Case "POSTGRESQL" 'IssueId=11746
+                Case "POSTGRESQL"
                     Return DatabaseType.DB_TYPE_POSTGRESQL
                 Case "OTHER"
                     Return DatabaseType.DB_TYPE_OTHER
@@ -2801,7 +2799,7 @@ Public Class ahUtility
                 Return "SQLSERVER"
             Case DatabaseType.DB_TYPE_SYBASE
                 Return "SYBASE"
-            Case DatabaseType.DB_TYPE_POSTGRESQL 'IssueId=11746
+            Case DatabaseType.DB_TYPE_POSTGRESQL
                 Return "POSTGRESQL"
             Case DatabaseType.DB_TYPE_OTHER
                 Return "OTHER"
@@ -3040,7 +3038,6 @@ Public Class ahUtility
                 Return IDisplayableColumn.SortType.Text
         End Select
     End Function
-    ' IssueId=14105
     Public Shared Function ConvertColumnLabelToValidAlias(ByVal sLabel As String) As String
         Dim sAlias As String = sLabel
 
