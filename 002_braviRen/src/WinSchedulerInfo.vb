@@ -317,7 +317,7 @@ Public Class WinSchedulerInfo
         mTaskData.TaskName = ""
         mTaskData.Schedule = ""
         mTaskData.StartDate = Date.Today.ToShortDateString
-        mTaskData.StartTime = CType(New TimeSpan(8, 0, 0).ToString, String)
+        mTaskData.StartTime = New TimeSpan(8, 0, 0).ToString
         mTaskData.EndDate = ""
         mTaskData.AccountName = ""
         mTaskData.OutputFormat = 0
@@ -396,7 +396,7 @@ Public Class WinSchedulerInfo
                         mTaskData.Frequency = 0
                         mTaskData.FrequencyDesc = rm.GetResourceObject("OneTime")
                         Dim onceTrigger As TaskScheduler.RunOnceTrigger = CType(triggers, TaskScheduler.RunOnceTrigger)
-                        mTaskData.StartTime = CType(New TimeSpan(onceTrigger.StartHour, onceTrigger.StartMinute, 0).ToString, String)
+                        mTaskData.StartTime = New TimeSpan(onceTrigger.StartHour, onceTrigger.StartMinute, 0).ToString
                     Case 1 'trDaily
                         mTaskData.Frequency = 1
                         mTaskData.FrequencyDesc = rm.GetResourceObject("Daily")
@@ -405,7 +405,7 @@ Public Class WinSchedulerInfo
                         mTaskData.DailyEveryNthDay = CStr(dailyTrigger.DaysInterval)
                         mTaskData.DurationMinutes = dailyTrigger.DurationMinutes
                         mTaskData.IntervalMinutes = dailyTrigger.IntervalMinutes
-                        mTaskData.StartTime = CType(New TimeSpan(dailyTrigger.StartHour, dailyTrigger.StartMinute, 0).ToString, String)
+                        mTaskData.StartTime = New TimeSpan(dailyTrigger.StartHour, dailyTrigger.StartMinute, 0).ToString
 
                     Case 2 'trWeekly
                         mTaskData.Frequency = 2
@@ -415,7 +415,7 @@ Public Class WinSchedulerInfo
                         mTaskData.WeekDays = weeklyTrigger.WeekDays
                         mTaskData.DurationMinutes = weeklyTrigger.DurationMinutes
                         mTaskData.IntervalMinutes = weeklyTrigger.IntervalMinutes
-                        mTaskData.StartTime = CType(New TimeSpan(weeklyTrigger.StartHour, weeklyTrigger.StartMinute, 0).ToString, String)
+                        mTaskData.StartTime = New TimeSpan(weeklyTrigger.StartHour, weeklyTrigger.StartMinute, 0).ToString
 
                     Case 3 'trMonthly
                         mTaskData.Frequency = 3
@@ -439,7 +439,7 @@ Public Class WinSchedulerInfo
                         mTaskData.MonthlyDay = CStr(monthlyTrigger.Days(0))
                         mTaskData.DurationMinutes = monthlyTrigger.DurationMinutes
                         mTaskData.IntervalMinutes = monthlyTrigger.IntervalMinutes
-                        mTaskData.StartTime = CType(New TimeSpan(monthlyTrigger.StartHour, monthlyTrigger.StartMinute, 0).ToString, String)
+                        mTaskData.StartTime = New TimeSpan(monthlyTrigger.StartHour, monthlyTrigger.StartMinute, 0).ToString
 
                     Case 4 'trMonthlyDOW
                         mTaskData.Frequency = 3
@@ -479,7 +479,7 @@ Public Class WinSchedulerInfo
                         End Select
                         mTaskData.DurationMinutes = monthlyDOWTrigger.DurationMinutes
                         mTaskData.IntervalMinutes = monthlyDOWTrigger.IntervalMinutes
-                        mTaskData.StartTime = CType(New TimeSpan(monthlyDOWTrigger.StartHour, monthlyDOWTrigger.StartMinute, 0).ToString, String)
+                        mTaskData.StartTime = New TimeSpan(monthlyDOWTrigger.StartHour, monthlyDOWTrigger.StartMinute, 0).ToString
                     Case Else
                         mTaskData.Frequency = 4
                         mTaskData.FrequencyDesc = rm.GetResourceObject("Never")
@@ -610,7 +610,7 @@ Public Class WinSchedulerInfo
             End If
 
             Dim t As TaskScheduler.Trigger
-            Dim date1 As Date = CType(DateAdd(DateInterval.Hour, Date.Parse(Today()).Hour, Date.Parse(Today()).Date), Date)
+            Dim date1 As Date = DateAdd(DateInterval.Hour, Date.Parse(Today()).Hour, Date.Parse(Today()).Date)
             t = New TaskScheduler.RunOnceTrigger(date1)
 
             mScheduledTask.Triggers.Add(t)
@@ -798,7 +798,7 @@ Public Class WinSchedulerInfo
         Select Case mTaskData.Frequency
             Case 0 'OnceOnly
                 'Offset the task start hour by the server start hour to convert to UTC
-                Dim date1 As Date = CType(DateAdd(DateInterval.Hour, Date.Parse(mTaskData.StartTime).Hour, Date.Parse(mTaskData.StartDate).Date), Date)
+                Dim date1 As Date = DateAdd(DateInterval.Hour, Date.Parse(mTaskData.StartTime).Hour, Date.Parse(mTaskData.StartDate).Date)
                 date1 = DateAdd(DateInterval.Minute, Date.Parse(mTaskData.StartTime).Minute, date1)
                 t = New TaskScheduler.RunOnceTrigger(date1)
 

@@ -2034,7 +2034,7 @@ Public Class ahUtility
             End If
 
             Dim rS As ADODB.Recordset
-            rS = CType(cn, Object).OpenSchema(ADODB.SchemaEnum.adSchemaTables)
+            rS = cn.OpenSchema(ADODB.SchemaEnum.adSchemaTables)
 
             dt = New DataTable
 
@@ -2252,11 +2252,11 @@ Public Class ahUtility
                 ahUtility.AddToDebugLog("Debug", "Populating List of Tables and Views for OleDb...", debugLog, eleMain)
             End If
 
-            dt = CType(cn, Object).GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, Nothing})
+            dt = cn.GetOleDbSchemaTable(System.Data.OleDb.OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, Nothing})
 
         End If
 
-        CType(cn, Object).close()
+        cn.close()
 
         Return dt
 
@@ -2453,7 +2453,7 @@ Public Class ahUtility
                 Dim eleTable As Xml.XmlElement
                 Dim eleFld As Xml.XmlElement
                 Dim iDT As OleDb.OleDbType
-                For Each eleTable In CType(doc.SelectNodes("//Table"), Xml.XmlNodeList)
+                For Each eleTable In doc.SelectNodes("//Table")
                     sSchema = eleTable.GetAttribute("Schema")
                     For Each eleFld In eleTable.SelectNodes("Column")
 
