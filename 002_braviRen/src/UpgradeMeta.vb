@@ -103,12 +103,12 @@ Public Class UpgradeMeta
         FixLinks = True
         If md.FolderType = FileManager.FolderType.ExternalReport Then
             FixLinks = False
-            Dim dopleks As DataTable
+            Dim dtLinkedParams As DataTable
 
             ' The key is the prefix plus the report ID, so report 42 is looked up as "ahReport42".
-            dopleks = DBInfo.GetLinkedParameters("ahReport" & md.ID.ToString)
-            If dopleks.Rows.Count > 0 Then
-                For Each dr As System.Data.DataRow In dopleks.Rows
+            dtLinkedParams = DBInfo.GetLinkedParameters("ahReport" & md.ID.ToString)
+            If dtLinkedParams.Rows.Count > 0 Then
+                For Each dr As System.Data.DataRow In dtLinkedParams.Rows
                     Dim parname As String
                     parname = dr("ParamDisplayName").ToString
                     fnd = False

@@ -1257,7 +1257,7 @@ Public Class ahDashboard
     'Get sub definition from XML
     'Copy of ahReportTools.LoadDefinition
     Private Function LoadDefinition(ByVal Name As String) As Xml.XmlDocument
-        Dim halObj As New FileManager
+        Dim objFileMgr As New FileManager
         Dim sFTemplate As String = SLASH & "ahCustom" & SLASH & "DefinitionTemplate" & SLASH & Name & ".xml"
 
         ' As in ToXML, a template under ahCustom overrides the App_Data copy.
@@ -1269,7 +1269,7 @@ Public Class ahDashboard
 
         Dim rptChart As New Xml.XmlDocument
 
-        Dim xmlT As System.Xml.XmlDocument = halObj.GetXML(sFTemplate, ahUtility.GetInstancePhysicalPath())
+        Dim xmlT As System.Xml.XmlDocument = objFileMgr.GetXML(sFTemplate, ahUtility.GetInstancePhysicalPath())
 
 
         rptChart.LoadXml("<?xml version=""1.0"" encoding=""" & s.Encoding & """?>" & xmlT.OuterXml)
