@@ -65,22 +65,22 @@ Public Class ahDataProfileProvider
         If properties.Count = 0 Then Return propertyValues
 
         ' Loop through each of the SettingsProperty objects in the properties paramter
-        Dim property_Renamed As SettingsProperty
+        Dim settingsProperty As SettingsProperty
 
-        For Each property_Renamed In properties
+        For Each settingsProperty In properties
             ' ProviderSpecific is turned into String for primitives and strings and into Xml
             ' otherwise, so the serialized text assigned later can be turned back into values.
-            If property_Renamed.SerializeAs = SettingsSerializeAs.ProviderSpecific Then
-                If property_Renamed.PropertyType.IsPrimitive Or property_Renamed.PropertyType.Equals(GetType(String)) Then
-                    property_Renamed.SerializeAs = SettingsSerializeAs.String
+            If settingsProperty.SerializeAs = SettingsSerializeAs.ProviderSpecific Then
+                If settingsProperty.PropertyType.IsPrimitive Or settingsProperty.PropertyType.Equals(GetType(String)) Then
+                    settingsProperty.SerializeAs = SettingsSerializeAs.String
                 Else
-                    property_Renamed.SerializeAs = SettingsSerializeAs.Xml
+                    settingsProperty.SerializeAs = SettingsSerializeAs.Xml
                 End If
             End If
 
             ' Every requested property gets an entry even when nothing is stored, so each early
             ' return still yields a full set of defaults.
-            propertyValues.Add(New SettingsPropertyValue(property_Renamed))
+            propertyValues.Add(New SettingsPropertyValue(settingsProperty))
         Next
 
         ' Apply Theme in Session only if theme is not set in Profile

@@ -1142,9 +1142,9 @@ Public Class ahSettings
                 Case "application", "mysql", "datamart", "odbc", "jdbc", "oracle", "postgresql", "sqlserver"
                     ' To eliminate references to connections which are possibly gone in upgrades.
                     If IsNumeric(xmlConnection.GetAttribute("ID")) Then
-                        Dim ccit As ahUtility.ConnectionType = myMetadataConnection.dbConnectionType
+                        Dim connType As ahUtility.ConnectionType = myMetadataConnection.dbConnectionType
                         Dim newstring As String = myMetadataConnection.ConnectionString.Replace("User Id=;Password=;", "")
-                        Dim cn As New ahConnection(newstring, ccit)
+                        Dim cn As New ahConnection(newstring, connType)
                         Try
                             cn.Open()
                             Try
@@ -1155,7 +1155,7 @@ Public Class ahSettings
 
                                 sQuery = "SELECT * FROM SourceDatabase WHERE DatabaseID = " & dbcon.ID
                                 cm = New ahCommand(sQuery, cn)
-                                da = New ahDataAdapter(ccit, cm)
+                                da = New ahDataAdapter(connType, cm)
                                 dt = New DataTable("Database")
                                 da.ahFill(dt)
 
