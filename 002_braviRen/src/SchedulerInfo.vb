@@ -297,7 +297,7 @@ Imports System.Security.Cryptography
         Dim sMessage As String = ""
         Dim idxReportSchedule As Integer = 0
         Dim sBaseURL As String
-        Dim bTaskWasIsCreated As Boolean = False
+        Dim bTaskWasCreated As Boolean = False
         Dim sCreateMessage As String = ""
         Dim sTaskID As String = ""
         Dim sTaskName As String = ""
@@ -342,7 +342,7 @@ Imports System.Security.Cryptography
 
                         ' These are reset for each row because they are declared outside the loop.
                         ' sTaskID stays empty for the Windows scheduler, which keys tasks by name.
-                        bTaskWasIsCreated = False
+                        bTaskWasCreated = False
                         sCreateMessage = ""
                         sTaskID = ""
 
@@ -356,16 +356,16 @@ Imports System.Security.Cryptography
                             ' the account data read from the old scheduler.
                             oldTaskData.AccountName = sNewAccountName
                             oldTaskData.Password = sNewPassword
-                            bTaskWasIsCreated = newWinSchInfo.CreateTask(oldTaskData, sOldParams, sTaskName, sCreateMessage, sBaseURL)
+                            bTaskWasCreated = newWinSchInfo.CreateTask(oldTaskData, sOldParams, sTaskName, sCreateMessage, sBaseURL)
                         Else
-                            bTaskWasIsCreated = newLGSchInfo.CreateTask(oldTaskData, sOldParams, sTaskName, sCreateMessage, sBaseURL)
-                            If bTaskWasIsCreated Then sTaskID = newLGSchInfo.TaskID()
+                            bTaskWasCreated = newLGSchInfo.CreateTask(oldTaskData, sOldParams, sTaskName, sCreateMessage, sBaseURL)
+                            If bTaskWasCreated Then sTaskID = newLGSchInfo.TaskID()
                         End If
 
                         ' The order is create, then update metadata, then delete the old task. If
                         ' the metadata update throws, the delete is skipped and the task exists in
                         ' both schedulers while ReportSchedules keeps the old name and ID.
-                        If bTaskWasIsCreated Then
+                        If bTaskWasCreated Then
 
                             ' try to update the reportSchedule table on the metadata database
                             DBInfo.UpdateReportSchedule(dbReportSchedule("ReportScheduleID"), sTaskName, sTaskID, dbReportSchedule("OutputFormat"), _
@@ -451,14 +451,14 @@ Imports System.Security.Cryptography
 
                         ' The old task name is kept as is. Unlike PortSchedules, there is no
                         ' uniqueness check against the new scheduler.
-                        Dim bTaskWasIsCreated As Boolean = newLGSchInfo.CreateTask(oldTaskData, sOldParams, oldTaskData.TaskName, sCreateMessage, sBaseURL)
+                        Dim bTaskWasCreated As Boolean = newLGSchInfo.CreateTask(oldTaskData, sOldParams, oldTaskData.TaskName, sCreateMessage, sBaseURL)
                         ahErrorLog.AddEntry("UpgradeSchedules - inner Try", "Created new task in new scheduler", False, False, "Created new task in new scheduler", "")
 
-                        If bTaskWasIsCreated Then
+                        If bTaskWasCreated Then
                             sTaskID = newLGSchInfo.TaskID()
                         End If
 
-                        If bTaskWasIsCreated Then
+                        If bTaskWasCreated Then
 
                             ' try to update the reportSchedule table on the metadata database
                             DBInfo.UpdateReportSchedule(dbReportSchedule("ReportScheduleID"), oldTaskData.TaskName, sTaskID, dbReportSchedule("OutputFormat"),
