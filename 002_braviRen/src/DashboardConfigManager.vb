@@ -9,7 +9,6 @@ Public Class DashboardConfigManager
     Public Function GetDashboardConfiguration() As DashboardConfig
         Dim config As New DashboardConfig()
         Dim ConfigFile As String = ahUtility.GetInstancePhysicalPath() & SLASH & "App_Data" & SLASH & "DashboardConfig.xml"
-        Dim retVal As DashboardConfig
         ' Only these three ID columns are set to auto-increment; the chart type columns of the
         ' report config are not touched here.
         With config
@@ -18,8 +17,7 @@ Public Class DashboardConfigManager
             .ControlDefinition.ControlDefIdColumn.AutoIncrement = True
         End With
         config.ReadXml(ConfigFile)
-        retVal = config
-        Return retVal
+        Return config
     End Function
     Public Sub SaveDashboardConfiguration()
         ' Saves the cached "DashboardConfig" if present. Otherwise it rewrites the file with what

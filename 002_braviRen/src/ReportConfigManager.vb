@@ -10,7 +10,6 @@ Public Class ReportConfigManager
     Public Function GetReportConfiguration() As ReportConfig
         Dim config As New ReportConfig()
         Dim ConfigFile As String = ahUtility.GetInstancePhysicalPath() & SLASH & "App_Data" & SLASH & "ReportConfig.xml"
-        Dim retVal As ReportConfig
         ' Auto-increment is turned on before ReadXml so that rows added after loading get
         ' generated IDs.
         With config
@@ -22,8 +21,7 @@ Public Class ReportConfigManager
         End With
 
         config.ReadXml(ConfigFile)
-        retVal = config
-        Return retVal
+        Return config
     End Function
 
     Public Sub SaveReportConfiguration()
