@@ -825,7 +825,7 @@ Public Class WinSchedulerInfo
 
             Case 2 'Weekly
                 If mTaskData.WeekDays = 0 Then
-                    mTaskData.WeekDays = 2 'Monday if nothing is selected (to keep it from blowing up.
+                    mTaskData.WeekDays = DaysOfTheWeek.Monday 'Monday if nothing is selected (to keep it from blowing up.
                 End If
 
                 t = New TaskScheduler.WeeklyTrigger(Date.Parse(mTaskData.StartTime).Hour, Date.Parse(mTaskData.StartTime).Minute, CType(mTaskData.WeekDays, Short), CType(mTaskData.WeeklyEveryNthWeek, Short))
@@ -892,15 +892,15 @@ Public Class WinSchedulerInfo
         End Select
         Dim params2 As String = String.Empty
         Select Case mTaskData.OutputFormat
-            Case 0 'HTML
+            Case ahUtility.OutputFormats.HTML
                 params2 = "SendHTMLReport"
-            Case 1 'PDF
+            Case ahUtility.OutputFormats.PDF
                 params2 = "SendPDFReport"
-            Case 2 'Excel
+            Case ahUtility.OutputFormats.Excel
                 params2 = "SendExcelReport"
-            Case 3 'Word
+            Case ahUtility.OutputFormats.Word
                 params2 = "SendWordReport"
-            Case 4 'CSV
+            Case ahUtility.OutputFormats.CSV
                 params2 = "SendCSVReport"
             Case 5 'ArchiveReport or 6 for the ArchiveXMLData format, 7 for Cube XLS Format or 8 for XBRL
                 params2 = "ArchiveReport"
