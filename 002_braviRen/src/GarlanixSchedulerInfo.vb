@@ -217,7 +217,7 @@ Public Class GarlanixSchedulerInfo
 		mTaskData.StartTime = New TimeSpan(8, 0, 0).ToString
 		mTaskData.EndDate = ""
 		mTaskData.AccountName = ""
-		mTaskData.OutputFormat = 0
+		mTaskData.OutputFormat = ahUtility.OutputFormats.HTML
 		mTaskData.AttachFilename = ""
 		mTaskData.Frequency = 1
 		Dim rm As New ahResourceManager("GarlanixAdHoc")

@@ -320,7 +320,7 @@ Public Class WinSchedulerInfo
         mTaskData.StartTime = New TimeSpan(8, 0, 0).ToString
         mTaskData.EndDate = ""
         mTaskData.AccountName = ""
-        mTaskData.OutputFormat = 0
+        mTaskData.OutputFormat = ahUtility.OutputFormats.HTML
         mTaskData.AttachFilename = ""
 
         mTaskData.Frequency = 1 'Daily
@@ -330,11 +330,11 @@ Public Class WinSchedulerInfo
             mTaskData.ReportScheduleID = CInt(ReportScheduleID)
         End If
 
-        mTaskData.DailyChoice = 0
+        mTaskData.DailyChoice = DailyChoice.EveryNthDay
         mTaskData.DailyEveryNthDay = "1"
 
         mTaskData.WeeklyEveryNthWeek = "1"
-        mTaskData.WeekDays = 2 'Monday
+        mTaskData.WeekDays = DaysOfTheWeek.Monday
 
         mTaskData.Jan = True
         mTaskData.Feb = True
@@ -349,7 +349,7 @@ Public Class WinSchedulerInfo
         mTaskData.Nov = True
         mTaskData.Dec = True
 
-        mTaskData.MonthlyChoice = 0
+        mTaskData.MonthlyChoice = braviRen.MonthlyChoice.Day
         mTaskData.MonthlyDay = "1"
         mTaskData.MonthlyDayOfWeek = 0
         mTaskData.MonthlyNthOccurrence = 0
@@ -401,7 +401,7 @@ Public Class WinSchedulerInfo
                         mTaskData.Frequency = 1
                         mTaskData.FrequencyDesc = rm.GetResourceObject("Daily")
                         Dim dailyTrigger As TaskScheduler.DailyTrigger = CType(triggers, TaskScheduler.DailyTrigger)
-                        mTaskData.DailyChoice = 0 ' every N days
+                        mTaskData.DailyChoice = DailyChoice.EveryNthDay
                         mTaskData.DailyEveryNthDay = CStr(dailyTrigger.DaysInterval)
                         mTaskData.DurationMinutes = dailyTrigger.DurationMinutes
                         mTaskData.IntervalMinutes = dailyTrigger.IntervalMinutes
@@ -435,7 +435,7 @@ Public Class WinSchedulerInfo
                         mTaskData.Nov = CBool(months And ahUtility.MonthsOfTheYear.November)
                         mTaskData.Dec = CBool(months And ahUtility.MonthsOfTheYear.December)
 
-                        mTaskData.MonthlyChoice = 0
+                        mTaskData.MonthlyChoice = braviRen.MonthlyChoice.Day
                         mTaskData.MonthlyDay = CStr(monthlyTrigger.Days(0))
                         mTaskData.DurationMinutes = monthlyTrigger.DurationMinutes
                         mTaskData.IntervalMinutes = monthlyTrigger.IntervalMinutes
@@ -459,7 +459,7 @@ Public Class WinSchedulerInfo
                         mTaskData.Nov = CBool(months And ahUtility.MonthsOfTheYear.November)
                         mTaskData.Dec = CBool(months And ahUtility.MonthsOfTheYear.December)
 
-                        mTaskData.MonthlyChoice = 1
+                        mTaskData.MonthlyChoice = braviRen.MonthlyChoice.DayOfWeek
                         mTaskData.MonthlyNthOccurrence = monthlyDOWTrigger.WhichWeeks - 1
                         Select Case monthlyDOWTrigger.WeekDays
                             Case DaysOfTheWeek.Monday
