@@ -89,7 +89,7 @@ Public Class ahArchive
       For Each oDir As DirectoryInfo In di.GetDirectories                                                         'loop through all of the archive directories in the Report Directory.
         sArchiveDirName = oDir.Name
         If Not bOrphaned Then
-          If dtReport.Rows(0).Item("FolderType") = 1 Then                                                           'get the user ID for private folder archives.
+          If dtReport.Rows(0).Item("FolderType") = FileManager.FolderType.PrivateFolder Then                                                           'get the user ID for private folder archives.
             iAuthorID = CType(dtReport.Rows(0).Item("UserID"), Integer)
             dtUserReportDir = DBInfo.GetUserInfo(iAuthorID)
             sAuthorName = dtUserReportDir.Rows(0).Item("UserName").ToString()

@@ -226,7 +226,7 @@ Partial Public Class ahMetadata
         If nAdminID = 0 AndAlso IsSystemAdministrator(UserID) Then Return False
         Dim sMessage As String = ""
         For Each dr As DataRow In GetTable("SELECT ID, FolderType FROM UserReport WHERE UserID = @UserID", "Reports", "UserID", UserID).Rows
-            If CInt(dr("FolderType")) <> 1 AndAlso DontRemoveSharedReports AndAlso nAdminID > 0 Then
+            If CInt(dr("FolderType")) <> FileManager.FolderType.PrivateFolder AndAlso DontRemoveSharedReports AndAlso nAdminID > 0 Then
                 Execute("UPDATE UserReport SET UserID = @AdminID WHERE ID = @ID", "AdminID", nAdminID, "ID", CInt(dr("ID")))
             Else
                 DeleteReport(CInt(dr("ID")), PhysicalPath, False, Product, BackupPath, sMessage)
