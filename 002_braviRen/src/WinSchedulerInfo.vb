@@ -249,10 +249,10 @@ Public Class WinSchedulerInfo
                             Dim k As Integer = taskSchedule.IndexOf("starting ")
                             If k <> -1 Then
                                 If taskSchedule.IndexOf(" ending ") <> -1 Then
-                                    'FB14197 - custom date and time format
+                                    'custom date and time format
                                     taskSchedule = taskSchedule.Substring(0, k + 9) + startdateStr + " and ending " + enddate
                                 Else
-                                    'FB14197 - custom date and time format
+                                    'custom date and time format
                                     taskSchedule = taskSchedule.Substring(0, k + 9) + startdateStr
                                 End If
                             End If
@@ -500,10 +500,10 @@ Public Class WinSchedulerInfo
                     Dim k As Integer = taskSchedule.IndexOf("starting ")
                     If k <> -1 Then
                         If taskSchedule.IndexOf(" ending ") <> -1 Then
-                            'FB14197 - custom date and time format
+                            'custom date and time format
                             taskSchedule = taskSchedule.Substring(0, k + 9) + startdateStr + " and ending " + mTaskData.EndDate
                         Else
-                            'FB14197 - custom date and time format
+                            'custom date and time format
                             taskSchedule = taskSchedule.Substring(0, k + 9) + startdateStr
                         End If
                     End If
