@@ -2267,19 +2267,19 @@ Public Class ahUtility
     Public Shared Function TestJDBCConnection(ByVal ConnectionString As String, ByRef Message As String) As ConnectionStatusType
         Dim result As ConnectionStatusType
         Dim sJAVAPath As String = FileManager.GetPhysicalPath
-        Dim sFile_7XML As String = sJAVAPath & SLASH & "rdDownload" & SLASH & "JDBCConnectionTest.xml"
-        Dim sFile_7XMLout As String = sFile_7XML.Replace(".xml", "_Result.xml")
+        Dim sFileXML As String = sJAVAPath & SLASH & "rdDownload" & SLASH & "JDBCConnectionTest.xml"
+        Dim sFileXMLout As String = sFileXML.Replace(".xml", "_Result.xml")
 
         'Delete existing files
-        If System.IO.File.Exists(sFile_7XML) Then
+        If System.IO.File.Exists(sFileXML) Then
             Try
-                System.IO.File.Delete(sFile_7XML)
+                System.IO.File.Delete(sFileXML)
             Catch
             End Try
         End If
-        If System.IO.File.Exists(sFile_7XMLout) Then
+        If System.IO.File.Exists(sFileXMLout) Then
             Try
-                System.IO.File.Delete(sFile_7XMLout)
+                System.IO.File.Delete(sFileXMLout)
             Catch
             End Try
         End If
@@ -2304,7 +2304,7 @@ Public Class ahUtility
         eleCon.SetAttribute("Catalog", sCatalog)
         eleCon.SetAttribute("TestConnection", "1")
 
-        xDoc.Save(sFile_7XML)
+        xDoc.Save(sFileXML)
 
         'Run the process
         Dim sJavaOutput As String = ""
@@ -2312,7 +2312,7 @@ Public Class ahUtility
             Dim myProcess As New Process
             myProcess.StartInfo.WorkingDirectory = sJAVAPath & SLASH & "bin"
             myProcess.StartInfo.FileName = "java"
-            myProcess.StartInfo.Arguments = "-jar ahJDBCTest.jar """ & sFile_7XML & """"
+            myProcess.StartInfo.Arguments = "-jar ahJDBCTest.jar """ & sFileXML & """"
             myProcess.StartInfo.RedirectStandardOutput = True
             myProcess.StartInfo.RedirectStandardError = True
             myProcess.StartInfo.UseShellExecute = False
@@ -2330,10 +2330,10 @@ Public Class ahUtility
 
         'Running the process should result with a XML file dispayed beside the "old file". Read that file
 
-        If System.IO.File.Exists(sFile_7XMLout) Then
+        If System.IO.File.Exists(sFileXMLout) Then
 
             xDoc = New Xml.XmlDocument
-            xDoc.Load(sFile_7XMLout)
+            xDoc.Load(sFileXMLout)
 
             eleCon = CType(xDoc.SelectSingleNode("DatabaseConnectionTest"), Xml.XmlElement)
 
@@ -2363,19 +2363,19 @@ Public Class ahUtility
 
     Public Shared Function GetJDBCSchema(ByVal ConnectionString As String, ByRef Message As String) As DataTable
         Dim sJAVAPath As String = FileManager.GetPhysicalPath
-        Dim sFile_7XML As String = sJAVAPath & SLASH & "rdDownload" & SLASH & "JDBCConnectionTest.xml"
-        Dim sFile_7XMLout As String = sFile_7XML.Replace(".xml", "_Result.xml")
+        Dim sFileXML As String = sJAVAPath & SLASH & "rdDownload" & SLASH & "JDBCConnectionTest.xml"
+        Dim sFileXMLout As String = sFileXML.Replace(".xml", "_Result.xml")
 
         'Delete existing files
-        If System.IO.File.Exists(sFile_7XML) Then
+        If System.IO.File.Exists(sFileXML) Then
             Try
-                System.IO.File.Delete(sFile_7XML)
+                System.IO.File.Delete(sFileXML)
             Catch
             End Try
         End If
-        If System.IO.File.Exists(sFile_7XMLout) Then
+        If System.IO.File.Exists(sFileXMLout) Then
             Try
-                System.IO.File.Delete(sFile_7XMLout)
+                System.IO.File.Delete(sFileXMLout)
             Catch
             End Try
         End If
@@ -2417,7 +2417,7 @@ Public Class ahUtility
         eleCon.SetAttribute("Catalog", sCatalog)
         eleCon.SetAttribute("TestConnection", "0")
 
-        doc.Save(sFile_7XML)
+        doc.Save(sFileXML)
 
         'Run the process
         Dim output As String = ""
@@ -2425,7 +2425,7 @@ Public Class ahUtility
             Dim myProcess As New Process
             myProcess.StartInfo.WorkingDirectory = sJAVAPath & SLASH & "bin"
             myProcess.StartInfo.FileName = "java"
-            myProcess.StartInfo.Arguments = "-Xmx512m -jar ahJDBCTest.jar """ & sFile_7XML & """"
+            myProcess.StartInfo.Arguments = "-Xmx512m -jar ahJDBCTest.jar """ & sFileXML & """"
             myProcess.StartInfo.RedirectStandardOutput = True
             myProcess.StartInfo.RedirectStandardError = True
             myProcess.StartInfo.UseShellExecute = False
@@ -2442,9 +2442,9 @@ Public Class ahUtility
 
         'Running the process should result with a XML file dispayed beside the "old file". Read that file
 
-        If System.IO.File.Exists(sFile_7XMLout) Then
+        If System.IO.File.Exists(sFileXMLout) Then
             doc = New Xml.XmlDocument
-            doc.Load(sFile_7XMLout)
+            doc.Load(sFileXMLout)
             eleCon = CType(doc.SelectSingleNode("DatabaseConnectionTest"), Xml.XmlElement)
             If eleCon.GetAttribute("Result") = "Success" Then
                 'Extract table nodes and create return dataset.
@@ -2858,7 +2858,7 @@ Public Class ahUtility
         Dim xdDoc As Xml.XmlDocument
         Dim xNode As Xml.XmlNode
 
-        Dim sFile_7XML As String
+        Dim sFileXML As String
 
         If IsInfoApp(sPath) = False Then
             Return 0
@@ -2868,10 +2868,10 @@ Public Class ahUtility
             Return 0 'No AH dll/jar
         End If
 
-        sFile_7XML = sPath & SLASH & "_Definitions" & SLASH & "_Settings.cyrefen"
+        sFileXML = sPath & SLASH & "_Definitions" & SLASH & "_Settings.cyrefen"
 
         xdDoc = New Xml.XmlDocument
-        If System.IO.File.Exists(sFile_7XML) = False Then
+        If System.IO.File.Exists(sFileXML) = False Then
             'The file does not exist use empty _Setting file instead
 
             If System.IO.File.Exists(sPath & SLASH & "_Definitions" & SLASH & "Empty _Settings.cyrefen") = True Then
@@ -2883,7 +2883,7 @@ Public Class ahUtility
                 Return 0
             End If
         Else
-            xdDoc.Load(sFile_7XML)
+            xdDoc.Load(sFileXML)
         End If
 
         xNode = xdDoc.SelectSingleNode("//Setting/Connections/Connection[@ID='ahMetadata']")
@@ -2940,7 +2940,7 @@ Public Class ahUtility
     Public Shared Function IsAdHocDir(ByVal sPath As String) As Boolean
         Dim xdDoc As Xml.XmlDocument
         Dim xNode As Xml.XmlNode
-        Dim sFile_7XML As String
+        Dim sFileXML As String
 
         If IsInfoApp(sPath) = False Then
             Return False
@@ -2952,10 +2952,10 @@ Public Class ahUtility
             Return False
         End If
 
-        sFile_7XML = sPath & SLASH & "_Definitions" & SLASH & "_Settings.cyrefen"
-        If System.IO.File.Exists(sFile_7XML) = False Then Return False
+        sFileXML = sPath & SLASH & "_Definitions" & SLASH & "_Settings.cyrefen"
+        If System.IO.File.Exists(sFileXML) = False Then Return False
         xdDoc = New Xml.XmlDocument
-        xdDoc.Load(sFile_7XML)
+        xdDoc.Load(sFileXML)
         xNode = xdDoc.SelectSingleNode("//Setting/Connections/Connection[@ID='ahMetadata']")
 
         If IsNothing(xNode) Then Return False
@@ -2975,23 +2975,23 @@ Public Class ahUtility
 
     Public Shared Function GetAdHocVersion(ByVal sPath As String, ByRef bAdHocJava As Boolean) As String
 
-        Dim sFile_7XML As String
+        Dim sFileXML As String
         Dim sVersion As String = ""
 
         If System.IO.File.Exists(sPath & SLASH & "bin" & SLASH & "GarlanixAdHoc.dll") Then
 
-            sFile_7XML = sPath & SLASH & "bin\GarlanixAdHoc.dll"
-            sVersion = FileVersionInfo.GetVersionInfo(sFile_7XML).FileMajorPart.ToString & "." & _
-                       FileVersionInfo.GetVersionInfo(sFile_7XML).FileMinorPart.ToString & "." & _
-                       FileVersionInfo.GetVersionInfo(sFile_7XML).FileBuildPart.ToString
+            sFileXML = sPath & SLASH & "bin\GarlanixAdHoc.dll"
+            sVersion = FileVersionInfo.GetVersionInfo(sFileXML).FileMajorPart.ToString & "." & _
+                       FileVersionInfo.GetVersionInfo(sFileXML).FileMinorPart.ToString & "." & _
+                       FileVersionInfo.GetVersionInfo(sFileXML).FileBuildPart.ToString
 
             bAdHocJava = False
 
         ElseIf System.IO.File.Exists(sPath & SLASH & "WEB-INF" & SLASH & "web.xml") Then
 
-            sFile_7XML = sPath & SLASH & "WEB-INF" & SLASH & "web.xml"
+            sFileXML = sPath & SLASH & "WEB-INF" & SLASH & "web.xml"
             Dim xdDoc As New Xml.XmlDocument
-            xdDoc.Load(sFile_7XML)
+            xdDoc.Load(sFileXML)
             Dim xElement As Xml.XmlNode
             xElement = xdDoc.SelectSingleNode("/web-app/display-name")
             If Not IsNothing(xElement) Then
