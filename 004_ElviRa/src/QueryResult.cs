@@ -1,335 +1,153 @@
 using System;
-using System.Collections;
-using System.Collections.Specialized;
-using System.Text;
+using System.Globalization;
 using ElviRa.Utility;
+using ElviRa.Utility.Extensions;
 
 namespace ElviRa
 {
-    /// <summary>
-    /// Value set with polarity: true means only the listed values match, false means all but the
-    /// listed ones. A null list means an exists or not-exists test.
-    /// </summary>
-    public class FilterValues
+    public class QueryResult : IQueryResult
     {
-        protected bool _polarity;
-        protected ArrayList _values = new ArrayList();
+        public readonly IQuery2 Query;
 
-        public FilterValues(bool polarity)
-        {
-            _polarity = polarity;
-        }
-        public FilterValues(bool polarity, ICollection values) : this(polarity)
-        {
-            _values.AddRange(values);
-        }
-
-        public FilterValues(bool polarity, object value) : this(polarity)
-        {
-            // A collection is added element by element, not as one value.
-            if (value is ICollection)
-                _values.AddRange(value as ICollection);
-            else
-                _values.Add(value);
-        }
-
-        public bool Polarity => _polarity;
-
-        public IList Values => _values == null ? null : ArrayList.ReadOnly(_values);
+        public AssetList Assets { get; set; }
 
         /// <summary>
-        /// On a negative set, including a value removes it from the exclusions; on a null list it
-        /// starts a new positive set.
+        /// Reads and writes through Assets, so Assets must be set first; the constructor assigns it
+        /// before TotalAvailable for that reason.
         /// </summary>
-        public void Include(object value)
-        {
-            if (_values == null)
-            {
-                _values = new ArrayList();
-                _polarity = true;
-            }
+        public int TotalAvailable { get => Assets.TotalAvailable; set => Assets.TotalAvailable = value; }
 
-            if (value is ICollection)
-            {
-                if (_polarity)
-                {
-                    _values.AddRange(value as ICollection);
-                }
-                else
-                {
-                    foreach (var i in value as ICollection)
-                    {
-                        _values.Remove(i);
-                    }
-                }
-            }
-            else
-            {
-                if (_polarity)
-                {
-                    _values.Add(value);
-                }
-                else
-                {
-                    _values.Remove(value);
-                }
-            }
+        public QueryResult()
+        {
+        }
+
+        public QueryResult(IQuery2 query, AssetList assets, int totalavailable)
+        {
+            Query = query;
+            Assets = assets;
+            TotalAvailable = totalavailable;
         }
 
         /// <summary>
-        /// Mirror of Include: on a positive set it removes, on a negative set it adds to the
-        /// exclusions.
+        /// Throws if the result holds zero or more than one asset.
         /// </summary>
-        public void Exclude(object value)
-        {
-            if (_values == null)
+        public virtual Asset GetOnlyAsset() =>
+            Assets.Count switch
             {
-                _values = new ArrayList();
-                _polarity = false;
-            }
-
-            if (value is ICollection)
-            {
-                if (_polarity)
-                {
-                    foreach (var i in value as ICollection)
-                    {
-                        _values.Remove(i);
-                    }
-                }
-                else
-                {
-                    _values.AddRange(value as ICollection);
-                }
-            }
-            else
-            {
-                if (_polarity)
-                {
-                    _values.Remove(value);
-                }
-                else
-                {
-                    _values.Add(value);
-                }
-            }
-        }
-
-        public void Exists()
-        {
-            _polarity = true;
-            _values = null;
-        }
-
-        public void NotExists()
-        {
-            _polarity = false;
-            _values = null;
-        }
-
-        /// <summary>
-        /// XOR flips membership for negative sets: with polarity false and values {a}, Returns(a)
-        /// is false and Returns(b) true. Always false for exists tests.
-        /// </summary>
-        public bool Returns(object value) => _values != null && (_values.Contains(value) ^ (!_polarity));
-
-        /// <summary>
-        /// An empty positive set matches nothing; an empty negative set matches everything.
-        /// </summary>
-        public bool ReturnsNone => _values != null && _values.Count == 0 && _polarity;
-
-        public bool ReturnsAll => _values != null && _values.Count == 0 && !_polarity;
-
-        /// <summary>
-        /// Throws if the list is null, as after Exists or NotExists.
-        /// </summary>
-        public void Remove(object value)
-        {
-            if (_values.Contains(value))
-            {
-                _values.Remove(value);
-            }
-        }
-
-        public override bool Equals(object obj)
-        {
-            if (obj is not FilterValues values)
-                return false;
-
-            if (values.Polarity != Polarity)
-                return false;
-
-            if (Values == null && values.Values != null)
-                return false;
-
-            if (Values != null && values.Values == null)
-                return false;
-
-            if (Values == null)
-                return true;
-
-            // Compares as sets in both directions; order and counts are ignored.
-            foreach (var val in Values)
-            {
-                if (!values.Values.Contains(val))
-                {
-                    return false;
-                }
-            }
-
-            foreach (var val in values.Values)
-            {
-                if (!Values.Contains(val))
-                {
-                    return false;
-                }
-            }
-
-            return true;
-        }
-
-        public override int GetHashCode() => HashCode.Hash(Polarity, Values == null ? 0 : 1);
-    }
-
-    public class QueryFind
-    {
-        private readonly AttributeSelection _fields;
-        private readonly string _value;
-
-        public QueryFind(AttributeSelection fields, string value)
-        {
-            _fields = fields;
-            _value = value;
-        }
-
-        public QueryFind(IAttributeDefinition field, string value) : this(new AttributeSelection(), value)
-        {
-            _fields.Add(field);
-        }
-
-        public string Value => _value;
-
-        public AttributeSelection Fields => _fields;
+                0 => throw new AssetMissingException(),
+                1 => Assets[0],
+                _ => throw new NotOnlyAssetException(Assets.Count)
+            };
     }
 
     /// <summary>
-    /// Filter settings as key/value pairs; string values with commas are stored as string arrays.
+    /// Position with an optional before or after offset; "5-" sorts just before 5 and "5+" just
+    /// after.
     /// </summary>
-    public class FilterContext : ListDictionary
+    public sealed class Rank : IComparable
     {
-        public FilterContext()
+        private readonly int _ranknumber;
+        private readonly int _offset;  // before or after
+        
+        private Rank(int ranknumber, int offset)
         {
+            _ranknumber = ranknumber;
+            _offset = offset;
         }
 
-        public FilterContext(string token) : this()
-        {
-            FromToken(token);
-        }
+        public Rank(int ranknumber) : this(ranknumber, 0) { }
 
-        public void FromToken(string token)
+        public Rank(object o)
         {
-            this.Clear();
-
-            AddFilter(token);
-        }
-
-        public void Merge(string token)
-        {
-            AddFilter(token);
-        }
-
-        public void Merge(IDictionary dict)
-        {
-            if (dict == null) return;
-            foreach (DictionaryEntry entry in dict)
+            if (o is Rank move)
             {
-                this[entry.Key.ToString()] = entry.Value;
+                _ranknumber = move._ranknumber;
+                _offset = move._offset;
             }
-        }
-
-        public void Add(string key, object value)
-        {
-            if (value is string)
-                value = ParseValue((string)value);
-            base.Add((object)key, value);
-        }
-
-        public object this[string key]
-        {
-            get => base[key];
-            set => base[key] = value is string ? ParseValue((string)value) : value;
-        }
-
-        /// <summary>
-        /// Accepts either a JSON-style object or "key=value|key=value" text.
-        /// </summary>
-        private void AddFilter(string token)
-        {
-            if (token == null || token.Length == 0) return;
-            if (AddJsonFilter(token)) return;
-
-            string[] filterterms = token.Split('|');
-            foreach (string term in filterterms)
+            else if (o == DB.Null)
             {
-                AddFilterTerm(term);
+                // DB.Null ranks last; its offset stays 0.
+                _ranknumber = Int32.MaxValue;  // put at end
             }
-        }
-
-        private bool AddJsonFilter(string token)
-        {
-            // JSON entries are stored through base, so their string values are not split on
-            // commas.
-            if (Lson.Default.Parse(token) is not IDictionary dict)
-                return false;
-
-            foreach (string key in dict.Keys)
+            else if (o is string ostr)
             {
-                base[(object)key] = dict[key];
-            }
-            return true;
-        }
-
-        private void AddFilterTerm(string filter)
-        {
-            // Splits on the first '=' only, so values may contain '='; a term with no '=' throws
-            // IndexOutOfRangeException.
-            string[] filterpair = filter.Split(new[] { '=' }, 2);
-            this[filterpair[0]] = filterpair[1];
-        }
-
-        public string Token => TextBuilder.Join(this, "|", EntryStringizer);
-
-        private static string EntryStringizer(object e)
-        {
-            var entry = (DictionaryEntry)e;
-            return entry.Key + "=" + UnparseValue(entry.Value);
-        }
-
-        /// <summary>
-        /// Arrays are rejoined with commas, the reverse of ParseValue; "a,b" round-trips as "a,b".
-        /// </summary>
-        private static string UnparseValue(object value)
-        {
-            if (value == null)
-                return string.Empty;
-            if (value is string)
-                return (string)value;
-            if (value is IEnumerable)
-                return TextBuilder.Join(value as IEnumerable, ",");
-            return value.ToString();
-        }
-
-        private static object ParseValue(string value)
-        {
-            if (value != null && value.Length > 0)
-            {
-                var strings = value.Split(',');
-                if (strings.Length > 1)
+                // string representations start with the index number, and optionally end with a - or + for before or after
+                if (ostr.EndsWithOrdinal("+"))
                 {
-                    return strings;
+                    _ranknumber = Int32.Parse(ostr.TrimEnd('+'), CultureInfo.InvariantCulture);
+                    _offset = 1;
+                }
+                else if (ostr.EndsWithOrdinal("-"))
+                {
+                    _ranknumber = Int32.Parse(ostr.TrimEnd('-'), CultureInfo.InvariantCulture);
+                    _offset = -1;
+                }
+                else
+                {
+                    _ranknumber = Int32.Parse(ostr, CultureInfo.InvariantCulture);
                 }
             }
-            return value;
+            else if (o is IConvertible)
+            {
+                // Other convertibles are truncated or rounded by Convert; non-convertibles leave
+                // rank 0.
+                _ranknumber = Convert.ToInt32(o);
+            }
         }
+
+        ///<summary> Imagine this rank is a name at a index, this rank is the one before it in the array </summary>
+        public Rank Before => new Rank(_ranknumber, IsAfter ? 0 : -1);
+
+        ///<summary> Imagining this rank is a name at a position in the array, this is the name after it </summary>
+        public Rank After => new Rank(_ranknumber, IsBefore ? 0 : 1);
+
+        public bool IsBefore => _offset < 0;
+
+        public bool IsAfter => _offset > 0;
+
+        public override string ToString() => _ranknumber.ToString(CultureInfo.InvariantCulture) + (IsAfter ? "+" : IsBefore ? "-" : null);
+
+        public static explicit operator int(Rank r) => r._ranknumber;
+
+        public bool Equals(Rank other) => (object)other != null && _ranknumber == other._ranknumber && _offset == other._offset;
+
+        public override bool Equals(object other) => Equals(other as Rank);
+
+        /// <summary>
+        /// Shift keeps the offsets -1, 0 and +1 of one rank number from colliding.
+        /// </summary>
+        public override int GetHashCode() => (_ranknumber << 1) + _offset;
+
+        #region IComparable
+        
+        int IComparable.CompareTo(object obj)
+        {
+            try
+            {
+                var r = (Rank)obj;
+                // Rank number decides first, offset breaks ties; any Rank sorts after null.
+                return (object)r != null ? (_ranknumber != r._ranknumber) ? _ranknumber.CompareTo(r._ranknumber) : _offset.CompareTo(r._offset) : 1;
+            }
+            catch (InvalidCastException ex)
+            {
+                throw new ArgumentException("Rank can only compare to another Rank", ex);
+            }
+        }
+
+        /// <summary>
+        /// Equals(a, b) is object.Equals, so two nulls are equal and one null is unequal.
+        /// </summary>
+        public static bool operator ==(Rank a, Rank b) => Equals(a, b);
+
+        public static bool operator !=(Rank a, Rank b) => !(a == b);
+
+        public static bool operator <(Rank a, Rank b) => ((IComparable)a).CompareTo(b) < 0;
+
+        public static bool operator <=(Rank a, Rank b) => ((IComparable)a).CompareTo(b) <= 0;
+
+        public static bool operator >(Rank a, Rank b) => ((IComparable)a).CompareTo(b) > 0;
+
+        public static bool operator >=(Rank a, Rank b) => ((IComparable)a).CompareTo(b) >= 0;
+        #endregion
     }
 }
