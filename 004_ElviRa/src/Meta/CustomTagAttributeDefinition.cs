@@ -42,14 +42,14 @@ namespace ElviRa.Meta {
         private SubqueryExpression OriginalValueExpressionSubquery(Expression key, Expression moment) {
             SimpleSelectStatement t2 = new SimpleSelectStatement();
 
-            FromClause cluss = t2.From(Table);
-            t2.Select(cluss[ValueColumn]);
+            FromClause clause = t2.From(Table);
+            t2.Select(clause[ValueColumn]);
 
-            cluss.OnFieldEqual(DefinitionColumn, DefinitionExpression);
-            cluss.OnFieldEqual(KeyColumn, key);
-            cluss.On(Predicate.LessThan(cluss["AuditBegin"], moment));
-            cluss.On(Predicate.Or(Predicate.IsNull(cluss["AuditEnd"]),
-                                  Predicate.GreaterOrEqual(cluss["AuditEnd"], moment)));
+            clause.OnFieldEqual(DefinitionColumn, DefinitionExpression);
+            clause.OnFieldEqual(KeyColumn, key);
+            clause.On(Predicate.LessThan(clause["AuditBegin"], moment));
+            clause.On(Predicate.Or(Predicate.IsNull(clause["AuditEnd"]),
+                                  Predicate.GreaterOrEqual(clause["AuditEnd"], moment)));
 
             return Expression.Subquery(t2);
         }
@@ -61,9 +61,9 @@ namespace ElviRa.Meta {
         // select
         public override void SetSelect(SelectBuilder builder, AttributeDefinition originator) {
             SelectBuilder inner = SelectTo(builder, originator);
-            SelectColumn bloop = inner.ProjectionStatement
+            SelectColumn selectColumn = inner.ProjectionStatement
                 .Select(GetField(inner.ProjectionMain), inner.Generate.Alias(Token));
-            SelectedAttribute Column = new SimpleSelectedAttribute(originator, bloop);
+            SelectedAttribute Column = new SimpleSelectedAttribute(originator, selectColumn);
             inner.AddSelectedAttribute(Column);
         }
 
@@ -72,9 +72,9 @@ namespace ElviRa.Meta {
         /// that uses this field.
         /// </summary>
         protected override FromClause.Field GetField(AssetJoin join) {
-            JoinClause jacob = CustomJoinTo(join); // this one has a unique name
-            jacob.PromoteToInner();
-            return jacob[ValueColumn];
+            JoinClause valueJoin = CustomJoinTo(join); // this one has a unique name
+            valueJoin.PromoteToInner();
+            return valueJoin[ValueColumn];
         }
 
         public override SelectedAttribute Enlist(AssetJoin join, AttributeDefinition originator) {
@@ -146,22 +146,22 @@ namespace ElviRa.Meta {
             Vector vector = new Vector(values);
             InsertStatement insert = TrackedInsert(update);
             FromClause clause = insert.From(vector, update.Generate.Alias("added_" + Token));
-            FromClause.Field vall = clause[vector.FieldName];
+            FromClause.Field value = clause[vector.FieldName];
 
             insert.Insert("AuditBegin", update.Audit);
             insert.Insert(DefinitionColumn, DefinitionExpression);
             insert.Insert(KeyColumn, update.ID);
-            insert.Insert(ValueColumn, vall);
+            insert.Insert(ValueColumn, value);
 
-            JoinClause exlus = clause.LeftJoin(Table, update.Generate.Alias("existing_" + Table));
-            exlus.OnFieldEqual(KeyColumn, update.ID);
-            exlus.OnFieldEqual(DefinitionColumn, DefinitionExpression);
-            exlus.OnFieldEqual(ValueColumn, vall);
-            OnMoment(exlus, DB.Null);
+            JoinClause existing = clause.LeftJoin(Table, update.Generate.Alias("existing_" + Table));
+            existing.OnFieldEqual(KeyColumn, update.ID);
+            existing.OnFieldEqual(DefinitionColumn, DefinitionExpression);
+            existing.OnFieldEqual(ValueColumn, value);
+            OnMoment(existing, DB.Null);
 
             insert.Where(Predicate.And(
-                Predicate.IsNotNull(vall),
-                Predicate.IsNull(exlus[KeyColumn]))); // Only if they don't exist
+                Predicate.IsNotNull(value),
+                Predicate.IsNull(existing[KeyColumn]))); // Only if they don't exist
             return insert;
         }
 
@@ -216,15 +216,15 @@ namespace ElviRa.Meta {
             FromClause tableInstance = table.Unwrapped;
             Pair key = new Pair(tableInstance, tableName);
 
-            JoinClause jacob = (JoinClause)map[key];
-            if (jacob == null) {
-                jacob = tableInstance.LeftJoin(Table, generate.Alias(tableName));
-                jacob.OnFieldEqual(DefinitionColumn, DefinitionExpression);
-                jacob.OnFieldEqual(KeyColumn, table.Key);
-                OnMoment(jacob, momentslice);
-                map.Add(key, jacob);
+            JoinClause valueJoin = (JoinClause)map[key];
+            if (valueJoin == null) {
+                valueJoin = tableInstance.LeftJoin(Table, generate.Alias(tableName));
+                valueJoin.OnFieldEqual(DefinitionColumn, DefinitionExpression);
+                valueJoin.OnFieldEqual(KeyColumn, table.Key);
+                OnMoment(valueJoin, momentslice);
+                map.Add(key, valueJoin);
             }
-            return jacob;
+            return valueJoin;
         }
 
         /// <summary>
