@@ -251,7 +251,7 @@ namespace ElviRa
         {
             if (value is string)
                 value = ParseValue((string)value);
-            base.Add((object)key, value);
+            base.Add(key, value);
         }
 
         public object this[string key]
@@ -284,7 +284,7 @@ namespace ElviRa
 
             foreach (string key in dict.Keys)
             {
-                base[(object)key] = dict[key];
+                base[key] = dict[key];
             }
             return true;
         }

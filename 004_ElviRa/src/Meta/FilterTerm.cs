@@ -40,7 +40,7 @@ namespace ElviRa.Meta {
 		protected override object GetValue(IDictionary context, Expression assetIdentity) {
 			// A lone "$Search" parameter with no literal values bypasses coercion and prefix
 			// stripping, so the raw context entry is returned as the filter value.
-			if(Values.Count == 0 && Parameters.Count == 1 && ((string)"$Search") == (Parameters[0] as string))
+			if(Values.Count == 0 && Parameters.Count == 1 && "$Search" == (Parameters[0] as string))
 				return context["$Search"];
 
 			// do all the fancy resolving of other values and parameter values to final objects
