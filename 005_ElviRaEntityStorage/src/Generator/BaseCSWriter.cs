@@ -23,18 +23,16 @@ namespace ElviRa.EntityStorage.Generator
                 var sb = new StringBuilder();
                 sb.Append(rawName);
                 sb.Append("<");
-                // Despite its name, this becomes true after the first argument and then adds the
-                // separating commas.
-                bool first = false;
+                bool afterFirst = false;
                 foreach (Type t in inputType.GetGenericArguments())
                 {
-                    if (first)
+                    if (afterFirst)
                     {
                         sb.Append(",");
                     }
                     else
                     {
-                        first = true;
+                        afterFirst = true;
                     }
                     sb.Append(ResolveTypeName(t));
                 }
