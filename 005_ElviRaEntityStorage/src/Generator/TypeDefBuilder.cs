@@ -108,9 +108,9 @@ namespace ElviRa.EntityStorage.Generator
             PropDef propDef = typeRef.Properties[property];
             if (propDef == null)
             {
-                foreach (TypeDef baseTyoeRef in typeRef.Bases)
+                foreach (TypeDef baseTypeRef in typeRef.Bases)
                 {
-                    propDef = baseTyoeRef.Properties[property];
+                    propDef = baseTypeRef.Properties[property];
                     if (propDef != null)
                         break;
                 }
