@@ -74,9 +74,8 @@ namespace ElviRa.EntityStorage.Generator {
 			if(!string.IsNullOrEmpty(type.Category))
 				writer.WriteLine("[System.ComponentModel.Category(\"{0}\")]", EscapeLiteral(type.Category));
 			if(type.ShortHand.Count > 0) {
-				var tmp=new List<PropDef>(type.ShortHand);
 				var shortNames = new List<string>();
-				tmp.ForEach(obj => {
+				new List<PropDef>(type.ShortHand).ForEach(obj => {
 									shortNames.Add(string.Format("\"{0}\"",obj.Name));
 								});
 				writer.WriteLine("[ElviRa.EntityStorage.ShortHandAttribute({0})]", string.Join(",", shortNames.ToArray()));
