@@ -3418,15 +3418,15 @@ Public Class ahInterface
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function TestGarlanixScheduler(ByVal sServerName As String, ByVal sPort As String, ByVal sPassKey As String, ByRef sErrorMessage As String) As Boolean
-        Dim winSched As GarlanixSchedulerInfo
+        Dim garlanixSched As GarlanixSchedulerInfo
         Dim hs As ahSettings
 
         Try
             hs = ahUtility.NewSettings
-            winSched = New GarlanixSchedulerInfo(hs.MetadataConnection, sServerName, sPassKey, sPort)
+            garlanixSched = New GarlanixSchedulerInfo(hs.MetadataConnection, sServerName, sPassKey, sPort)
             ' Any failure to connect returns False with a fixed message. An exception returns its
             ' own text instead.
-            If winSched.IsConnected("") Then
+            If garlanixSched.IsConnected("") Then
                 Return True
             Else
                 sErrorMessage = "Could not connect to the service. Please verify if Scheduling Service is installed and is running properly."
