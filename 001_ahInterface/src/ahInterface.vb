@@ -389,9 +389,9 @@ Public Class ahInterface
         Try
             ' An unknown RoleID changes nothing and reports nothing. Any exception below stops the
             ' remaining steps but leaves the earlier ones applied.
-            Dim drRole As DataTable = myMetaData.GetRole(RoleID.ToString)
+            Dim dtRole As DataTable = myMetaData.GetRole(RoleID.ToString)
 
-            If drRole.Rows.Count > 0 Then
+            If dtRole.Rows.Count > 0 Then
                 ' Role 1 keeps its name and description. Only its links below are changed.
                 If Not RoleID = 1 Then
                     myMetaData.UpdateRoleInfo(RoleID, RoleName, Description)
@@ -2186,11 +2186,11 @@ Public Class ahInterface
         dt.Columns.Add("ObjectName", GetType(String))
         dt.Columns.Add("JoinRelationID", GetType(Integer))
         dt.Columns.Add("ReverseRelation", GetType(Boolean))
-        Dim drRels As DataTable
+        Dim dtRels As DataTable
         ' Relations are read in both directions, so an object joined both ways appears once per
         ' relation row.
-        drRels = myMetaData.GetObjectRelationsWithReverse(ObjectID)
-        For Each drowAHJoin In drRels.Rows
+        dtRels = myMetaData.GetObjectRelationsWithReverse(ObjectID)
+        For Each drowAHJoin In dtRels.Rows
             drData = dt.NewRow
             drData.Item("JoinRelationID") = drowAHJoin.Item("JoinRelationID")
             ' The row reports whichever side is not ObjectID, and the IDs are compared as text.
@@ -2336,8 +2336,8 @@ Public Class ahInterface
 
         If Not bPrimary Then
             Dim drJoin As DataRow
-            Dim nLhsObjectID As String
-            Dim nRhsObjectID As String
+            Dim sLhsObjectID As String
+            Dim sRhsObjectID As String
 
             drJoin = myMetaData.GetJoin(nRelationID)
 
@@ -2346,32 +2346,32 @@ Public Class ahInterface
                 Return False
             End If
 
-            nLhsObjectID = ""
-            nRhsObjectID = ""
+            sLhsObjectID = ""
+            sRhsObjectID = ""
 
             ' Direction 1 makes this DataSource the left side (ObjectID1) of the join and its
             ' parent the right side. Direction 0 is the reverse. For example, with parent 5, child
             ' 9 and a stored join 5→9, direction 0 passes and direction 1 gets the "incorrect"
             ' message.
             If nRelationDirection = 1 Then
-                nLhsObjectID = nObjectID.ToString()
-                nRhsObjectID = iParentObjectID.ToString()
+                sLhsObjectID = nObjectID.ToString()
+                sRhsObjectID = iParentObjectID.ToString()
             Else
-                nLhsObjectID = iParentObjectID.ToString()
-                nRhsObjectID = nObjectID.ToString()
+                sLhsObjectID = iParentObjectID.ToString()
+                sRhsObjectID = nObjectID.ToString()
             End If
 
             ' The swapped-sides case is tested before the general mismatch. A join that links the
             ' right two objects but in the other direction therefore gets the more specific
             ' message.
-            If drJoin.Item("ObjectID1") = nRhsObjectID And drJoin.Item("ObjectID2") = nLhsObjectID Then
+            If drJoin.Item("ObjectID1") = sRhsObjectID And drJoin.Item("ObjectID2") = sLhsObjectID Then
                 sMessage = "Value given for RelationDirection is incorrect for DataSource with RelationID '" + nRelationID.ToString() + "'."
                 Return False
             End If
 
             ' Both sides must match exactly. A relation between other objects fails here, even
             ' when one of the two objects is right.
-            If drJoin.Item("ObjectID1") <> nLhsObjectID Or drJoin.Item("ObjectID2") <> nRhsObjectID Then
+            If drJoin.Item("ObjectID1") <> sLhsObjectID Or drJoin.Item("ObjectID2") <> sRhsObjectID Then
                 sMessage = "The objects defined in the relationship with ID '" + nRelationID.ToString() + "' do not match the objects defined in the catalog."
                 Return False
             End If
@@ -2628,7 +2628,7 @@ Public Class ahInterface
         Dim sKeyList As String
         Dim drDetail As DataRow
         Dim drRelation As DataRow
-        Dim drRows As DataTable
+        Dim dtRows As DataTable
         Dim dr As DataRow
         Dim nJoinRelationDetailsID As Integer
         Dim dtData As DataTable
@@ -2691,13 +2691,13 @@ Public Class ahInterface
             End If
         End If
 
-        ' drRows is read before any change, so the positions used for deletion and reuse below
+        ' dtRows is read before any change, so the positions used for deletion and reuse below
         ' match the stored order.
-        drRows = myMetaData.GetRelationsGroup(RelationID)
+        dtRows = myMetaData.GetRelationsGroup(RelationID)
         ' Detail rows are compared as a set of (ColumnID1, ColumnID2) pairs. A different count, or
         ' any new pair not among the stored ones, flags the reports. The same pairs in another
         ' order flag nothing.
-        If drRows.Rows.Count <> MainColumns.Length Then
+        If dtRows.Rows.Count <> MainColumns.Length Then
             bInvalidateReports = True
         Else
             'Main details row changed, check if details row changed
@@ -2708,7 +2708,7 @@ Public Class ahInterface
                 nMainColumnID = CInt(MainColumns(nLoop))
                 nJoinedColumnID = CInt(JoinedColumns(nLoop))
                 bData = False
-                For Each dr In drRows.Rows
+                For Each dr In dtRows.Rows
                     If dr.Item("ColumnID1") = nMainColumnID And dr.Item("ColumnID2") = nJoinedColumnID Then
                         bData = True
                         Exit For
@@ -2757,13 +2757,13 @@ Public Class ahInterface
         'Update relationship
         myMetaData.UpdateRelation(RelationID, DatabaseID, MainObjectID, JoinedObjectID, sRelation, sRelationName, ObjectLabel1, ObjectLabel2, nAutoReverse, 0)
         'If there are two (or more) details rows and we just use one, remove the rest of the details.
-        If drRows.Rows.Count > MainColumns.Length Then
+        If dtRows.Rows.Count > MainColumns.Length Then
             ' Surplus detail rows are the ones past index MainColumns.Length, in the order
             ' GetRelationsGroup returned them. For example, IDs 7 and 8 build ",,7,8", and after
             ' Substring(1) the list passed is ",7,8".
             sDeleteList = ","
-            For nLoop = MainColumns.Length To drRows.Rows.Count - 1
-                drDetail = drRows.Rows(nLoop)
+            For nLoop = MainColumns.Length To dtRows.Rows.Count - 1
+                drDetail = dtRows.Rows(nLoop)
                 sDeleteList = sDeleteList & "," & drDetail.Item("JoinRelationDetailsID")
             Next nLoop
             sDeleteList = sDeleteList.Substring(1)
@@ -2773,8 +2773,8 @@ Public Class ahInterface
         For nLoop = 0 To MainColumns.Length - 1
             ' Stored detail rows are reused by position and overwritten with the new pairs. Pairs
             ' beyond the stored count get -1 and are saved as new rows.
-            If nLoop < drRows.Rows.Count Then
-                drDetail = drRows.Rows(nLoop)
+            If nLoop < dtRows.Rows.Count Then
+                drDetail = dtRows.Rows(nLoop)
                 nJoinRelationDetailsID = drDetail.Item("JoinRelationDetailsID")
             Else
                 nJoinRelationDetailsID = -1
@@ -3334,34 +3334,34 @@ Public Class ahInterface
     ''' <remarks></remarks>
     Public Sub SetUserSessionParameter(ByVal nUserID As Integer, ByVal nParameterID As Integer, ByVal bUseDefault As Boolean, ByVal sValue As String)
         Dim drUserSessionParameter As DataRow
-        Dim nUserSessionID As String
+        Dim sUserSessionID As String
 
         Try
-            nUserSessionID = ""
+            sUserSessionID = ""
             drUserSessionParameter = myMetaData.GetUserSingleSessionParameter(nParameterID, nUserID)
             If Not IsNothing(drUserSessionParameter) Then
                 If Not IsDBNull(drUserSessionParameter.Item("UserSessionID")) AndAlso
                    Not String.IsNullOrEmpty(drUserSessionParameter.Item("UserSessionID").ToString()) Then
-                    nUserSessionID = drUserSessionParameter.Item("UserSessionID")
+                    sUserSessionID = drUserSessionParameter.Item("UserSessionID")
                 Else
                     'Parameter is not defined for this user
-                    nUserSessionID = ""
+                    sUserSessionID = ""
                 End If
             Else
                 'Parameter is not defined for this user
-                nUserSessionID = ""
+                sUserSessionID = ""
             End If
 
             If bUseDefault Then
                 'Value for this parameter will come from organization/global scope, never from user scope
-                If Not String.IsNullOrEmpty(nUserSessionID) Then
+                If Not String.IsNullOrEmpty(sUserSessionID) Then
                     ' Only an existing user value is removed. With none, choosing the default
                     ' changes nothing.
-                    Call myMetaData.RemoveUserSessionParameter(CInt(nUserSessionID))
+                    Call myMetaData.RemoveUserSessionParameter(CInt(sUserSessionID))
                 End If
             Else
                 ' An empty ID inserts a new user value, and an existing one is updated.
-                Call myMetaData.SaveUserSessionParameter(nUserSessionID, nParameterID.ToString(), nUserID, sValue)
+                Call myMetaData.SaveUserSessionParameter(sUserSessionID, nParameterID.ToString(), nUserID, sValue)
             End If
         Catch ex As Exception
 
