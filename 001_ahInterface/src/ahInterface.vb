@@ -246,12 +246,9 @@ Public Class ahInterface
     Public Function GetPermissionInfo(ByVal PermissionID As Integer) As DataRow
         Dim drPerm As DataRow
         Dim dtPerm As DataTable
-        Dim nID As Integer
-
-        nID = PermissionID
 
         Try
-            dtPerm = myMetaData.GetPermission(nID)
+            dtPerm = myMetaData.GetPermission(PermissionID)
             If dtPerm.Rows.Count > 0 Then
                 drPerm = dtPerm.Rows(0)
             End If
@@ -273,12 +270,9 @@ Public Class ahInterface
     Public Function GetRoleInfo(ByVal RoleID As Integer) As DataRow
         Dim drRole As DataRow
         Dim dtRole As DataTable
-        Dim nID As Integer
-
-        nID = RoleID
 
         Try
-            dtRole = myMetaData.GetRole(nID)
+            dtRole = myMetaData.GetRole(RoleID)
             If dtRole.Rows.Count > 0 Then
                 drRole = dtRole.Rows(0)
             End If
@@ -777,7 +771,7 @@ Public Class ahInterface
     Public Function RemovePermission(ByVal PermissionID As Integer) As Boolean
         Dim blnStatus As Boolean
         Try
-            blnStatus = myMetaData.RemovePermission(CInt(PermissionID))
+            blnStatus = myMetaData.RemovePermission(PermissionID)
         Catch
 
         End Try
@@ -3122,7 +3116,6 @@ Public Class ahInterface
     Public Function InsertGlobalSessionParameter(ByVal sParamName As String, ByVal sDefaultValue As String, ByVal nDataType As Integer, ByRef sMessage As String) As Integer
         Dim nNewID As Integer
         Dim sNewID As String
-        Dim iID As Integer
 
         If String.IsNullOrEmpty(sParamName) Then
             sMessage = "Parameter Name cannot be an empty string."
@@ -3147,8 +3140,7 @@ Public Class ahInterface
             Call myMetaData.SaveSessionParameter(sNewID, sParamName, sDefaultValue, nDataType)
 
             If Not String.IsNullOrEmpty(sNewID) Then
-                iID = CInt(sNewID)
-                nNewID = iID
+                nNewID = CInt(sNewID)
             End If
         Catch ex As Exception
             sMessage = ex.Message
