@@ -1216,7 +1216,7 @@ Public Class ahInterface
         ' DatabaseID must exist among the source connections, because the result is used directly
         ' below.
         myConnection = myDBContext.SourceConnections.Find(DatabaseID)
-        ' Access and SQL Server share alias code 1, and both Oracle clients share code 2. Every
+        ' Access and SQL Server share alias code 1, and Oracle has code 2. Every
         ' other connection type passes 0.
         If myConnection.DatabaseType = DatabaseType.DB_TYPE_ACCESS Or myConnection.DatabaseType = DatabaseType.DB_TYPE_SQLSERVER Then
             nDatabaseType = 1
