@@ -516,12 +516,13 @@ Public Class ahInterface
                         myMetaData.UpdateUserInfo(iID, UserName, FirstName, LastName, Email, Password, True, True, True)
                     End If
                     ' An exception while linking roles leaves the user in place. iID is still
-                    ' returned, and sReturnedMessage is not set.
+                    ' returned, and sReturnedMessage holds the exception text.
                     For Each roleID As String In AddRoles
                         myMetaData.InsertUserRoleConditional(iID, roleID)
                     Next
                 End If
-            Catch
+            Catch ex As Exception
+                sReturnedMessage = ex.Message
             End Try
         Else
             sReturnedMessage = "At least one role must be defined for this user."
@@ -653,6 +654,7 @@ Public Class ahInterface
 
             End If
         Catch
+            Throw
         End Try
 
     End Sub
