@@ -195,18 +195,28 @@ Public Class AHDataSourceColumn
 
     Public Function FromXML(ByRef eleCol As Xml.XmlElement) As AHDataSourceColumn
         ' GetAttribute returns an empty string for a missing attribute and CInt then throws, so
-        ' ColumnID and ColumnType must always be present.
+        ' ColumnID must always be present.
         ColumnID = CInt(eleCol.GetAttribute("ColumnID"))
         ColumnName = eleCol.GetAttribute("ColumnName")
-        ColumnType = CType(CInt(eleCol.GetAttribute("ColumnType")), ColumnDefinitionType)
+        ' ToXML writes no ColumnType: a FunctionType marks a statistical column, a Formula a
+        ' calculated one, and neither a database column.
+        If eleCol.HasAttribute("ColumnType") Then
+            ColumnType = CType(CInt(eleCol.GetAttribute("ColumnType")), ColumnDefinitionType)
+        ElseIf eleCol.HasAttribute("FunctionType") Then
+            ColumnType = ColumnDefinitionType.CT_STATISTICAL
+        ElseIf eleCol.HasAttribute("Formula") Then
+            ColumnType = ColumnDefinitionType.CT_CALCULATED
+        Else
+            ColumnType = ColumnDefinitionType.CT_DATABASE
+        End If
         Select Case ColumnType
             Case ColumnDefinitionType.CT_CALCULATED
                 ColumnLabel = eleCol.GetAttribute("ColumnName")
-                ColumnExplanation = eleCol.GetAttribute("Formula")
+                ColumnDefinition = eleCol.GetAttribute("Formula")
                 DataType = CType(CInt(eleCol.GetAttribute("DataType")), OleDbType)
             Case ColumnDefinitionType.CT_STATISTICAL
                 ColumnLabel = eleCol.GetAttribute("ColumnName")
-                ColumnExplanation = eleCol.GetAttribute("Formula")
+                ColumnDefinition = eleCol.GetAttribute("Formula")
                 DataType = CType(CInt(eleCol.GetAttribute("DataType")), OleDbType)
                 FunctionType = CType(CInt(eleCol.GetAttribute("FunctionType")), StatisticalFunction)
         End Select
@@ -214,8 +224,8 @@ Public Class AHDataSourceColumn
     End Function
 
     ''' <summary>
-    ''' SetUniqueAliases builds the final alias from this value and also uses it as the stem for
-    ''' numbered retries.
+    ''' SetUniqueAliases builds the final alias, and the stem for numbered retries, from this
+    ''' value.
     ''' </summary>
     Public Sub SetColumnAlias(ByVal sAlias As String)
         myColumnAlias = sAlias
@@ -249,10 +259,12 @@ Public Class AHDataSourceColumn
         If ParentObject.ObjectType = "SP" Then
             sAlias = ColumnName
         Else
+            sAlias = sAlias.Replace(" ", "").Replace(vbTab, "")
+            Dim sBaseAlias As String = sAlias
             Dim iCount As Integer = 1
             ' Ensure the alias is unique, otherwise SQL syntax error is thrown
             While alUsedAliases.Contains(sAlias)
-                sAlias = myColumnAlias & "_" & iCount.ToString
+                sAlias = sBaseAlias & "_" & iCount.ToString
                 iCount += 1
             End While
 
@@ -268,7 +280,7 @@ Public Class AHDataSourceColumn
             End If
         End If
 
-        ' Spaces and tabs are removed after the uniqueness check, and the stripped form is the one
+        ' Spaces and tabs are removed before the uniqueness check, and the stripped form is the one
         ' recorded.
         sAlias = sAlias.Replace(" ", "").Replace(vbTab, "")
         myUniqueColumnAlias = sAlias
