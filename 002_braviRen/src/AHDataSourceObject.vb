@@ -595,11 +595,13 @@ Public Class AHDataSourceObject
             End Select
         End If
 
+        sNewAlias = sNewAlias.Replace(" ", "").Replace(vbTab, "")
         Dim I As Integer = 1
-        ' Each retry appends a counter to the preset alias. If "Orders" is taken, the next
+        Dim sBaseAlias As String = sNewAlias
+        ' Each retry appends a counter to the alias chosen above. If "Orders" is taken, the next
         ' tries are "Orders_1", then "Orders_2", and so on.
         While alUsedAliases.Contains(sNewAlias)
-            sNewAlias = myObjectAlias & "_" & I.ToString
+            sNewAlias = sBaseAlias & "_" & I.ToString
             I += 1
         End While
 
@@ -614,7 +616,6 @@ Public Class AHDataSourceObject
                 I += 1
             End While
         End If
-        sNewAlias = sNewAlias.Replace(" ", "").Replace(vbTab, "")
 
         myUniqueObjectAlias = sNewAlias
         ' The alias is recorded in the shared list so columns, joined objects and the catalog
