@@ -931,7 +931,11 @@ Partial Public Class BaseReportContent
 
 					If eleChart.GetAttribute("ChartSymbolSizeColumnID") <> String.Empty Then
 						intColumnID = CInt(eleChart.GetAttribute("ChartSymbolSizeColumnID"))
-						myColumn = myDataStructure.GetColumnByObjectKeyAndColumnID(strObjectID, intColumnID)
+						If IsNothing(eleChart.Attributes("DataObjectKey")) Then
+							myColumn = myDataStructure.GetColumnByOldObjectIdentifierAndColumnID(strObjectID, intColumnID)
+						Else
+							myColumn = myDataStructure.GetColumnByObjectKeyAndColumnID(strObjectID, intColumnID)
+						End If
 						If Not IsNothing(myColumn) Then
 							myColumn.Used = True
 							.ChartSymbolSizeColumn = myColumn
@@ -971,10 +975,10 @@ Partial Public Class BaseReportContent
 						Dim linkColumn As AHDataSourceColumn = Nothing
 						If IsNothing(eleChart.Attributes("LabelObjectKey")) Then
 							strObjectID = eleChart.GetAttribute("LabelObjectIdentifier")
-							linkColumn = myDataStructure.GetColumnByOldObjectIdentifierAndColumnID(strObjectID, intColumnID)
+							linkColumn = myDataStructure.GetColumnByOldObjectIdentifierAndColumnID(strObjectID, CInt(strPropertyValue))
 						Else
 							strObjectID = eleChart.GetAttribute("LabelObjectKey")
-							linkColumn = myDataStructure.GetColumnByObjectKeyAndColumnID(strObjectID, intColumnID)
+							linkColumn = myDataStructure.GetColumnByObjectKeyAndColumnID(strObjectID, CInt(strPropertyValue))
 						End If
 						If Not IsNothing(linkColumn) Then
 							.LinkColumnID = linkColumn.ColumnID
