@@ -135,6 +135,7 @@ Partial Public Class BaseReportContent
                         locCol = myDataStructure.GetColumnByObjectKeyAndColumnID(locObjKey, locColID)
                         bOldStructureTypeObject = False
                     End If
+                    If IsNothing(locCol) Then Continue For
                     ' When both the parent object and the column were renumbered, a drill-down
                     ' ID saved as "<object>_<column>" with the original values is remapped to
                     ' the current ColumnKey. For example, original key "Sales" and original
