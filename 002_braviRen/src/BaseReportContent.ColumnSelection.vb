@@ -159,6 +159,7 @@ Partial Public Class BaseReportContent
                     If .CrosstabColumn Is oc Then .CrosstabColumn = Nothing
                     If .DataColumn Is oc Then .DataColumn = Nothing
                     If .LabelColumn Is oc Then .LabelColumn = Nothing
+                    If .ChartSymbolSizeColumn Is oc Then .ChartSymbolSizeColumn = Nothing
                     ' The extra layer is switched off together with its column so the chart is
                     ' not left with ShowExtraLayer on and no data column.
                     If .ExtraLayerDataColumn Is oc Then
