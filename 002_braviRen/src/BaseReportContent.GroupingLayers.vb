@@ -424,7 +424,7 @@ Partial Public Class BaseReportContent
         alGrp.Remove(Key)
       End If
       If alGrp.Count = 0 Then
-        mySQLXGroupColumns.Remove(alGrp)
+        RemoveLayer(Layer)
       End If
     Else
       ' Layer 0 removes the key from every layer. The loop runs backwards because an emptied layer
@@ -435,7 +435,7 @@ Partial Public Class BaseReportContent
           alGrp.Remove(Key)
         End If
         If alGrp.Count = 0 Then
-          mySQLXGroupColumns.Remove(alGrp)
+          RemoveLayer(i + 1)
         End If
       Next
     End If
@@ -489,7 +489,7 @@ Partial Public Class BaseReportContent
     tc.CalculationUsedColumns = New ArrayList
 
     ' replacing aggregations
-    Dim RegExpression As String = "[^\w][sum|average|stdev|distinctcount|count|max|min]+[\s]*\([\s]*«[\s-_]*\w[^{}<>\\""«»]*»\.«[\s-_]*\w[^{}<>\\""«»]*»[\s]*\)"
+    Dim RegExpression As String = "(?<!\w)[sum|average|stdev|distinctcount|count|max|min]+[\s]*\([\s]*«[\s-_]*\w[^{}<>\\""«»]*»\.«[\s-_]*\w[^{}<>\\""«»]*»[\s]*\)"
     Dim rx As Regex = New Regex(RegExpression, RegexOptions.IgnoreCase)
     Dim matches As MatchCollection = rx.Matches(definition)
     Dim m As Match

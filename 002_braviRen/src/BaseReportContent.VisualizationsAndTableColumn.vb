@@ -26,10 +26,9 @@ Partial Public Class BaseReportContent
         ' results.
         smry.AggregationCalcUsedAggregations = New ArrayList
         smry.AggregationCalcUsedColumns = New ArrayList
-        ' Matches a function-style call whose argument is a «…».«…» reference. The match also
-        ' takes the one non-word character before the call, so a call at the very start of the
-        ' definition is never matched.
-        Dim sPattern As String = "[^\w][sum|average|stdev|distinctcount|count|max|min]+[\s]*\([\s]*«[\s-_]*\w[^{}<>\\""«»]*»\.«[\s-_]*\w[^{}<>\\""«»]*»[\s]*\)"
+        ' Matches a function-style call whose argument is a «…».«…» reference and which no word
+        ' character precedes.
+        Dim sPattern As String = "(?<!\w)[sum|average|stdev|distinctcount|count|max|min]+[\s]*\([\s]*«[\s-_]*\w[^{}<>\\""«»]*»\.«[\s-_]*\w[^{}<>\\""«»]*»[\s]*\)"
         Dim r As Regex = New Regex(sPattern, RegexOptions.IgnoreCase)
         Dim m As MatchCollection = r.Matches(sDefinition)
         Dim sAgg As String
