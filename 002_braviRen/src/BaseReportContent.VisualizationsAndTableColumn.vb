@@ -228,8 +228,8 @@ Partial Public Class BaseReportContent
     End Function
 
     Friend Sub UpdateChart(ByVal ID As Integer)
-        ' A nonzero chart ID is kept, and only an unset chart takes the item ID.
-        If myChart.ID = 0 Then myChart.ID = myItemID
+        ' A nonzero chart ID is kept, and only an unset chart takes the passed ID.
+        If myChart.ID = 0 Then myChart.ID = ID
     End Sub
 #End Region
 
