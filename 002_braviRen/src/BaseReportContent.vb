@@ -855,7 +855,7 @@ Partial Public Class BaseReportContent
                 ' attribute and the group is derived from the type.
                 If IsNothing(eleContent.Attributes("ChartType")) Then
                     ' if chart type is not present we default it to PieChart as default
-                    Select Case ctContentType
+                    Select Case CType(CType(eleContent.GetAttribute("ContentID"), Integer), ahUtility.ContentType)
                         Case ahUtility.ContentType.CT_Chart
                             myChart.ChartTypeGroup = "Pie"
                         Case ahUtility.ContentType.CT_BarChart_Deprecated
