@@ -1958,7 +1958,7 @@ Public Class DataStructure
                                     ' Bit values are stored as 0 or 1. For PostgreSQL connections
                                     ' they are rewritten to false or true, and any other text is
                                     ' kept.
-                                    If sxmlv.ValueType = E_ValueType.EVT_Bit AndAlso dsc.ParentObject.Database.DatabaseType = ahUtility.DatabaseType.DB_TYPE_POSTGRESQL Then
+                                    If sxmlv.ValueType = E_ValueType.EVT_Bit AndAlso Not IsNothing(dsc) AndAlso dsc.ParentObject.Database.DatabaseType = ahUtility.DatabaseType.DB_TYPE_POSTGRESQL Then
                                         'not a good solution. what happens if the bit parameter as 2 values?
                                         If sxmlv.Value = "0" Then
                                             sxmlv.Value = "false"
@@ -2534,8 +2534,8 @@ Public Class DataStructure
 
     ''' <summary>
     ''' Expands each reference to that column's ResolvedColumnDefinition, so
-    ''' ResolveAliasesAndDefinitions must run first. Every object key in the formula must resolve,
-    ''' because the lookup result is used without a check.
+    ''' ResolveAliasesAndDefinitions must run first. A reference to an unknown object or column
+    ''' stays as it is.
     ''' </summary>
     Public Function ResolveObjectKeysToAlias(ByVal sFormula As String) As String
         Dim mc As MatchCollection
@@ -2556,7 +2556,8 @@ Public Class DataStructure
             sObjectKey = sColumnReference.Substring(0, iPoint)
             iColumnID = sColumnReference.Substring(iPoint + 1)
 
-            oc = Me.GetSelectedDSObjectByKey(sObjectKey).GetColumnByID(iColumnID)
+            Dim dso As AHDataSourceObject = Me.GetSelectedDSObjectByKey(sObjectKey)
+            oc = If(IsNothing(dso), Nothing, dso.GetColumnByID(iColumnID))
             If Not IsNothing(oc) Then
                 rsFormula = rsFormula.Replace(m.Value, oc.ResolvedColumnDefinition)
             End If
@@ -2613,7 +2614,11 @@ Public Class DataStructure
             sObjectKey = sColumnReference.Substring(0, iPoint)
             iColumnID = sColumnReference.Substring(iPoint + 1)
 
-            oc = Me.GetSelectedDSObjectByKey(sObjectKey).GetColumnByID(iColumnID)
+            Dim dsObj As AHDataSourceObject = Me.GetSelectedDSObjectByKey(sObjectKey)
+            oc = Nothing
+            If Not IsNothing(dsObj) Then
+                oc = dsObj.GetColumnByID(iColumnID)
+            End If
             If Not IsNothing(oc) Then
                 sColumnAlias = "@Data." & oc.UniqueColumnAlias & "~"
                 rsFormula = rsFormula.Replace(m.Value, sColumnAlias)
@@ -2631,8 +2636,7 @@ Public Class DataStructure
     ''' <remarks></remarks>
     Public Function GetBaseKeyForStat(ByRef sFormula As String, ByRef IsBroken As Boolean, Optional ByVal bUseOldObjectIdentifier As Boolean = False) As String
         ' Returns the formula rewritten to current key references, and also rewrites sFormula in
-        ' place to label references. Every object key must resolve, because dsObj is used without
-        ' a check.
+        ' place to label references. An unknown object or column sets IsBroken.
         Dim rsFormula As String = sFormula
 
         IsBroken = False
@@ -2665,8 +2669,8 @@ Public Class DataStructure
                 dsObj = Me.GetSelectedDSObjectByKey(sObjectKey)
             End If
 
-            IsBroken = IsBroken Or dsObj.Broken
-            oc = dsObj.GetColumnByID(iColumnID)
+            IsBroken = IsBroken OrElse IsNothing(dsObj) OrElse dsObj.Broken
+            oc = If(IsNothing(dsObj), Nothing, dsObj.GetColumnByID(iColumnID))
 
             If IsNothing(oc) Then
                 columnFound = False
@@ -2691,7 +2695,7 @@ Public Class DataStructure
     ''' <remarks></remarks>
     Public Function RepairActualFormula(ByVal sFormula As String, Optional ByVal bUseOldObjectIdentifier As Boolean = False) As String
         ' Rewrites references to the current object key and column ID, with old identifiers mapped
-        ' when requested. Unknown columns stay as they are, but every object key must resolve.
+        ' when requested. Unknown objects and columns stay as they are.
         Dim mc As MatchCollection
 
         mc = Regex.Matches(sFormula, "«[\s-_]*\w[^{}<>\\""«»]*»\.«[\s-_]*\w[^{}<>\\""«»]*»")
@@ -2722,7 +2726,7 @@ Public Class DataStructure
             End If
 
 
-            oc = dsObj.GetColumnByID(iColumnID)
+            oc = If(IsNothing(dsObj), Nothing, dsObj.GetColumnByID(iColumnID))
             If Not IsNothing(oc) Then
                 sColumnAlias = Bracket(oc.ParentObject.ObjectKey, oc.ColumnID.ToString)
                 rsFormula = rsFormula.Replace(m.Value, sColumnAlias)
