@@ -92,14 +92,14 @@
     Private Function Detokenizer(ByVal StringToDetokenize As String) As String
         Dim context As System.Web.HttpContext = System.Web.HttpContext.Current
         Dim DetokenizerEngine As New Tokenizer(StringToDetokenize, 999999, False)
-        If DetokenizerEngine.Tokens.Length <> 0 Then
-            If DetokenizerEngine.Tokens(0).Type = "Session" Then
-                Dim myValue As Object = context.Session(DetokenizerEngine.Tokens(0).Name)
+        For i As Integer = 0 To DetokenizerEngine.Tokens.Length - 1
+            If DetokenizerEngine.Tokens(i).Type = "Session" Then
+                Dim myValue As Object = context.Session(DetokenizerEngine.Tokens(i).Name)
                 If IsNothing(myValue) = False Then
-                    StringToDetokenize = StringToDetokenize.Replace(DetokenizerEngine.Tokens(0).Text, myValue.ToString())
+                    StringToDetokenize = StringToDetokenize.Replace(DetokenizerEngine.Tokens(i).Text, myValue.ToString())
                 End If
             End If
-        End If
+        Next
         Return StringToDetokenize
     End Function
 
