@@ -170,7 +170,6 @@ Public Class ManagedReport
         Dim dr As DataRow = DBInfo.GetReportInfo(ReportID).Rows(0)
 
         ' -- Set the variables from the row
-        myID = ReportID
         ' A null in UserID, ParentFolderID, FolderType or Mobile makes the cast throw. Null text
         ' columns become empty strings through ToString.
         myOwnerUserID = CInt(dr("UserID"))
@@ -213,6 +212,8 @@ Public Class ManagedReport
             Next
         End With
         token = Nothing
+
+        myID = ReportID
 
     End Sub
 
