@@ -56,6 +56,7 @@ Partial Public Class NewReportBuilder
 
         For Each param In params
             Dim strShowModes As String = String.Empty
+            Dim iPromptsBefore As Integer = Me.myRuntimeParameters.Count
 
             ' Every prompt but the first is prefixed with its BitCmd, which joins it to the one
             ' before.
@@ -63,7 +64,6 @@ Partial Public Class NewReportBuilder
                 strShowModes = strShowModes & param.BitCmd & " "
             Else
                 'the first prompt gets no operator in front of it
-                blnFirstPrompt = False
             End If
 
             Dim iLastParam As Integer = params.Count - 1
@@ -77,7 +77,8 @@ Partial Public Class NewReportBuilder
                     For paramLev = 1 To param.Level
                         strShowModes = strShowModes & " ( "
                     Next
-                ElseIf iCurParamLevel < iLastParam Then
+                End If
+                If iCurParamLevel < iLastParam Then
                     For paramLev = param.Level To params(iCurParamLevel + 1).Level - 1
                         strShowModes = strShowModes & " ( "
                     Next
@@ -408,6 +409,9 @@ Partial Public Class NewReportBuilder
                     Me.myRuntimeParameters.Add(parameterR)
                 End If
 
+            End If
+            If Me.myRuntimeParameters.Count > iPromptsBefore Then
+                blnFirstPrompt = False
             End If
         Next
 

@@ -222,7 +222,8 @@ Public MustInherit Class ahSQLBuilderBase
                     For j = 1 To oCriterion.Level
                         sResult.Append(" ( ")
                     Next
-                ElseIf iCurrentLevel < iCount Then
+                End If
+                If iCurrentLevel < iCount Then
                     For j = oCriterion.Level To Me(iCurrentLevel + 1).Level - 1
                         sResult.Append(" ( ")
                     Next

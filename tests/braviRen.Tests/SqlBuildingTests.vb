@@ -78,6 +78,14 @@ Public Class SqlBuildingTests
         Assert.Contains("`Country` = '@Request.Country~'", sql)
         Assert.Contains(") Or", sql)
         Assert.Contains("`CreditLimit` BETWEEN @Request.CreditLimitA~ AND @Request.CreditLimitB~", sql)
+        ' A first criterion one level deep, then one two levels deep: as many brackets open as close.
+        Dim nested As New ahSQLBuilder(ahUtility.DatabaseType.DB_TYPE_MYSQL, "", False, ahUtility.ConnectionType.CN_TYPE_MYSQL)
+        nested.SetTableSource("Customers")
+        nested.AddSelectColumn("«CompanyName»", OleDbType.VarChar, "CompanyName")
+        nested.AddCriterion(country, "And", "Equal to", Values("CA"), False, False, False, 1)
+        nested.AddCriterion(limit, "Or", "Greater than", Values("10"), False, False, False, 2)
+        Dim sNested As String = nested.Output()
+        Assert.Equal(sNested.Split("("c).Length, sNested.Split(")"c).Length)
 
         Dim sp As New ahSPBuilder(ahUtility.DatabaseType.DB_TYPE_MYSQL, "", ahUtility.ConnectionType.CN_TYPE_MYSQL)
         sp.ProcedureName = "«sales».«TopCustomers»"
