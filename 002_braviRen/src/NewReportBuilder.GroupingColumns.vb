@@ -272,7 +272,7 @@ Partial Public Class NewReportBuilder
         End If
 		' This keeps a copy of the label in the data column, shown only for CSV output, because
 		' the original label has moved to the group header.
-		If HasCSVLink = True Then
+		If HasCSVLink = True AndAlso IsNothing(xmlNode) = False Then
 			Dim xmlDivision As XmlElement = xmlDoc.CreateElement("Division")
 			xmlDivision.SetAttribute("ID", "divCSV" & ID)
 			xmlDivision.SetAttribute("Condition", """@Request.rdReportFormat~""=""CSV""")
