@@ -579,9 +579,9 @@ Partial Public Class NewReportBuilder
         Return True
     End Function
     Private Sub AddQuickTip(ByRef Chart As ngChart, ByRef eleChart As XmlElement)
-        ' The leading // searches the whole owner document, so the first Quicktip anywhere is
-        ' removed, not only one inside this chart.
-        Dim eleQuickTip As XmlNode = eleChart.SelectSingleNode("//Quicktip")
+        ' Only a Quicktip that is a direct child of this chart is removed, not one belonging to
+        ' another chart.
+        Dim eleQuickTip As XmlNode = eleChart.SelectSingleNode("Quicktip")
         If Not IsNothing(eleQuickTip) Then
             eleQuickTip.RemoveAll()
             eleQuickTip.ParentNode.RemoveChild(eleQuickTip)
