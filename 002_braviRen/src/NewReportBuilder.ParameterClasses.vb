@@ -894,12 +894,14 @@ End Class
         End Sub
 
         Public Sub RemoveParameter(ByVal ParameterID As Integer)
-            ' This relies on FindIndex, so an unknown ID yields index 0. Order values are not
+            ' An unknown ID removes nothing. Order values are not
             ' renumbered after removal.
-            List.RemoveAt(FindIndex(ParameterID))
+            Dim oParameter As ngParameter = Find(ParameterID)
+            If oParameter IsNot Nothing Then List.Remove(oParameter)
         End Sub
         Public Sub RemoveParameter(ByVal DataStructureID As String, ByVal ParameterID As Integer)
-            List.RemoveAt(FindIndex(DataStructureID, ParameterID))
+            Dim oParameter As ngParameter = Find(DataStructureID, ParameterID)
+            If oParameter IsNot Nothing Then List.Remove(oParameter)
         End Sub
 
         ''' <summary>
