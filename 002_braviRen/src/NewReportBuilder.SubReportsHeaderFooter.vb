@@ -176,7 +176,7 @@ Partial Public Class NewReportBuilder
 		End If
 
 		'Generic to log file
-		strParams(1) = "ReportName=ahReport" & Metadata.Name
+		strParams(1) = "ReportName=" & Metadata.Name
 
 		' A FolderType outside 0 to 3 leaves strParams(2) as Nothing.
 		Select Case Metadata.FolderType
@@ -451,16 +451,15 @@ AddMsg:
 				ElseIf myIsPreview Then
 					Dim ArchiveLinks As XmlElement
 					Dim AchiveImage As XmlElement
-					Dim AchiveImageChildNode As XmlElement
 					Dim HandlerNode As XmlElement
 					Dim ActionNode As XmlElement
 					Dim TargetNode As XmlElement
 					For Each ArchiveLinks In xDoc.SelectNodes("//*[@ahFeature='LinkArchive']")
 						'In Preview mode the archive link name shows "Link error or timeout". Hence the link is disabled.
 						AchiveImage = ArchiveLinks.SelectSingleNode("Image")
-						For Each AchiveImageChildNode In AchiveImage.ChildNodes
-							AchiveImage.RemoveChild(AchiveImageChildNode)
-						Next
+						While AchiveImage.HasChildNodes
+							AchiveImage.RemoveChild(AchiveImage.FirstChild)
+						End While
 						' These nodes are created from xmlDoc because they are appended inside
 						' xmlDoc's tree. A node created by xmlRpt cannot be appended there until
 						' xDoc is imported.
