@@ -262,7 +262,7 @@ Partial Public Class NewReportBuilder
               End If
               ' ColOffset counts the columns of this layer's group row already covered by a span
               ' or an aggregate, so the next span starts after them.
-              ColOffset = ColOffset + (ColCount - ColOffset - 1)
+              ColOffset = ColOffset + (ColCount + RowNumColumns - ColOffset - 1)
             End If
             If i = TotalLayers Then
               AddXAggregateColumn(Column, i, AggregateColumns, Me.Metadata.FlatGroupingRollUpDetails)
