@@ -459,9 +459,10 @@ Partial Public Class NewReportBuilder
                     divCopy = CType(valCol.SelectSingleNode("Label"), System.Xml.XmlElement)
                     Counter = 0
                     Dim divCopy2 As System.Xml.XmlElement
+                    Dim intCaptionCtr As Integer = 0
                     For Each ValueColumn In .ValueColumns
                         If (ValueColumn.IncludeSummaryRow = True) Then
-                            If Counter > 0 Then
+                            If intCaptionCtr > 0 Then
                                 valCol.InsertBefore(xmlDoc.CreateElement("LineBreak"), divCopy)
                             End If
                             divCopy2 = CType(divCopy.CloneNode(True), System.Xml.XmlElement)
@@ -473,6 +474,7 @@ Partial Public Class NewReportBuilder
                                 divCopy2.SetAttribute("Caption", ValueColumn.SummaryRowCaption)
                             End If
                             valCol.InsertBefore(divCopy2, divCopy)
+                            intCaptionCtr += 1
                         End If
                         ' Counter counts every value column so caption IDs keep the column's
                         ' position, even for columns without a summary row.
