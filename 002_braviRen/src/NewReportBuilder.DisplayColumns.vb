@@ -255,7 +255,7 @@ Partial Public Class NewReportBuilder
         ' With no width set, the attribute is dropped instead of being left empty.
         If eleDTC.GetAttribute("Width") = String.Empty Then
             eleDTC.RemoveAttribute("Width")
-            eleDTC.RemoveAttribute("Scale")
+            eleDTC.RemoveAttribute("WidthScale")
         End If
 
         Dim bIncludeLabel As Boolean = True

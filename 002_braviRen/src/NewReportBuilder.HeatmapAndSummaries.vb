@@ -96,7 +96,7 @@ Partial Public Class NewReportBuilder
         ' instead of the raw column, so all three IDs must match.
         If htm.ColorAggregate <> String.Empty Then
             eleChart.SetAttribute("HeatmapColorDataColumn", "grpColorCol")
-            eleQuicktipRow.SetAttribute("Value", "@Chart.grpColorCol~")
+            If Not IsNothing(eleQuicktipRow) Then eleQuicktipRow.SetAttribute("Value", "@Chart.grpColorCol~")
 
             ' eleGroupFilter is never Nothing here, because it was created above whenever
             ' ColorAggregate or SizeAggregate is non-empty. The same holds for the size branch.
@@ -106,7 +106,7 @@ Partial Public Class NewReportBuilder
             eleAggregate.SetAttribute("AggregateColumn", htm.ColorColumn.UniqueColumnAlias)
         Else
             eleChart.SetAttribute("HeatmapColorDataColumn", htm.ColorColumn.UniqueColumnAlias)
-            eleQuicktipRow.SetAttribute("Value", "@Chart." & htm.ColorColumn.UniqueColumnAlias & "~")
+            If Not IsNothing(eleQuicktipRow) Then eleQuicktipRow.SetAttribute("Value", "@Chart." & htm.ColorColumn.UniqueColumnAlias & "~")
         End If
 
         'create the size column tag
@@ -118,7 +118,7 @@ Partial Public Class NewReportBuilder
         ' This works like color, with the group filter's grpSizeCol as the size source.
         If htm.SizeAggregate <> String.Empty Then
             eleChart.SetAttribute("HeatmapSizeDataColumn", "grpSizeCol")
-            eleQuicktipRow.SetAttribute("Value", "@Chart.grpSizeCol~")
+            If Not IsNothing(eleQuicktipRow) Then eleQuicktipRow.SetAttribute("Value", "@Chart.grpSizeCol~")
 
             Dim eleAggregate As XmlElement = eleGroupFilter.AppendChild(xmlDoc.CreateElement("GroupAggregateColumn"))
             eleAggregate.SetAttribute("ID", "grpSizeCol")
@@ -126,7 +126,7 @@ Partial Public Class NewReportBuilder
             eleAggregate.SetAttribute("AggregateColumn", htm.SizeColumn.UniqueColumnAlias)
         Else
             eleChart.SetAttribute("HeatmapSizeDataColumn", htm.SizeColumn.UniqueColumnAlias)
-            eleQuicktipRow.SetAttribute("Value", "@Chart." & htm.SizeColumn.UniqueColumnAlias & "~")
+            If Not IsNothing(eleQuicktipRow) Then eleQuicktipRow.SetAttribute("Value", "@Chart." & htm.SizeColumn.UniqueColumnAlias & "~")
         End If
 
 
@@ -317,7 +317,7 @@ Partial Public Class NewReportBuilder
                 sSortDataType = "Number"
         End Select
         Dim alConditionals As ArrayList
-        alConditionals = dcol.Appearance.Clone
+        alConditionals = New ArrayList
         For Each nCC As ngConditionalClass In dcol.Appearance
             alConditionals.Add(nCC)
         Next
@@ -356,7 +356,7 @@ Partial Public Class NewReportBuilder
         ' carries no blank Width.
         If eleColumn.GetAttribute("Width") = String.Empty Then
             eleColumn.RemoveAttribute("Width")
-            eleColumn.RemoveAttribute("Scale")
+            eleColumn.RemoveAttribute("WidthScale")
         End If
 
         Dim eleLabel As XmlElement = eleColumn.SelectSingleNode("Label")
