@@ -295,6 +295,7 @@ Partial Public Class NewReportBuilder
         Dim fMngr As New FileManager
         'add unique session id because other sessions may be editing same report
         fMngr.SaveXML(SLASH & "_Definitions" & SLASH & "_Reports" & SLASH & "ahPreview" & HttpContext.Current.Session.SessionID & "_" & itemID & ".cyrefen", xmlRpt, sAltPath)
+        result = True
 
         Return result
 
@@ -312,6 +313,7 @@ Partial Public Class NewReportBuilder
         Dim savedActiveStepIndex As Integer = Metadata.ActiveStepIndex
         myIsPreview = isPreview
         Dim hasAggregationRollups As Boolean = False
+        Dim crosstabContentIndex As Integer = 0
         Try
             Metadata.Cleanup()
 
@@ -336,7 +338,7 @@ Partial Public Class NewReportBuilder
                     Case ahUtility.ContentType.CT_Image
                         DefineImage()
                     Case ahUtility.ContentType.CT_Table
-                        If Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN Or Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN_W_EXPAND Then
+                        If (Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN Or Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN_W_EXPAND) And Metadata.GetGroupLayerCount > 0 Then
                             Dim hasDetailSubReport As Boolean = False
                             If Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN Or Metadata.SelectedGroupingType = BaseReportContent.GroupType.GROUP_DRILLDOWN_W_EXPAND Then
                                 hasDetailSubReport = True
@@ -441,6 +443,7 @@ Partial Public Class NewReportBuilder
                         ' Any crosstab, with or without rollups, turns on the show-mode fix after
                         ' the loop.
                         hasAggregationRollups = True
+                        crosstabContentIndex = currentItem.ItemIndex
 
                     Case ahUtility.ContentType.CT_HeatMap
                         DefineHeatmap(DBInfo)
@@ -475,10 +478,13 @@ Partial Public Class NewReportBuilder
 
             SetRuntimeParameters()
 
-            ' Runs after the loop, so FixShowModesForExpandedCrosstab sees the last item's
-            ' ActiveContentIndex, not the restored one.
+            ' Runs after the loop, with ActiveContentIndex set to the crosstab item's index for the
+            ' call and put back afterwards.
             If hasAggregationRollups Then
+                Dim loopContentIndex As Integer = Metadata.ActiveContentIndex
+                Metadata.ActiveContentIndex = crosstabContentIndex
                 FixShowModesForExpandedCrosstab()
+                Metadata.ActiveContentIndex = loopContentIndex
             End If
 
             SetMaxRecordMessage(False)
@@ -556,6 +562,7 @@ Partial Public Class NewReportBuilder
                     End If
                 End If
             End If
+            Return True
 
         Catch ex As Exception
             Throw
