@@ -89,8 +89,8 @@ Imports System.Data.OleDb
             Case "stddev"
                 Return "STDDEV"
             Case "distinctcount"
-                ' This is not function-call syntax. SQLColumn and SQLCalculatedColumn test for
-                ' this exact string to emit the DISTINCT form.
+                ' This is not function-call syntax. SQLLiteral, SQLColumn and SQLCalculatedColumn
+                ' test for this exact string to emit the DISTINCT form.
                 Return "COUNT DISTINCT"
             Case Else
                 Return String.Empty
@@ -122,7 +122,11 @@ End Class
         s = myValue
 
         If Me.IsAggregated Then
-            s = myAggregation & "(" & s & ")"
+            If myAggregation = "COUNT DISTINCT" Then
+                s = "COUNT(DISTINCT " & s & ")"
+            Else
+                s = myAggregation & "(" & s & ")"
+            End If
         End If
         If Me.IsAliased Then
             ' An alias that already starts with the opening bracket is taken as bracketed.
