@@ -123,7 +123,7 @@ Public Class UpgradeMeta
                     If Not fnd Then
                         dr("ParameterName") = parname
                     End If
-                    If Not dr("ParameterName").ToString = np.RuntimeParameterName Then
+                    If fnd AndAlso Not dr("ParameterName").ToString = np.RuntimeParameterName Then
                         ' The database is written only when the stored name differs from the
                         ' runtime name. Links that already agree cause no update.
                         DBInfo.UpdateLinkParameter(CType(dr("LinkParameterID"), Integer), np.RuntimeParameterName)
@@ -169,7 +169,7 @@ Public Class UpgradeMeta
             Case E_Version.EV_Latest
                 SaveVersion = SaveLatestVersionOfReport(AdminID)
             Case Else
-                Stop
+                SaveVersion = False
         End Select
     End Function
 
