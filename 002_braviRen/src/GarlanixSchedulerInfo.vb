@@ -655,6 +655,7 @@ Public Class GarlanixSchedulerInfo
 			task.IsDisabled = bDisabled
 			task.Save()
 		Catch ex As Exception
+			Throw
 		End Try
 	End Sub
 

@@ -214,7 +214,7 @@ Public Class WinSchedulerInfo
         oTask = st.OpenTask(TaskName)
         If Not IsNothing(oTask) Then
             ' See if this is a ahScheduler task created in the current instance.
-            If oTask.ApplicationName.ToLower(CultureInfo.InvariantCulture) = rdRunTaskPath.ToLower(CultureInfo.InvariantCulture) Then
+            If oTask.ApplicationName IsNot Nothing AndAlso oTask.ApplicationName.ToLower(CultureInfo.InvariantCulture) = rdRunTaskPath.ToLower(CultureInfo.InvariantCulture) Then
                 Try
 
                     Account = oTask.AccountName
@@ -595,7 +595,14 @@ Public Class WinSchedulerInfo
         Catch
         End Try
 
-        mScheduledTask = st.CreateTask("cyrefenAdHocTemp")
+        Try
+            mScheduledTask = st.CreateTask("cyrefenAdHocTemp")
+        Catch ex As Exception
+            Message = ex.Message
+            oImp.Depersonate()
+            oImp = Nothing
+            Return False
+        End Try
 
         Try
             If AccountName = "" Then
@@ -706,6 +713,12 @@ Public Class WinSchedulerInfo
         oImp.Impersonate(mTaskData.AccountName, mTaskData.Password, bLogonAsService)
 
         mScheduledTask = st.OpenTask(mTaskData.TaskName)
+        If IsNothing(mScheduledTask) Then
+            Message = "Unable to find the Windows Scheduled Task " & mTaskData.TaskName & "."
+            oImp.Depersonate()
+            oImp = Nothing
+            Return False
+        End If
         If mScheduledTask.AccountName.ToLower(CultureInfo.InvariantCulture) <> mTaskData.AccountName.ToLower(CultureInfo.InvariantCulture) Then
             'Delete task and recreate with new account information.
             Dim taskName As String
@@ -992,10 +1005,10 @@ Public Class WinSchedulerInfo
             t = st.OpenTask(TaskName)
             t.Disabled = bDisabled
             t.Save()
-        Catch ex As Exception
+        Finally
+            oImp.Depersonate()
+            oImp = Nothing
         End Try
-        oImp.Depersonate()
-        oImp = Nothing
     End Sub
 
     Public Sub RunTask(ByVal TaskName As String)
@@ -1014,7 +1027,13 @@ Public Class WinSchedulerInfo
 
         Dim oImp As ahImpersonation = New ahImpersonation
         oImp.Impersonate(SchedulerAccountName, SchedulerPassword, bLogonAsService)
-        st.OpenTask(TaskName).Run()
+        Dim oTask As Task = st.OpenTask(TaskName)
+        If IsNothing(oTask) Then
+            oImp.Depersonate()
+            Throw New ArgumentException("Unable to find the Windows Scheduled Task " & TaskName & ".")
+        End If
+        oTask.Run()
+        oTask.Close()
         oImp.Depersonate()
     End Sub
 
@@ -1071,6 +1090,9 @@ Public Class WinSchedulerInfo
         Else
             bLogonAsService = True
         End If
+
+        sSchedulerAccountName = sAccountName
+        sSchedulerPassword = sPassword
 
         DBInfo = New ahMetadata(MetadataConnection)
         If String.IsNullOrEmpty(sServerName) Then
