@@ -92,7 +92,11 @@ Public Class ahArchive
           If dtReport.Rows(0).Item("FolderType") = FileManager.FolderType.PrivateFolder Then                                                           'get the user ID for private folder archives.
             iAuthorID = CType(dtReport.Rows(0).Item("UserID"), Integer)
             dtUserReportDir = DBInfo.GetUserInfo(iAuthorID)
-            sAuthorName = dtUserReportDir.Rows(0).Item("UserName").ToString()
+            If dtUserReportDir.Rows.Count > 0 Then
+              sAuthorName = dtUserReportDir.Rows(0).Item("UserName").ToString()
+            Else
+              sAuthorName = ""
+            End If
           Else
             If sArchiveDirName.Length = 36 Then 'midnightly archives have no time info - they will have a DB userid!
               iAuthorID = 0
