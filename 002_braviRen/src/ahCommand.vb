@@ -17,6 +17,8 @@ Public Class ahCommand
     Select Case con.ConnectionType
       Case ahUtility.ConnectionType.CN_TYPE_OLEDB
         myCommand = New OleDb.OleDbCommand(cmdText, CType(con.Connection, System.Data.OleDb.OleDbConnection))
+      Case ahUtility.ConnectionType.CN_TYPE_ADODB
+        Throw New System.NotSupportedException("Commands cannot run on an ADODB connection. Please use an OLE DB connection instead.")
       Case ahUtility.ConnectionType.CN_TYPE_SQLCE
         myCommand = New System.Data.SqlServerCe.SqlCeCommand(cmdText, CType(con.Connection, System.Data.SqlServerCe.SqlCeConnection))
       Case ahUtility.ConnectionType.CN_TYPE_ODBC
@@ -81,30 +83,30 @@ Public Class ahCommand
   End Property
 
   Protected Overrides Function CreateDbParameter() As System.Data.Common.DbParameter
-    Return myCommand.CreateDbParameter
+    Return CType(myCommand, DbCommand).CreateParameter()
   End Function
 
   Protected Overrides Property DbConnection() As System.Data.Common.DbConnection
     Get
-      Return myCommand.DbConnection
+      Return CType(myCommand, DbCommand).Connection
     End Get
     Set(ByVal value As System.Data.Common.DbConnection)
-      myCommand.DbConnection = value
+      CType(myCommand, DbCommand).Connection = value
     End Set
   End Property
 
   Protected Overrides ReadOnly Property DbParameterCollection() As System.Data.Common.DbParameterCollection
     Get
-      Return myCommand.DbParameterCollection
+      Return CType(myCommand, DbCommand).Parameters
     End Get
   End Property
 
   Protected Overrides Property DbTransaction() As System.Data.Common.DbTransaction
     Get
-      Return myCommand.DbTransaction
+      Return CType(myCommand, DbCommand).Transaction
     End Get
     Set(ByVal value As System.Data.Common.DbTransaction)
-      myCommand.DbTransaction = value
+      CType(myCommand, DbCommand).Transaction = value
     End Set
   End Property
 
@@ -140,9 +142,15 @@ Public Class ahCommand
   Public Function AddParameter(ByVal sParamName As String, ByVal ParamType As System.Data.OleDb.OleDbType) As System.Data.Common.DbParameter
     Select Case myConnection.ConnectionType
       ' These types receive the OleDbType unchanged.
-      Case ahUtility.ConnectionType.CN_TYPE_OLEDB, ahUtility.ConnectionType.CN_TYPE_ODBC, ahUtility.ConnectionType.CN_TYPE_ADODB, ahUtility.ConnectionType.CN_TYPE_JDBC, ahUtility.ConnectionType.CN_TYPE_SQLCE
+      Case ahUtility.ConnectionType.CN_TYPE_OLEDB, ahUtility.ConnectionType.CN_TYPE_ADODB, ahUtility.ConnectionType.CN_TYPE_JDBC
         Return myCommand.Parameters.Add("@" & sParamName, ParamType)
-      Case ahUtility.ConnectionType.CN_TYPE_SQLSERVER
+      Case ahUtility.ConnectionType.CN_TYPE_ODBC
+        Dim odbcParam As DbParameter = CType(myCommand, DbCommand).CreateParameter()
+        odbcParam.ParameterName = "@" & sParamName
+        odbcParam.DbType = (New System.Data.SqlClient.SqlParameter With {.SqlDbType = ahUtility.ConvertOleDbTypeToSQLDbType(ParamType)}).DbType
+        CType(myCommand, DbCommand).Parameters.Add(odbcParam)
+        Return odbcParam
+      Case ahUtility.ConnectionType.CN_TYPE_SQLSERVER, ahUtility.ConnectionType.CN_TYPE_SQLCE
         Return myCommand.Parameters.Add("@" & sParamName, ahUtility.ConvertOleDbTypeToSQLDbType(ParamType))
       Case ahUtility.ConnectionType.CN_TYPE_MYSQL
         Return myCommand.Parameters.Add("?" & sParamName, ahUtility.ConvertOleDbTypeToMySQLDbType(ParamType))
