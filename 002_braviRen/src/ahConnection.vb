@@ -43,7 +43,7 @@ Public Class ahConnection
   End Function
 
   Protected Overrides Function BeginDbTransaction(ByVal isolationLevel As System.Data.IsolationLevel) As System.Data.Common.DbTransaction
-    Return myConnection.BeginDbTransaction(isolationLevel)
+    Return myConnection.BeginTransaction(isolationLevel)
   End Function
 
   Public Overrides Sub ChangeDatabase(ByVal databaseName As String)
@@ -59,8 +59,9 @@ Public Class ahConnection
       Return myConnectionString
     End Get
     Set(ByVal value As String)
-      ' Each assignment builds a new underlying connection, and the previous one is not closed
-      ' here.
+      ' Each assignment builds a new underlying connection; a previous one that is still open
+      ' is closed first.
+      If myConnection IsNot Nothing AndAlso State <> System.Data.ConnectionState.Closed Then myConnection.Close()
       myConnectionString = value
       Select Case myConnectionType
         Case ahUtility.ConnectionType.CN_TYPE_OLEDB
@@ -112,7 +113,7 @@ Public Class ahConnection
   End Property
 
   Protected Overrides Function CreateDbCommand() As System.Data.Common.DbCommand
-    Return myConnection.CreateDbCommand
+    Return myConnection.CreateCommand()
   End Function
 
   ''' <summary>
@@ -166,8 +167,9 @@ Public Class ahConnection
     Try
       myConnection.Open()
     Catch ex As System.Data.SqlServerCe.SqlCeInvalidDatabaseFormatException
-      Dim eng As New System.Data.SqlServerCe.SqlCeEngine(myConnectionString)
-      eng.Upgrade()
+      Using eng As New System.Data.SqlServerCe.SqlCeEngine(myConnectionString)
+        eng.Upgrade()
+      End Using
       myConnection.Open()
     End Try
   End Sub

@@ -1239,9 +1239,10 @@ Public Class ahSettings
                 If ex.Message.Contains("Upgrade()") Then
                     ' Try an upgrade if it happens.
                     Try
-                        Dim se As SqlCeEngine = New SqlCeEngine
-                        se.LocalConnectionString = ConnectionString
-                        se.Upgrade()
+                        Using se As SqlCeEngine = New SqlCeEngine
+                            se.LocalConnectionString = ConnectionString
+                            se.Upgrade()
+                        End Using
                         ' Try it again.
                         cn.Open()
                         cStatus = ahUtility.ConnectionStatusType.CS_TYPE_CONNECT

@@ -113,6 +113,8 @@ Namespace Global.System.Data.SqlServerCe
     End Class
 
     Public Class SqlCeEngine
+        Implements IDisposable
+
         Public Property LocalConnectionString As String
 
         Public Sub New()
@@ -124,6 +126,9 @@ Namespace Global.System.Data.SqlServerCe
 
         Public Sub Upgrade()
             Throw SqlCeConnection.NotSupported()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
