@@ -389,8 +389,8 @@ Public Class ahDashboard
             If Not IsNothing(eleDashboardProperties) Then
                 Dim DashboardColumnsCount As String = eleDashboardProperties.GetAttribute("DashboardColumns")
                 If Not String.IsNullOrEmpty(DashboardColumnsCount) Then
-                    ' CInt and CBool throw on malformed text. The empty Catch at the end then
-                    ' swallows it, and columns, panels and contents are never loaded.
+                    ' CInt and CBool throw on malformed text, and the load then fails with that
+                    ' error before columns, panels and contents are loaded.
                     _dashboardColumnsCount = CInt(DashboardColumnsCount)
                 End If
 
@@ -439,8 +439,7 @@ Public Class ahDashboard
             GetContents(eleMetadata, DBInfo)
 
             ' Only panels whose InitialColumn is at most the column count can be placed; a higher
-            ' value throws on the index, and the empty Catch below then abandons the rest of the
-            ' load, leaving panels, contents and stylesheet partly filled.
+            ' value throws on the index, and the load then fails with that error.
             Dim eleGeneral As System.Xml.XmlElement
             eleGeneral = eleMetadata.SelectSingleNode("General")
             If Not eleGeneral Is Nothing Then
@@ -452,6 +451,7 @@ Public Class ahDashboard
             End If
 
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -526,7 +526,7 @@ Public Class ahDashboard
                 Dim p As New ahPanel
                 p.Load(nd, DBInfo)
                 ' Column 0 is treated as the first column, the same as 1. A negative value or one
-                ' above the column count throws, and the empty Catch ends the load.
+                ' above the column count throws, and the load fails with that error.
                 If (p.InitialColumn = 0) Then
                     col = CType(myColumns(p.InitialColumn), ahDashboardColumn)
                 Else
@@ -570,6 +570,7 @@ Public Class ahDashboard
 
 
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
