@@ -44,6 +44,7 @@ Public Class ahDataAdapter
     ''' </summary>
     Public Sub New(ByVal ConType As ahUtility.ConnectionType, ByRef selCommand As ahCommand)
         myConnectionType = ConType
+        mySelectCommand = selCommand
 
         Select Case myConnectionType
             Case CN_TYPE_ODBC
@@ -79,7 +80,7 @@ Public Class ahDataAdapter
                 myAdp.SelectCommand = selCommand.Command
                 myAdapter = myAdp
             Case CN_TYPE_ADODB
-                System.Diagnostics.Debugger.Break()
+                If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
         End Select
     End Sub
 
