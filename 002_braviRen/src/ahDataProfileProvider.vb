@@ -84,6 +84,7 @@ Public Class ahDataProfileProvider
         Next
 
         ' Apply Theme in Session only if theme is not set in Profile
+        If IsNothing(HttpContext.Current.Session) Then Return propertyValues
         Dim ahProduct As String = CType(HttpContext.Current.Session("ahProduct"), String)
         ' With no product in session, or product "AL", nothing is read from the database.
         If IsNothing(ahProduct) OrElse ahProduct = "AL" Then
@@ -150,8 +151,8 @@ Public Class ahDataProfileProvider
     Public Overloads Overrides Sub SetPropertyValues(ByVal context As System.Configuration.SettingsContext, ByVal properties As System.Configuration.SettingsPropertyValueCollection)
         If IsNothing(HttpContext.Current.Session) Then Exit Sub
 
-        Dim ahProduct As String = HttpContext.Current.Session("ahProduct").ToString
-        If ahProduct = "AL" Then Exit Sub
+        Dim ahProduct As String = CType(HttpContext.Current.Session("ahProduct"), String)
+        If IsNothing(ahProduct) OrElse ahProduct = "AL" Then Exit Sub
 
         Dim rdSec As rdServer.rdSecurity = CType(HttpContext.Current.Session("rdSecurity"), rdServer.rdSecurity)
         If IsNothing(rdSec) Then Exit Sub
@@ -175,13 +176,13 @@ Public Class ahDataProfileProvider
                 prfDR.Item("UserProfileID") = -1
                 prfDR.Item("UserID") = userID
                 prfDR.Item("PropertyName") = spv.Property.Name
-                prfDR.Item("PropertyValue") = spv.PropertyValue
+                prfDR.Item("PropertyValue") = spv.SerializedValue
 
                 profileDT.Rows.Add(prfDR)
             Else
                 ' Existing rows are overwritten whether or not the value changed, because IsDirty
                 ' is not checked.
-                prfDR.Item("PropertyValue") = spv.PropertyValue
+                prfDR.Item("PropertyValue") = spv.SerializedValue
             End If
         Next
 
