@@ -613,8 +613,8 @@ End Class
     'implement copy constructor, clone method, and icloneable
     Protected Sub New(ByVal Column As NGColumn2)
 
-        ' Only the fields listed here are copied. ParentObject is shared with the source. Broken,
-        ' Restricted and ExtendedDefinition keep their defaults in the copy.
+        ' Only the fields listed here are copied. ParentObject is shared with the source. Broken
+        ' keeps its default in the copy.
         ColumnID = Column.ColumnID
         OriginalColumnID = Column.OriginalColumnID
         ParentObject = Column.ParentObject
@@ -623,8 +623,8 @@ End Class
         ColumnExplanation = Column.ColumnExplanation
         ColumnLabel = Column.ColumnLabel
         ColumnName = Column.ColumnName
-        ' Reads through the getter, so the copy receives the trimmed alias or the "C" fallback.
-        ColumnAlias = Column.ColumnAlias
+        ' Copies the stored alias, so an alias that was never set stays unset in the copy.
+        myColumnAlias = Column.myColumnAlias
         Presentation = Column.Presentation
         DataType = Column.DataType
         FunctionType = Column.FunctionType
@@ -633,6 +633,8 @@ End Class
         LinkRptID = Column.LinkRptID
         LinkURL = Column.LinkURL
         Used = Column.Used
+        Restricted = Column.Restricted
+        ExtendedDefinition = Column.ExtendedDefinition
 
     End Sub
 
@@ -900,7 +902,7 @@ End Class
     End Sub
 
     Public Overridable Function Clone() As Object Implements System.ICloneable.Clone
-        Return New AggregateColumn
+        Return Me.MemberwiseClone()
     End Function
     Public Class ahSummaryComparer
         Implements IComparer
