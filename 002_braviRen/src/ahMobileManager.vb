@@ -531,10 +531,12 @@ Public Class ahImpersonation
                  ByVal lpszPassword As String, _
                  ByVal dwLogonType As Integer, _
                  ByVal dwLogonProvider As Integer, _
-                 ByRef phToken As Integer _
+                 ByRef phToken As IntPtr _
                 ) As Boolean
 
     Private Declare Function GetLastError Lib "Kernel32.dll" () As Integer
+
+    Private Declare Function CloseHandle Lib "kernel32.dll" (ByVal hObject As IntPtr) As Boolean
 
     Dim mWIC As System.Security.Principal.WindowsImpersonationContext
     Dim mbImpersonated As Boolean
@@ -543,7 +545,7 @@ Public Class ahImpersonation
     Public Function Impersonate(ByVal Username As String, ByVal Password As String, ByVal bLogonAsService As Boolean) As Boolean
 
         Dim bSuccess As Boolean
-        Dim nToken As Integer
+        Dim nToken As IntPtr
         ' Cleared first so a failing call reports False even after an earlier success.
         mbImpersonated = False
 
@@ -571,8 +573,9 @@ Public Class ahImpersonation
             Dim sSid1 = System.Security.Principal.WindowsIdentity.GetCurrent().Name
 
             If bSuccess Then
-                Dim tokenHandle As New System.IntPtr(nToken)
+                Dim tokenHandle As System.IntPtr = nToken
                 Dim NewId As New System.Security.Principal.WindowsIdentity(tokenHandle)
+                CloseHandle(tokenHandle)
                 ' The context is kept so Depersonate can undo this impersonation.
                 mWIC = NewId.Impersonate
 
@@ -760,12 +763,15 @@ Public Class ahLogManager
         Catch ex As Exception
             ' Any failure turns logging off for this session instead of raising to the caller.
             HttpContext.Current.Session("ahIsLoggingOn") = "False"
+            FileManager.AddError("There was an error while validating the Log database. Application Logging has been turned OFF for this session. The error was: " & ex.ToString)
         End Try
     End Sub
 
 End Class
 
 Public Class ahErrorLog
+
+    Private Shared ReadOnly ErrLogLock As New Object
 
     Public Shared Sub AddEntry(ByVal Source As String, ByVal Err As String, ByVal Abort As Boolean, ByVal ShowMessage As Boolean, ByVal Message As String, Optional PhysicalPath As String = "")
 
@@ -779,6 +785,7 @@ Public Class ahErrorLog
         ' With no resolver, loading the log file does not fetch external DTDs or entities.
         xdoc.XmlResolver = Nothing
 
+        SyncLock ErrLogLock
         ' Open ahErrLog.xml if it exists, otherwise create a basic structure to hold errors
         If File.Exists(ahErrLogFile) Then
             ' Every entry reloads and rewrites the whole file, so the cost grows with the file's
@@ -807,6 +814,7 @@ Public Class ahErrorLog
             ' nothing can be done with this, likely a permissions issue
 
         End Try
+        End SyncLock
 
         If ShowMessage Then
             Select Case Message
