@@ -364,7 +364,9 @@ Public Class ahSQLBuilder
 
         'Add GROUP columns here
         If aGroupColumns.Count > 0 Then
+            Dim iGroupStart As Integer = sSQLExpression.Length
             sSQLExpression.Append(vbCrLf & " GROUP BY ")
+            Dim iGroupItemsStart As Integer = sSQLExpression.Length
             For Each oGroupColumn As SQLTerm In aGroupColumns
                 ' Informix only support numbers relavant to SELECT clause items here
                 If eDBType = DatabaseType.DB_TYPE_INFORMIX Then
@@ -394,8 +396,13 @@ Public Class ahSQLBuilder
                     End If
                 End If
             Next
-            'Remove last comma
-            sSQLExpression.Remove(sSQLExpression.Length - 4, 4)
+            If sSQLExpression.Length > iGroupItemsStart Then
+                'Remove last comma
+                sSQLExpression.Remove(sSQLExpression.Length - 4, 4)
+            Else
+                'No group items were written, so drop the GROUP BY keyword
+                sSQLExpression.Length = iGroupStart
+            End If
         End If
 
         Dim bDoActiveSQLProcessing As Boolean = bIsActiveSQL
