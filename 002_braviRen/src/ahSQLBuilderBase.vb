@@ -73,13 +73,14 @@ Public MustInherit Class ahSQLBuilderBase
         'Remove the T if any and adds text operators for functions like DATE...
         Dim strSql As String = col
         Select Case dbt
-            Case DatabaseType.DB_TYPE_CACHE : strSql = "{ts '" & col & "'}"
-            Case DatabaseType.DB_TYPE_DB2 : If ahdbt = "DB2AS400" Then strSql = String.Format("DATE({0})", col) Else strSql = String.Format("DATE(SUBSTR('{0}',1,10))", col)
+            Case DatabaseType.DB_TYPE_CACHE : strSql = "{ts " & col & "}"
+            Case DatabaseType.DB_TYPE_DB2 : If ahdbt = "DB2AS400" Then strSql = String.Format("DATE({0})", col) Else strSql = String.Format("DATE(SUBSTR({0},1,10))", col)
             Case DatabaseType.DB_TYPE_INFORMIX : strSql = String.Format("EXTEND(SUBSTR({0}, 0, 10), YEAR TO DAY)", col)
             Case DatabaseType.DB_TYPE_MYSQL : strSql = String.Format("STR_TO_DATE({0}, '%Y-%m-%dT%H:%i:%s')", col)
             Case DatabaseType.DB_TYPE_ORACLE : strSql = String.Format("TO_DATE(SUBSTR({0},1,10),'YYYY-MM-DD')", col)
             Case DatabaseType.DB_TYPE_PI : strSql = String.Format("REPLACE(SUBSTR({0},1,10),'T',' ')", col)
             Case DatabaseType.DB_TYPE_SYBASE : If IsISO Then strSql = "CONVERT(datetime,CONVERT(varchar(10)," & col & ",0),0)" Else strSql = "CONVERT(datetime,CONVERT(varchar(11)," & col & ",0),0)"
+            Case DatabaseType.DB_TYPE_POSTGRESQL : strSql = String.Format("to_date(SUBSTR({0},1,10),'YYYY-MM-DD')", col)
             Case Else : strSql = "CONVERT(datetime,SUBSTRING(" & col & ",1,10),121)"
         End Select
         Return strSql
@@ -273,7 +274,7 @@ Public MustInherit Class ahSQLBuilderBase
             myTerm = SQLTerm
             sOperator = [Operator]
             alValues = Values
-            If ((Not IsNothing(alValues)) AndAlso myTerm.DataType = OleDb.OleDbType.Boolean AndAlso myDBType = DatabaseType.DB_TYPE_POSTGRESQL) Then
+            If ((Not IsNothing(alValues)) AndAlso alValues.Count > 0 AndAlso myTerm.DataType = OleDb.OleDbType.Boolean AndAlso myDBType = DatabaseType.DB_TYPE_POSTGRESQL) Then
                 'the values from FES show bit, not boolean, values. For PostgreSQL, we need the value to be true/false, not 1/0.
                 Dim tmpParam As ngParamValue = alValues.Item(0)
                 If (tmpParam.Value = "0") Then
@@ -463,7 +464,7 @@ Public MustInherit Class ahSQLBuilderBase
                 End Select
                 sReturn = " ( " + ask + " = " + defval + " OR " + s.ToString() + " ) "
             ElseIf myIncludeNulls = True And sOp <> "is null" And sOp <> "is not null" Then
-                sReturn = s.ToString() + " OR " + myTerm.Value + " IS NULL "
+                sReturn = s.ToString() + " OR """ + value + """ = """" "
             Else
                 sReturn = s.ToString()
             End If
@@ -491,7 +492,7 @@ Public MustInherit Class ahSQLBuilderBase
                     'Cannot include the value side of a WHERE clause in a stored procedure if you use the CONVERT command.
                     'So I'm using the two-fold method of pulling the parts out and putting them back together.
                     strSql = String.Format("CONVERT(datetime, ISNULL(STUFF(SUBSTRING('{0}',1,19), CHARINDEX('T','{0}'), 1, ' '), SUBSTRING('{0}',1,19)))", col)
-                Case DatabaseType.DB_TYPE_POSTGRESQL : strSql = String.Format("to_date(REPLACE('{0}', 'T', ' '), 'YYYY-MM-DD HH24:MI:SS')", col)
+                Case DatabaseType.DB_TYPE_POSTGRESQL : If dt = OleDb.OleDbType.DBTimeStamp Then strSql = String.Format("to_timestamp(REPLACE('{0}', 'T', ' '), 'YYYY-MM-DD HH24:MI:SS')", col) Else strSql = String.Format("to_date(REPLACE('{0}', 'T', ' '), 'YYYY-MM-DD HH24:MI:SS')", col)
                 Case Else : strSql = String.Format("CONVERT(datetime, REPLACE(SUBSTRING('{0}',1,19),'T',' '), 121)", col)
             End Select
             Return strSql
