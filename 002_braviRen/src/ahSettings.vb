@@ -398,7 +398,7 @@ Public Class ahSettings
             myConnections = xNod.OuterXml
 
             Dim xCons As XmlNode = xDoc.SelectSingleNode("//Setting/Constants")
-            myConstants = xCons.OuterXml
+            myConstants = If(xCons IsNot Nothing, xCons.OuterXml, "<Constants />")
 
             Dim metaCon As XmlElement = xNod.SelectSingleNode("Connection[@ID='ahMetadata']")
             If IsNothing(metaCon) Then
@@ -422,7 +422,7 @@ Public Class ahSettings
         myConnections = xnod.OuterXml
 
         Dim xCons As XmlNode = xDoc.SelectSingleNode("//Setting/Constants")
-        myConstants = xCons.OuterXml
+        myConstants = If(xCons IsNot Nothing, xCons.OuterXml, "<Constants />")
 
         ' Find the ahMetadata connection before anything else.
         ' This connection is needed by subsequent objects.
@@ -756,13 +756,13 @@ Public Class ahSettings
 
     Public Function GetConstant(ByVal Name As String, Optional ByVal DatabaseID As Integer = -1) As String
         Dim xDoc As XmlDocument = New XmlDocument
-        xDoc.LoadXml(myConstants)
+        xDoc.LoadXml(mySettings)
 
         Dim nod As XmlNode
         If DatabaseID > -1 Then
-            nod = xDoc.SelectSingleNode("Constants/DB-" & DatabaseID)
+            nod = xDoc.SelectSingleNode("//Setting/Constants/DB-" & DatabaseID)
         Else
-            nod = xDoc.SelectSingleNode("Constants")
+            nod = xDoc.SelectSingleNode("//Setting/Constants")
         End If
 
         Return SimpleGetValue(nod, Name)
@@ -1162,7 +1162,7 @@ Public Class ahSettings
                                 If dt.Rows.Count Then
                                     dbcon.Label = dt.Rows(0).Item("Description").ToString
 
-                                    Dim selConsts As XmlNode = nodConstants.SelectSingleNode("DB-" & dbcon.ID)
+                                    Dim selConsts As XmlNode = If(nodConstants IsNot Nothing, nodConstants.SelectSingleNode("DB-" & dbcon.ID), Nothing)
                                     dbcon.NonSelectFlag = (Me.SimpleGetValue(selConsts, "AllowNonSelect").ToLower(System.Globalization.CultureInfo.InvariantCulture) = "true")
                                     dbcon.SubscriptionEmail = (Me.SimpleGetValue(selConsts, "ahSendBrokenSubscriptionEmail").ToLower(System.Globalization.CultureInfo.InvariantCulture) <> "false")
                                     dbcon.SchedulingFlag = (Me.SimpleGetValue(selConsts, "Scheduling").ToLower(System.Globalization.CultureInfo.InvariantCulture) = "true")
@@ -1348,6 +1348,7 @@ Public Class ahSettings
         If connType = ahUtility.ConnectionType.CN_TYPE_MYSQL Then
             Dim sTemp As String
             Dim n1, n2 As Integer
+            If Not ConnectionString.EndsWith(";") Then ConnectionString &= ";"
             n1 = ConnectionString.IndexOf("User=")
             If n1 >= 0 Then
                 n2 = ConnectionString.IndexOf(";", n1)
@@ -1458,6 +1459,7 @@ Public Class ahSettings
                 If connType = ahUtility.ConnectionType.CN_TYPE_POSTGRESQL Then
                     Dim sTemp As String
                     Dim n1, n2 As Integer
+                    If Not ConnectionString.EndsWith(";") Then ConnectionString &= ";"
 
                     n1 = ConnectionString.IndexOf("Database=")
                     If n1 >= 0 Then
@@ -1514,6 +1516,7 @@ Public Class ahSettings
                     If connType = ahUtility.ConnectionType.CN_TYPE_SQLSERVER Then
                         Dim sTemp As String
                         Dim n1, n2 As Integer
+                        If Not ConnectionString.EndsWith(";") Then ConnectionString &= ";"
                         ' Extract uid.
                         n1 = ConnectionString.IndexOf("user=") ' Old windows style SQL Server.
                         If n1 >= 0 Then
@@ -1564,13 +1567,15 @@ Public Class ahSettings
                         n1 = ConnectionString.IndexOf("JdbcURL=jdbc:sqlserver://") ' JdbcURL style SQl Server with possible port.
                         If n1 >= 0 Then
                             ' Find the server.
-                            n2 = ConnectionString.IndexOf(":", n1 + 25)
+                            n2 = ConnectionString.IndexOfAny(New Char() {":"c, ";"c, "/"c}, n1 + 25)
+                            If n2 < 0 Then n2 = ConnectionString.Length
                             sTemp = ConnectionString.Substring(n1 + 25, n2 - n1 - 25)
                             xele.SetAttribute("SqlServer", sTemp)
                             n1 = n2
                             ' Find the port.
-                            n2 = ConnectionString.IndexOf("/", n1 + 1)
-                            If n2 > -1 Then
+                            If n1 < ConnectionString.Length AndAlso ConnectionString.Chars(n1) = ":"c Then
+                                n2 = ConnectionString.IndexOfAny(New Char() {";"c, "/"c}, n1 + 1)
+                                If n2 < 0 Then n2 = ConnectionString.Length
                                 sTemp = ConnectionString.Substring(n1 + 1, n2 - n1 - 1)
                             Else
                                 sTemp = "1433"
@@ -1666,6 +1671,7 @@ Public Class ahSettings
         If Not IsNothing(xele) Then
             xele.SetAttribute("ID", ChangedConnID)
         End If
+        mySettings = xDoc.OuterXml
 
         ' Reset the scheduler user back to a generic Admin.
 
@@ -1888,13 +1894,17 @@ Public Class ahSettings
             Dim endToken As Integer
 
             If (Not IsNothing(HttpContext.Current)) AndAlso (Not IsNothing(HttpContext.Current.Session)) Then
-                endToken = sConnStr.IndexOf("~")
-                sSessVariable = sConnStr.Substring(startPosSession + 9, endToken - startPosSession - 9)
-                o = HttpContext.Current.Session(sSessVariable)
-                If Not IsNothing(o) Then sSession = o.ToString
+                Do While startPosSession > -1
+                    sSession = ""
+                    endToken = sRes.IndexOf("~", startPosSession)
+                    sSessVariable = sRes.Substring(startPosSession + 9, endToken - startPosSession - 9)
+                    o = HttpContext.Current.Session(sSessVariable)
+                    If Not IsNothing(o) Then sSession = o.ToString
+                    sRes = sRes.Substring(0, startPosSession) & sSession & sRes.Substring(endToken + 1)
+                    startPosSession = sRes.IndexOf("@Session.", startPosSession + sSession.Length)
+                Loop
             End If
 
-            sRes = sConnStr.Replace("@Session." & sSessVariable & "~", sSession)
             bTokenized = True
         End If
         Return sRes
