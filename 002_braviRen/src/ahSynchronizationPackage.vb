@@ -1250,7 +1250,7 @@ Public Class ahSynchronizationPackage
             xmlPackage.Save(sLogFileFolder & sResultsFile & ".xml")
         Catch ex As Exception
             xmlPackage.Save(sLogFileFolder & sResultsFile & ".xml")
-            MsgBox("Error: " & ex.ToString())
+            System.Diagnostics.Trace.TraceError("Error: " & ex.ToString())
         End Try
 
         Return sResultFileNameHTML
@@ -1287,12 +1287,12 @@ Public Class ahSynchronizationPackage
                 For Each eleObjectColumn In eleElement.SelectNodes("Columns/Column")
                     sbLogResults.AppendLine("<LI>")
                     sbLogResults.Append("<b>" & System.Net.WebUtility.HtmlEncode(eleObjectColumn.GetAttribute("ColumnName")) & "</b>")
-                    If IsNothing(eleElement.Attributes("Action")) = False Then
-                        sbLogResults.Append(" - Action: <i>" & System.Net.WebUtility.HtmlEncode(eleElement.GetAttribute("Action")) & "</i>")
-                        If eleElement.GetAttribute("Action").ToLower <> "none" Then
-                            sbLogResults.Append(" - Result: <i>" & System.Net.WebUtility.HtmlEncode(eleElement.GetAttribute("Result")) & "</i>")
-                            If eleElement.GetAttribute("Result").ToLower = "failure" Then
-                                sbLogResults.Append(" - Error Message: <i>" & System.Net.WebUtility.HtmlEncode(eleElement.GetAttribute("ErrorMessage")) & "</i>")
+                    If IsNothing(eleObjectColumn.Attributes("Action")) = False Then
+                        sbLogResults.Append(" - Action: <i>" & System.Net.WebUtility.HtmlEncode(eleObjectColumn.GetAttribute("Action")) & "</i>")
+                        If eleObjectColumn.GetAttribute("Action").ToLower <> "none" Then
+                            sbLogResults.Append(" - Result: <i>" & System.Net.WebUtility.HtmlEncode(eleObjectColumn.GetAttribute("Result")) & "</i>")
+                            If eleObjectColumn.GetAttribute("Result").ToLower = "failure" Then
+                                sbLogResults.Append(" - Error Message: <i>" & System.Net.WebUtility.HtmlEncode(eleObjectColumn.GetAttribute("ErrorMessage")) & "</i>")
                             End If
                         End If
                     End If
