@@ -1242,10 +1242,11 @@ Public Class ahSynchronizationPackage
             sbLogResults.AppendLine("</BODY>")
             sbLogResults.AppendLine("</HTML>")
 
-            Dim writer As StreamWriter = File.CreateText(sResultFileNameHTML)
-            writer.Write(sbLogResults.ToString())
-            writer.Flush()
-            writer.Close()
+            Using writer As StreamWriter = File.CreateText(sResultFileNameHTML)
+                writer.Write(sbLogResults.ToString())
+                writer.Flush()
+                writer.Close()
+            End Using
 
             xmlPackage.Save(sLogFileFolder & sResultsFile & ".xml")
         Catch ex As Exception

@@ -274,7 +274,7 @@ Public Class ahUpgradeJAVA
                     End If
 
                     If eMetaStatus = E_MetaDBStatus.EM_UpToDate Then
-                        If IsColumn("UserReport", "UsedDatabases", sDesc, -1, -1) = False Then
+                        If IsColumn("UserReport", "UsedDatabases", sDesc, dbType, con) = False Then
                             eMetaStatus = E_MetaDBStatus.EM_Old
                         End If
                     End If
@@ -716,7 +716,11 @@ L0:
                 cmd = New ahCommand("SELECT * FROM Columns Where COLUMNTYPE='U' AND DEFINITION LIKE '%].%'", Connection)
                 Dim objda As New ahDataAdapter(dbConnection.dbConnectionType, cmd)
                 objda.ahFill(objCols)
-                sSQL = "UPDATE Columns SET [DEFINITION]=? WHERE COLUMNID=?"
+                If dbConnection.dbConnectionType = ahUtility.ConnectionType.CN_TYPE_SQLSERVER Then
+                    sSQL = "UPDATE Columns SET [DEFINITION]=@Definition WHERE COLUMNID=@ColumnID"
+                Else
+                    sSQL = "UPDATE Columns SET [DEFINITION]=? WHERE COLUMNID=?"
+                End If
 
                 cmd.CommandText = sSQL
 
@@ -2162,9 +2166,13 @@ L0:
                 bUpdateOrgs = True
             End If
 
-            ' Expects an AdHoc element under Setting. MoveConstantsToAdHocElement creates one when
-            ' it runs.
+            ' Uses the AdHoc element under Setting, creating it when missing, as
+            ' MoveConstantsToAdHocElement does.
             Dim eleAdHoc As XmlElement = CType(xmlSettings.SelectSingleNode("//Setting/AdHoc"), XmlElement)
+            If IsNothing(eleAdHoc) Then
+                eleAdHoc = CType(xmlSettings.SelectSingleNode("//Setting"), XmlElement)
+                eleAdHoc = CType(eleAdHoc.AppendChild(xmlSettings.CreateElement("AdHoc")), XmlElement)
+            End If
             ' The instance ID is generated once and kept on later runs.
             If IsNothing(eleAdHoc.Attributes("ahInstanceID")) Then
                 eleAdHoc.SetAttribute("ahInstanceID", Guid.NewGuid.ToString)
@@ -2803,10 +2811,11 @@ L0:
                     File.SetAttributes(FullPath, fa And Not FileAttributes.ReadOnly)
                 End If
             End If
-            Dim objFw As StreamWriter = File.CreateText(FullPath)
-            objFw.Write(Content)
-            objFw.Flush()
-            objFw.Close()
+            Using objFw As StreamWriter = File.CreateText(FullPath)
+                objFw.Write(Content)
+                objFw.Flush()
+                objFw.Close()
+            End Using
             If bFileExists Then
                 File.SetAttributes(FullPath, fa)
             End If
@@ -2820,8 +2829,7 @@ L0:
     ''' <summary>
     ''' Loads the definition from the normal or mobile report folder and saves a copy as TargetPath
     ''' plus name plus .cyrefen, so TargetPath must end with a separator. The loaded document is
-    ''' returned through xmlDoc. Every error is swallowed, so a failed copy does not stop the
-    ''' caller, and xmlDoc may then be Nothing.
+    ''' returned through xmlDoc. Any error is passed on to the caller.
     ''' </summary>
     Private Sub CopyReportFiles(ByVal sReportFilename As String, _
                                 ByVal TargetPath As String, ByVal bMobile As Boolean, _
@@ -2835,7 +2843,7 @@ L0:
             End If
             xmlDoc.Save(TargetPath & sReportFilename & ".cyrefen")
         Catch ex As Exception
-            Exit Sub
+            Throw
         End Try
 
     End Sub
@@ -3158,7 +3166,7 @@ L0:
                         sColName = drColToAdd("ColumnName") & iColNameCount.ToString()
                     End If
                     ' The name is placed in the filter text between single quotes.
-                    dv.RowFilter = "ColumnName='" & sColName & "'"
+                    dv.RowFilter = "ColumnName='" & sColName.Replace("'", "''") & "'"
                     If dv.Count = 0 Then
                         bNameExists = True
                     End If
