@@ -29,9 +29,9 @@ Friend Module cyrefenEncryption
             FileCrypted = New FileStream(FilePath, FileMode.Open, FileAccess.Read)
 
             ' Get the file header file identifier
-            Dim Identifier() As Byte = UE.GetBytes("   ")
+            Dim Identifier() As Byte = UE.GetBytes("       ")
             ' Read the file header from the start of the file
-            Dim ReadCount As Integer = FileCrypted.Read(Identifier, 0, 6)
+            Dim ReadCount As Integer = FileCrypted.Read(Identifier, 0, Identifier.Length)
 
             FileCrypted.Close()
 
@@ -100,30 +100,37 @@ Friend Module cyrefenEncryption
 
         ' Open a filestream used to write to the filesystem.
         Dim FileCrypted As New FileStream(EncryptedFile, FileMode.Create)
+        Dim FileStream As FileStream = Nothing
 
-        ' Get the header bytes
-        Dim Header As Byte() = encoding.GetBytes("cyrefen")
+        Try
+            ' Get the header bytes
+            Dim Header As Byte() = encoding.GetBytes("cyrefen")
 
-        ' Write the file header
-        FileCrypted.Write(Header, 0, Header.Length)
+            ' Write the file header
+            FileCrypted.Write(Header, 0, Header.Length)
 
-        ' Encrypt the password using hard-coded key and write it after the header
-        Dim EncryptedPassword As Byte()
-        EncryptedPassword = EncryptString(Password)
-        FileCrypted.Write(EncryptedPassword, 0, EncryptedPassword.Length)
+            ' Encrypt the password using hard-coded key and write it after the header
+            Dim EncryptedPassword As Byte()
+            EncryptedPassword = EncryptString(Password)
+            FileCrypted.Write(EncryptedPassword, 0, EncryptedPassword.Length)
 
-        ' Create a CryptoStream that can be used to write to the file.
-        Dim RMCrypto As RijndaelManaged = New RijndaelManaged
-        Dim CryptStream As CryptoStream = New CryptoStream(FileCrypted, RMCrypto.CreateEncryptor(Key, IV), CryptoStreamMode.Write)
+            ' Create a CryptoStream that can be used to write to the file.
+            Dim RMCrypto As RijndaelManaged = New RijndaelManaged
+            Dim CryptStream As CryptoStream = New CryptoStream(FileCrypted, RMCrypto.CreateEncryptor(Key, IV), CryptoStreamMode.Write)
 
-        Dim FileStream As New FileStream(FilePath, FileMode.Open)
-        Dim FileByteArray(CInt(FileStream.Length - 1)) As Byte
-        FileStream.Read(FileByteArray, 0, CInt(FileStream.Length))
-        CryptStream.Write(FileByteArray, 0, FileByteArray.Length)
+            FileStream = New FileStream(FilePath, FileMode.Open)
+            Dim FileByteArray(CInt(FileStream.Length - 1)) As Byte
+            FileStream.Read(FileByteArray, 0, CInt(FileStream.Length))
+            CryptStream.Write(FileByteArray, 0, FileByteArray.Length)
 
-        FileStream.Close()
-        CryptStream.Close()
-        FileCrypted.Close()
+            FileStream.Close()
+            CryptStream.Close()
+        Finally
+            If Not FileStream Is Nothing Then
+                FileStream.Close()
+            End If
+            FileCrypted.Close()
+        End Try
 
         If EncryptedFilePath.Length <> 0 Then
             If File.Exists(EncryptedFilePath) = True Then
@@ -181,6 +188,9 @@ Friend Module cyrefenEncryption
 
         Dim RegexMatches As MatchCollection
         RegexMatches = Regex.Matches(DecodedData, "</\w+>")
+        If RegexMatches.Count = 0 Then
+            Return DecodedData.TrimEnd(ChrW(0))
+        End If
         Dim LastMatch As Match
         LastMatch = RegexMatches(RegexMatches.Count - 1)
 
@@ -248,19 +258,23 @@ Friend Module cyrefenEncryption
             Dim RegexMatches As MatchCollection
 
             RegexMatches = Regex.Matches(DecodedData, "</\w+>")
-            Dim LastMatch As Match
-            LastMatch = RegexMatches(RegexMatches.Count - 1)
+            If RegexMatches.Count > 0 Then
+                Dim LastMatch As Match
+                LastMatch = RegexMatches(RegexMatches.Count - 1)
 
-            ' An xml file end tag is always of the form </mytag> where mytag can be anything
+                ' An xml file end tag is always of the form </mytag> where mytag can be anything
 
-            Dim EndTagStartIndex As Long
-            Dim EndTagEndIndex As Integer
+                Dim EndTagStartIndex As Long
+                Dim EndTagEndIndex As Integer
 
-            EndTagStartIndex = LastMatch.Index
-            EndTagEndIndex = LastMatch.Length
+                EndTagStartIndex = LastMatch.Index
+                EndTagEndIndex = LastMatch.Length
 
-            ' Trim so that the decoded xml stops at the end tag
-            DecodedData = DecodedData.Substring(0, CInt(EndTagStartIndex + EndTagEndIndex))
+                ' Trim so that the decoded xml stops at the end tag
+                DecodedData = DecodedData.Substring(0, CInt(EndTagStartIndex + EndTagEndIndex))
+            Else
+                DecodedData = DecodedData.TrimEnd(ChrW(0))
+            End If
 
             ' Encode it into the byte array
             Dim DecodedBytes() As Byte = Encoder.GetBytes(DecodedData)
@@ -269,8 +283,11 @@ Friend Module cyrefenEncryption
             Dim FilePtr As FileStream
             File.Delete(EncryptedPath)
             FilePtr = New FileStream(EncryptedPath, FileMode.OpenOrCreate)
-            FilePtr.Write(DecodedBytes, 0, DecodedBytes.Length)
-            FilePtr.Close()
+            Try
+                FilePtr.Write(DecodedBytes, 0, DecodedBytes.Length)
+            Finally
+                FilePtr.Close()
+            End Try
             Return True
         Else
             FileStream.Close()
