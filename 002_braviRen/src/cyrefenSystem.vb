@@ -84,6 +84,7 @@ Public Class cyrefenSystem
                         End If
                     Catch ex As Exception
                         Dim exs As Exception = ex
+                        EventLog.WriteEntry("GarlanixAdHoc", exs.ToString, EventLogEntryType.Error)
                     End Try
                 End If
             End If
