@@ -231,6 +231,7 @@ Public Class ngDataSource
                 End If
             Next
         End If
+        Return Found
     End Function
     ''' <summary>
     ''' Rows in the first table are changed in place. Dir = 1 means the stored tree joins the
@@ -381,6 +382,10 @@ Public Class ngDataSource
                     End If
                 End If
             Next
+            If IsNothing(ObjKey) Then
+                ReDim Preserve ObjKey(0)
+                ObjKey(0) = myObjectKey
+            End If
         Else
             ReDim Preserve ObjKey(0)
             ObjKey(0) = myObjectKey
