@@ -196,7 +196,7 @@ Partial Public Class ngReportMetadata
 			End If
 		Catch oEx As Exception
 			If Not IsNothing(oEx.InnerException) Then
-				sErrMsg = "Inner error " & oEx.Message & " "
+				sErrMsg = "Inner error " & oEx.InnerException.Message & " "
 			End If
 			sErrMsg &= oEx.Message
 			ahErrorLog.AddEntry("ReportConfigManager", sErrMsg, False, False, "", "")
