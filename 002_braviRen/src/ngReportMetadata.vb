@@ -436,7 +436,7 @@ Partial Public Class ngReportMetadata
                     myDataStructures.Remove(i)
                     'the insertion
                     ds.Index = i
-                    If i < myDataStructures.Count Then
+                    If i <= myDataStructures.Count Then
                         myDataStructures.Add(ds, ds.ID, CType(myDataStructures.Item(i), DataStructure).ID)
                     Else
                         myDataStructures.Add(ds, ds.ID)
