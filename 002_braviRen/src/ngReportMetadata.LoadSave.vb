@@ -346,10 +346,10 @@ Partial Public Class ngReportMetadata
             End If
             ' The active content is kept only when it has no data or its data structure was
             ' modified.
-            If myActiveContent.DataStructureID <> "AHNoData" AndAlso Not myActiveContent.DataStructure.Modified Then myActiveContent = Nothing
+            If Not IsNothing(myActiveContent) AndAlso myActiveContent.DataStructureID <> "AHNoData" AndAlso Not myActiveContent.DataStructure.Modified Then myActiveContent = Nothing
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -747,7 +747,9 @@ Partial Public Class ngReportMetadata
 
                     ' Compares the whole first Parameter element, ignoring case, so any changed
                     ' attribute also counts.
-                    If Not eleNewParams.OuterXml.Equals(eleOldParams.OuterXml, StringComparison.CurrentCultureIgnoreCase) Then
+                    If IsNothing(eleNewParams) OrElse IsNothing(eleOldParams) Then
+                        bParamsChanged = Not (IsNothing(eleNewParams) AndAlso IsNothing(eleOldParams))
+                    ElseIf Not eleNewParams.OuterXml.Equals(eleOldParams.OuterXml, StringComparison.CurrentCultureIgnoreCase) Then
                         bParamsChanged = True
                     End If
                 End If
