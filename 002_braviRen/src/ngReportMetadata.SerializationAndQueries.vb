@@ -543,7 +543,7 @@ Partial Public Class ngReportMetadata
             Dim Query As New ahSQLBuilder(db.DatabaseType, db.AdHocDBType, db.UseANSI, db.dbConnectionType)
             Dim md As New ahMetadata(myDBContext.MetadataConnection)
             Query.RecordLimit = MaxListRecords
-            If iDatatype <> 32 Then Query.Distinct = True
+            If oCat <> DataCategory.LongText Then Query.Distinct = True
 
             '   Select Columns
             If oc.ColumnType = AHDataSourceColumn.ColumnDefinitionType.CT_EXTENDED Then
