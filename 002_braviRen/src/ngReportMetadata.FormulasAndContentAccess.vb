@@ -585,7 +585,7 @@ Partial Public Class ngReportMetadata
         ' For example, "9Sales" becomes "Sales", while "123" and "1A" both become "C".
         While rgx.IsMatch(sName)
             sName = sName.Substring(1)
-            If sName.Length = 1 Then
+            If sName.Length <= 1 Then
                 sName = "C"
             End If
         End While
