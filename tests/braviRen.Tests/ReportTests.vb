@@ -93,6 +93,32 @@ Public Class ReportTests
     End Sub
 
     <Fact>
+    Public Sub GroupingOnAColumnGoneFromTheStructureStillLoads()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        md.Save(1, 1, inst.Path, Nothing)
+        ' Layer 1 groups by country and by a column since removed from the metadata.
+        Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
+        Dim saved As New XmlDocument
+        saved.Load(sFile)
+        Dim country As String() = inst.ColumnKey("Customers.Country").Split("."c)
+        Dim groupBy As XmlElement = saved.SelectSingleNode("//XGroupBy")
+        groupBy.SetAttribute("GroupType", CInt(BaseReportContent.GroupType.GROUP_DRILLDOWN).ToString)
+        groupBy.InnerXml = "<Layer><Column ColumnID=""" & country(1) & """ ObjectKey=""" & country(0) & """ />" &
+                           "<Column ColumnID=""999999"" ObjectKey=""" & country(0) & """ /></Layer>"
+        saved.Save(sFile)
+
+        Dim grouped As New ngReportMetadata(ctx)
+        Dim sLoad As String = grouped.Load(md.ID, 1, "1")
+        Assert.True(sLoad = "", sLoad)
+        Call New NewReportBuilder(False, grouped, ",").Build(New ahMetadata(ctx.MetadataConnection), inst.Path, Nothing)
+        Dim main As New XmlDocument
+        main.Load(sFile)
+        Assert.Contains("GROUP BY", main.SelectSingleNode("//DataTable/DataLayer").Attributes("Source").Value)
+    End Sub
+
+    <Fact>
     Public Sub CrosstabWithTwoLabelColumnsWritesARollupLayer()
         Dim inst As New TestInstance()
         Dim ctx As DatabaseContext = inst.Context()
@@ -162,6 +188,34 @@ Public Class ReportTests
         Assert.Equal(chartElement.GetAttribute("ChartLabelColumn"), group.GetAttribute("GroupColumn"))
         Assert.Equal("Sum", CType(group.SelectSingleNode("GroupAggregateColumn"), XmlElement).GetAttribute("AggregateFunction"))
         Assert.Null(chartElement.SelectSingleNode("DataLayer/CrosstabFilter"))
+    End Sub
+
+    <Fact>
+    Public Sub DeprecatedBarChartContentStaysABarChart()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        md.Save(1, 1, inst.Path, Nothing)
+        ' A chart saved under the old bar chart content ID, which carries no chart type.
+        Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
+        Dim saved As New XmlDocument
+        saved.Load(sFile)
+        Dim content As XmlElement = saved.SelectSingleNode("//Contents/Content")
+        content.SetAttribute("ContentID", CInt(ahUtility.ContentType.CT_BarChart_Deprecated).ToString)
+        content.SetAttribute("ContentName", "Chart")
+        Dim sObject As String = inst.CustomersID.ToString
+        content.InnerXml = "<Data DataStructureID=""1"" />" &
+            "<Chart ID=""1"" Is3D=""False"" UseCrosstab=""False"" UseRelevance=""False"" ShowChartValues=""False"" LabelColumnID=""" & inst.ColumnIDs("Customers.Country") & """ LabelObjectKey=""" & sObject & """ " &
+            "DataColumnID=""" & inst.ColumnIDs("Customers.CreditLimit") & """ DataObjectKey=""" & sObject & """ AggregateFunction=""Sum"" />"
+        saved.Save(sFile)
+
+        Dim chart As New ngReportMetadata(ctx)
+        Dim sLoad As String = chart.Load(md.ID, 1, "1")
+        Assert.True(sLoad = "", sLoad)
+        Call New NewReportBuilder(False, chart, ",").Build(New ahMetadata(ctx.MetadataConnection), inst.Path, Nothing)
+        Dim main As New XmlDocument
+        main.Load(sFile)
+        Assert.Equal("Bar", CType(main.SelectSingleNode("//Division[@ID='DataSection']/ChartCanvas"), XmlElement).GetAttribute("XYChartType"))
     End Sub
 
     <Fact>
