@@ -269,4 +269,52 @@ Public Class ReportTests
         Assert.NotNull(built.SelectSingleNode("//DefaultRequestParams"))
     End Sub
 
+    <Fact>
+    Public Sub ReportWhoseBitFilterColumnWasRemovedStillLoads()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        md.Save(1, 1, inst.Path, Nothing)
+        ' A fixed filter with a bit value on a column that is no longer in the metadata.
+        Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
+        Dim saved As New XmlDocument
+        saved.Load(sFile)
+        saved.SelectSingleNode("//DataStructure/Parameter").InnerXml =
+            "<Column ParamType=""0"" ID=""1"" ColumnID=""987654"" ObjectKey=""" & inst.CustomersID & """ Operator=""Equal to"" ControlType=""tb"" " &
+            "Ask=""False"" Caption="""" BitCmd=""And"" ParamDisplayMode=""1"" Level=""0""><Value Value=""1"" ValueType=""" & CInt(E_ValueType.EVT_Bit) & """ /></Column>"
+        saved.Save(sFile)
+
+        Dim sLoad As String = New ngReportMetadata(ctx).Load(md.ID, 1, "1")
+        Assert.True(sLoad = "", sLoad)
+    End Sub
+
+    <Fact>
+    Public Sub AskedParameterAfterAHiddenFixedFilterHasNoLeadingOperator()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        md.Save(1, 1, inst.Path, Nothing)
+        ' A fixed filter on the company, not shown, then the asked country joined by Or.
+        Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
+        Dim saved As New XmlDocument
+        saved.Load(sFile)
+        Dim sObject As String = inst.CustomersID.ToString
+        saved.SelectSingleNode("//DataStructure/Parameter").InnerXml =
+            "<Column ParamType=""0"" ID=""1"" ColumnID=""" & inst.ColumnIDs("Customers.CompanyName") & """ ObjectKey=""" & sObject & """ Operator=""Equal to"" ControlType=""tb"" " &
+            "Ask=""False"" Caption="""" BitCmd=""And"" ParamDisplayMode=""1"" Level=""0""><Value Value=""X"" ValueType=""0"" /></Column>" &
+            "<Column ParamType=""0"" ID=""2"" ColumnID=""" & inst.ColumnIDs("Customers.Country") & """ ObjectKey=""" & sObject & """ Operator=""Equal to"" ControlType=""tb"" " &
+            "Ask=""True"" Caption=""Country"" BitCmd=""Or"" ParamDisplayMode=""1"" Level=""0""><Value Value=""Canada"" ValueType=""0"" /></Column>"
+        saved.Save(sFile)
+
+        Dim asked As New ngReportMetadata(ctx)
+        Dim sLoad As String = asked.Load(md.ID, 1, "1")
+        Assert.True(sLoad = "", sLoad)
+        Call New NewReportBuilder(False, asked, ",").Build(New ahMetadata(ctx.MetadataConnection), inst.Path, Nothing)
+
+        Dim built As New XmlDocument
+        built.Load(sFile)
+        Dim caption As XmlElement = built.SelectSingleNode("//Division[@ID='Parameters']//Label[@Class='paramCaption']")
+        Assert.Equal("Country", caption.GetAttribute("Caption").Trim())
+    End Sub
+
 End Class
