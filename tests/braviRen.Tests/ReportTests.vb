@@ -93,6 +93,31 @@ Public Class ReportTests
     End Sub
 
     <Fact>
+    Public Sub DrillDownGroupingWithoutLayersWritesAFlatTable()
+        Dim inst As New TestInstance()
+        Dim ctx As DatabaseContext = inst.Context()
+        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        md.Save(1, 1, inst.Path, Nothing)
+        ' Drill-down is chosen in the grouping step, but no grouping column.
+        Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
+        Dim saved As New XmlDocument
+        saved.Load(sFile)
+        CType(saved.SelectSingleNode("//XGroupBy"), XmlElement).SetAttribute("GroupType", CInt(BaseReportContent.GroupType.GROUP_DRILLDOWN).ToString)
+        saved.Save(sFile)
+
+        Dim grouped As New ngReportMetadata(ctx)
+        Dim sLoad As String = grouped.Load(md.ID, 1, "1")
+        Assert.True(sLoad = "", sLoad)
+        Call New NewReportBuilder(False, grouped, ",").Build(New ahMetadata(ctx.MetadataConnection), inst.Path, Nothing)
+
+        Dim main As New XmlDocument
+        main.Load(sFile)
+        Assert.DoesNotContain("GROUP BY", main.SelectSingleNode("//DataTable/DataLayer").Attributes("Source").Value)
+        Assert.Equal(3, main.SelectNodes("//DataTable/DataTableColumn").Count)
+        Assert.False(IO.File.Exists(inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & "_1sub.cyrefen")))
+    End Sub
+
+    <Fact>
     Public Sub GroupingOnAColumnGoneFromTheStructureStillLoads()
         Dim inst As New TestInstance()
         Dim ctx As DatabaseContext = inst.Context()
@@ -237,6 +262,7 @@ Public Class ReportTests
         data.Load(inst.FilePath("_Definitions", "_Reports", "ahPreview" & sSession & "_DS" & md.ActiveItemID & ".cyrefen"))
         Assert.Equal(4, data.SelectNodes("//DataTable/DataTableColumn[@ID!='ahDataTableColumnPrototype']").Count)
         Assert.EndsWith(" LIMIT 100 ", CType(data.SelectSingleNode("//DataTable/DataLayer"), XmlElement).GetAttribute("Source"))
+        Assert.True(New NewReportBuilder(True, md, ",").BuildPart(dbInfo, inst.Path, True))
     End Sub
 
     <Fact>
