@@ -14,6 +14,7 @@ Public Class UpgradeTests
         Dim upgrade As New ahUpgradeJAVA()
         Assert.True(upgrade.IsMetaSupported())
         Assert.Equal(ahUpgradeJAVA.E_MetaDBStatus.EM_UpToDate, upgrade.IsDBUpToDate())
+        Assert.Equal(ahUpgradeJAVA.E_MetaDBStatus.EM_UpToDate, upgrade.IsDBUpToDate(meta.ConnectionString, ahUtility.DatabaseType.DB_TYPE_MYSQL, ahUtility.ConnectionType.CN_TYPE_MYSQL))
 
         MetadataDatabase.Execute(meta, "ALTER TABLE ReportSchedules DROP COLUMN Method; ALTER TABLE Users DROP COLUMN LastPasswordChange")
         Assert.Equal(ahUpgradeJAVA.E_MetaDBStatus.EM_Old, upgrade.IsDBUpToDate())
