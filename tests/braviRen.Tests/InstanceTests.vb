@@ -41,9 +41,12 @@ Public Class InstanceTests
         Dim settings As New ahSettings()
         settings.SetConstant("Archival", "False", 1)
         settings.SetConstant("Scheduling", "True", 2)
+        Assert.Equal("True", settings.GetConstant("Scheduling", 2))
         settings.SetAdHocSetting("ahRowsPerPage", "50")
         settings.SetSchedulerPassword("s3cret")
         settings.SaveConnectionWithID("User=ci;Password=ci;Server=localhost;Database=archive;Port=3307;", "2", "Archive",
+                                      ahUtility.DatabaseType.DB_TYPE_MYSQL, ahUtility.ConnectionType.CN_TYPE_MYSQL)
+        settings.SaveConnectionWithID("User=ci;Password=ci;Server=localhost;Database=archive;Port=3308", "3", "Archive 2",
                                       ahUtility.DatabaseType.DB_TYPE_MYSQL, ahUtility.ConnectionType.CN_TYPE_MYSQL)
 
         Dim raw As String = IO.File.ReadAllText(inst.SettingsFile)
@@ -54,6 +57,7 @@ Public Class InstanceTests
         Assert.Equal("50", reread.RowsPerPage)
         Assert.Equal("s3cret", reread.SchedulerPassword)
         Assert.Equal("User=ci;Password=ci;Server=localhost;Database=archive;Port=3307;", reread.SourceConnections.Find("2").ConnectionString)
+        Assert.Equal("User=ci;Password=ci;Server=localhost;Database=archive;Port=3308;", reread.SourceConnections.Find("3").ConnectionString)
         Assert.Equal("", reread.GetConstant("Archival", 3))
     End Sub
 
