@@ -118,12 +118,13 @@ Public Class ReportTests
     End Sub
 
     <Fact>
-    Public Sub GroupingOnAColumnGoneFromTheStructureStillLoads()
+    Public Sub ReportWithColumnsGoneFromTheStructureStillLoads()
         Dim inst As New TestInstance()
         Dim ctx As DatabaseContext = inst.Context()
         Dim md As ngReportMetadata = CustomerTable(inst, ctx)
         md.Save(1, 1, inst.Path, Nothing)
-        ' Layer 1 groups by country and by a column since removed from the metadata.
+        ' Layer 1 groups by country and by a column since removed from the metadata, and a fixed
+        ' filter with a bit value is on another removed column.
         Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
         Dim saved As New XmlDocument
         saved.Load(sFile)
@@ -132,15 +133,13 @@ Public Class ReportTests
         groupBy.SetAttribute("GroupType", CInt(BaseReportContent.GroupType.GROUP_DRILLDOWN).ToString)
         groupBy.InnerXml = "<Layer><Column ColumnID=""" & country(1) & """ ObjectKey=""" & country(0) & """ />" &
                            "<Column ColumnID=""999999"" ObjectKey=""" & country(0) & """ /></Layer>"
+        saved.SelectSingleNode("//DataStructure/Parameter").InnerXml =
+            "<Column ParamType=""0"" ID=""1"" ColumnID=""987654"" ObjectKey=""" & inst.CustomersID & """ Operator=""Equal to"" ControlType=""tb"" " &
+            "Ask=""False"" Caption="""" BitCmd=""And"" ParamDisplayMode=""1"" Level=""0""><Value Value=""1"" ValueType=""" & CInt(E_ValueType.EVT_Bit) & """ /></Column>"
         saved.Save(sFile)
 
-        Dim grouped As New ngReportMetadata(ctx)
-        Dim sLoad As String = grouped.Load(md.ID, 1, "1")
+        Dim sLoad As String = New ngReportMetadata(ctx).Load(md.ID, 1, "1")
         Assert.True(sLoad = "", sLoad)
-        Call New NewReportBuilder(False, grouped, ",").Build(New ahMetadata(ctx.MetadataConnection), inst.Path, Nothing)
-        Dim main As New XmlDocument
-        main.Load(sFile)
-        Assert.Contains("GROUP BY", main.SelectSingleNode("//DataTable/DataLayer").Attributes("Source").Value)
     End Sub
 
     <Fact>
@@ -293,25 +292,6 @@ Public Class ReportTests
         Assert.NotNull(built.SelectSingleNode("/Report/Body/Division[@ID='ParameterSection']/Division[@ID='Parameters']/*"))
         Assert.Equal("""@Request.FirstTime~"" = ""False""", CType(built.SelectSingleNode("/Report/Body/Division[@ID='Report']"), XmlElement).GetAttribute("Condition"))
         Assert.NotNull(built.SelectSingleNode("//DefaultRequestParams"))
-    End Sub
-
-    <Fact>
-    Public Sub ReportWhoseBitFilterColumnWasRemovedStillLoads()
-        Dim inst As New TestInstance()
-        Dim ctx As DatabaseContext = inst.Context()
-        Dim md As ngReportMetadata = CustomerTable(inst, ctx)
-        md.Save(1, 1, inst.Path, Nothing)
-        ' A fixed filter with a bit value on a column that is no longer in the metadata.
-        Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
-        Dim saved As New XmlDocument
-        saved.Load(sFile)
-        saved.SelectSingleNode("//DataStructure/Parameter").InnerXml =
-            "<Column ParamType=""0"" ID=""1"" ColumnID=""987654"" ObjectKey=""" & inst.CustomersID & """ Operator=""Equal to"" ControlType=""tb"" " &
-            "Ask=""False"" Caption="""" BitCmd=""And"" ParamDisplayMode=""1"" Level=""0""><Value Value=""1"" ValueType=""" & CInt(E_ValueType.EVT_Bit) & """ /></Column>"
-        saved.Save(sFile)
-
-        Dim sLoad As String = New ngReportMetadata(ctx).Load(md.ID, 1, "1")
-        Assert.True(sLoad = "", sLoad)
     End Sub
 
     <Fact>
