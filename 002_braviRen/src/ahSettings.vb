@@ -8,7 +8,7 @@ Imports System.Data.SqlServerCe
 
 <Serializable()> _
 Public Class ahSettings
-    Private myConnections, myConstants, mySettings As String
+    Private myConnections, mySettings As String
     Private myMetadataConnection As DatabaseConnection
     Private myIsLogOn As Boolean
     Private myLogConnID As String
@@ -398,7 +398,6 @@ Public Class ahSettings
             myConnections = xNod.OuterXml
 
             Dim xCons As XmlNode = xDoc.SelectSingleNode("//Setting/Constants")
-            myConstants = If(xCons IsNot Nothing, xCons.OuterXml, "<Constants />")
 
             Dim metaCon As XmlElement = xNod.SelectSingleNode("Connection[@ID='ahMetadata']")
             If IsNothing(metaCon) Then
@@ -422,7 +421,6 @@ Public Class ahSettings
         myConnections = xnod.OuterXml
 
         Dim xCons As XmlNode = xDoc.SelectSingleNode("//Setting/Constants")
-        myConstants = If(xCons IsNot Nothing, xCons.OuterXml, "<Constants />")
 
         ' Find the ahMetadata connection before anything else.
         ' This connection is needed by subsequent objects.
