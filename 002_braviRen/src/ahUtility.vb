@@ -613,6 +613,8 @@ Public Class ahUtility
         If Period > -1 Then
             Result = InputString.Substring(0, Period)
             InputString = InputString.Substring(Period + 1)
+        Else
+            InputString = ""
         End If
 
         Return Result

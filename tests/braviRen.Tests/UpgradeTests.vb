@@ -73,6 +73,9 @@ Public Class UpgradeTests
         Dim dtReports As DataTable = Nothing
         Assert.False(upgrade.IsReportUpToDate(sVersion, dtReports))
         Assert.Equal("9.2.0", sVersion)
+        ' A version of the major number alone is that version's .0.0.
+        Assert.Equal("9.0.0", ahUtility.TrimVersion("9"))
+        Assert.True(ahUtility.VersionCompare("9", "9.2.0") < 0)
         upgrade.LoopThruReports(dtReports)
 
         Dim backups As String() = Directory.GetDirectories(inst.FilePath("_Definitions", "_Reports"), "Backup*")
