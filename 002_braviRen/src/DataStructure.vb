@@ -1855,7 +1855,8 @@ Public Class DataStructure
 
                 ' Keys are numbered 0, 1, 2 in document order and appended to the existing list,
                 ' so this expects a list emptied by Reset or New. A column that cannot be resolved
-                ' still yields an OrderColumn whose DataColumn is Nothing.
+                ' is left out of the sort.
+                If IsNothing(dsc) Then Continue For
                 Dim ocSort As New OrderColumn()
                 ocSort.Key = iColIndex
                 ocSort.DataColumn = dsc

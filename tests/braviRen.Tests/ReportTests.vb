@@ -123,8 +123,8 @@ Public Class ReportTests
         Dim ctx As DatabaseContext = inst.Context()
         Dim md As ngReportMetadata = CustomerTable(inst, ctx)
         md.Save(1, 1, inst.Path, Nothing)
-        ' Layer 1 groups by country and by a column since removed from the metadata, and a fixed
-        ' filter with a bit value is on another removed column.
+        ' Layer 1 groups by country and by a column since removed from the metadata, a fixed
+        ' filter with a bit value is on another removed column, and so is a sort.
         Dim sFile As String = inst.FilePath("_Definitions", "_Reports", "ahReport" & md.ID & ".cyrefen")
         Dim saved As New XmlDocument
         saved.Load(sFile)
@@ -136,10 +136,17 @@ Public Class ReportTests
         saved.SelectSingleNode("//DataStructure/Parameter").InnerXml =
             "<Column ParamType=""0"" ID=""1"" ColumnID=""987654"" ObjectKey=""" & inst.CustomersID & """ Operator=""Equal to"" ControlType=""tb"" " &
             "Ask=""False"" Caption="""" BitCmd=""And"" ParamDisplayMode=""1"" Level=""0""><Value Value=""1"" ValueType=""" & CInt(E_ValueType.EVT_Bit) & """ /></Column>"
+        saved.SelectSingleNode("//DataStructure/OrderBy").InnerXml = "<Column ColumnID=""999998"" ObjectKey=""" & country(0) & """ Direction=""Ascending"" />"
         saved.Save(sFile)
 
         Dim sLoad As String = New ngReportMetadata(ctx).Load(md.ID, 1, "1")
         Assert.True(sLoad = "", sLoad)
+        ' Without the filter, the report saves again.
+        saved.SelectSingleNode("//DataStructure/Parameter").InnerXml = ""
+        saved.Save(sFile)
+        Dim loaded As New ngReportMetadata(ctx)
+        loaded.Load(md.ID, 1, "1")
+        loaded.Save(1, 1, inst.Path, Nothing)
     End Sub
 
     <Fact>
