@@ -52,7 +52,7 @@ Partial Public Class NewReportBuilder
                     sExcelFormat = CI.DateTimeFormat.LongTimePattern
                     sExcelFormat = sExcelFormat.Replace("tt", "AM/PM")
                 Case "Short Time"
-                    sExcelFormat = CI.DateTimeFormat.ShortDatePattern
+                    sExcelFormat = CI.DateTimeFormat.ShortTimePattern
                     sExcelFormat = sExcelFormat.Replace("tt", "AM/PM")
                 Case Else
                     sExcelFormat = ""
@@ -467,8 +467,8 @@ Partial Public Class NewReportBuilder
                 eleDT.SetAttribute("WidthScale", "%")
             Else
                 eleDT.SetAttribute("Width", SumOfWidths.ToString())
+                eleDT.SetAttribute("WidthScale", "px")
             End If
-            eleDT.SetAttribute("WidthScale", "px")
         ElseIf nTableWidth > 0 Then
             If isGrouped Then
                 eleDT.SetAttribute("Width", "100")

@@ -45,6 +45,9 @@ Public Class ReportTests
         Dim inst As New TestInstance()
         Dim ctx As DatabaseContext = inst.Context()
         Dim md As ngReportMetadata = CustomerTable(inst, ctx)
+        ' With the Excel export, a credit limit shown as a short time is one in Excel too.
+        md.HasExcelLink = True
+        md.UpdateColumn(2, "", "Limit", "", "", "Short Time", "", "", "Right", 2)
         md.Save(1, 1, inst.Path, Nothing)
 
         Dim builder As New NewReportBuilder(True, md, ",")
@@ -58,6 +61,8 @@ Public Class ReportTests
         Assert.Equal(3, definition.SelectNodes("//DataTable/DataTableColumn").Count)
         Assert.Null(definition.SelectSingleNode("//*[@ID='ahDataTableColumnPrototype']"))
         Assert.NotNull(definition.SelectSingleNode("/Report/AdhocMetadata"))
+        Dim excel As XmlElement = definition.SelectSingleNode("//DataTable/DataTableColumn/ExcelColumnFormat[@ExcelFormat]")
+        Assert.Equal(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern, excel.GetAttribute("ExcelFormat"))
     End Sub
 
     <Fact>
@@ -75,6 +80,11 @@ Public Class ReportTests
         groupBy.SetAttribute("GroupType", CInt(BaseReportContent.GroupType.GROUP_DRILLDOWN).ToString)
         groupBy.InnerXml = "<Layer><Column ColumnID=""" & country(1) & """ ObjectKey=""" & country(0) & """ />" &
                            "<AggregateColumns><Column ColumnID=""" & country(1) & """ ObjectKey=""" & country(0) & """ Aggregation=""Count"" /></AggregateColumns></Layer>"
+        ' Every column is 120 pixels wide.
+        For Each col As XmlElement In saved.SelectNodes("//Content/DataTable/Column")
+            col.SetAttribute("Width", "120")
+            col.SetAttribute("Scale", "px")
+        Next
         saved.Save(sFile)
 
         Dim grouped As New ngReportMetadata(ctx)
@@ -85,6 +95,9 @@ Public Class ReportTests
         Dim main As New XmlDocument
         main.Load(sFile)
         Assert.Contains("GROUP BY", main.SelectSingleNode("//DataTable/DataLayer").Attributes("Source").Value)
+        ' The grouped table takes the full width.
+        Dim table As XmlElement = main.SelectSingleNode("//DataTable[DataLayer]")
+        Assert.Equal("100%", table.GetAttribute("Width") & table.GetAttribute("WidthScale"))
         Dim target As XmlElement = main.SelectSingleNode("//Target[starts-with(@ID,'tgtGroup')]")
         Assert.Equal("ahReport" & md.ID & "_1sub", target.GetAttribute("Report"))
         Dim detail As New XmlDocument
