@@ -162,10 +162,10 @@ Public Class ahSQLBuilder
                 If ((eDBType = DatabaseType.DB_TYPE_DB2) Or (eDBType = DatabaseType.DB_TYPE_MYSQL) Or (eDBType = DatabaseType.DB_TYPE_POSTGRESQL)) AndAlso oSortColumn.myTerm.IsAggregated AndAlso oSortColumn.myTerm.Aggregation = "STDEV" Then
                     oSortColumn.myTerm.Aggregation = "STDDEV"
                 End If
-                ' A sort term is added to the select list only if its FriendlyName does not
-                ' already appear anywhere in the text built so far. The cast requires myTerm
+                ' A sort term is added to the select list only if its FriendlyName, in brackets,
+                ' does not already appear in the text built so far. The cast requires myTerm
                 ' to be an SQLColumn; AddSortColumn here only stores SQLColumn terms.
-                If Not sSQLExpression.ToString.Contains(DirectCast(oSortColumn.myTerm, SQLColumn).FriendlyName) Then
+                If Not sSQLExpression.ToString.Contains("«" & DirectCast(oSortColumn.myTerm, SQLColumn).FriendlyName.Trim("«"c, "»"c) & "»") Then
                     ' Column does not exist in buffer
                     If sSQLExpression.ToString.Substring(sSQLExpression.Length - 4).Contains(",") Then
                         sSQLExpression.Append(oSortColumn.myTerm.Output)

@@ -63,6 +63,13 @@ Public Class SqlBuildingTests
         Dim sqlServer As String = SalesByCountry(ahUtility.DatabaseType.DB_TYPE_SQLSERVER, ahUtility.ConnectionType.CN_TYPE_SQLSERVER).Output()
         Assert.StartsWith("SET ROWCOUNT 5; SELECT", sqlServer)
         Assert.Contains("[c].[Country]", sqlServer)
+
+        ' A sort column whose name is part of a selected column's name is still selected.
+        Dim byName As New ahSQLBuilder(ahUtility.DatabaseType.DB_TYPE_MYSQL, "", False, ahUtility.ConnectionType.CN_TYPE_MYSQL)
+        byName.SetTableSource("Customers")
+        byName.AddSelectColumn("«CompanyName»", OleDbType.VarChar, "CompanyName")
+        byName.AddSortColumn("«ContactName»", OleDbType.VarChar, "Name", "ASC", True)
+        Assert.Contains("`ContactName` AS `Name`", byName.Output())
     End Sub
 
     <Fact>
