@@ -713,8 +713,8 @@ Public Class FileManager
             Dim infoFolder As DirectoryInfo = New DirectoryInfo(infoPath)
             For Each infoFile As FileInfo In infoFolder.GetFiles()
                 Dim row As DataRow = infoList.NewRow
-                row(0) = infoFile.DirectoryName
-                row(1) = infoFile.FullName
+                row(0) = infoFile.FullName
+                row(1) = infoFile.Name
                 infoList.Rows.Add(row)
             Next
         End If

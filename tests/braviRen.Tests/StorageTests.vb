@@ -29,6 +29,8 @@ Public Class StorageTests
         Assert.Equal("Copy (2) of Sales report", dm.GetValidFilename("Sales report", 50))
         Dim all As DataTable = CType(dm.GetAllReportDefinitions(), DataTable)
         Assert.NotNull(all.Rows.Find("ahReport7"))
+        Dim listed As DataRow = FileManager.GetAvailableReportDefinitions(inst.FilePath("_Definitions", "_Reports")).Select("Name = 'Sales report.cyrefen'").Single()
+        Assert.Equal(inst.FilePath("_Definitions", "_Reports", "Sales report.cyrefen"), listed("FullPath"))
 
         dm.DeleteSubReports("ahReport7", "")
         Assert.False(dm.FileExists(FileManager.REPORT_FOLDER, "ahReport7_1sub", ".cyrefen"))
