@@ -158,8 +158,14 @@ Friend Module cyrefenEncryption
         Dim Header() As Byte
         Header = encoding.GetBytes("cyrefen")
 
-        Dim EncryptedPassword() As Byte
-        EncryptedPassword = EncryptString("123456789012345")
+        ' The stored password takes as many 8-byte blocks as it needs; its end is the first
+        ' length whose bytes decrypt with valid padding.
+        Dim EncryptedPassword() As Byte = {}
+        Do
+            ReDim EncryptedPassword(EncryptedPassword.Length + 7)
+            FileStream.Position = Header.Length
+            FileStream.Read(EncryptedPassword, 0, EncryptedPassword.Length)
+        Loop While DecryptByte(EncryptedPassword) = "Bad_Password" And Header.Length + EncryptedPassword.Length < FileStream.Length
 
         Dim FileSize As Long
         FileSize = FileStream.Length - EncryptedPassword.Length - Header.Length
