@@ -26,7 +26,8 @@ public class EntityStorageTests
 
     const string MetaXml = "<meta><type name='Task' fullname='M.Task'><simple name='Title' fulltype='System.String'/>"
         + "<multivalue name='Tags' fulltype='System.String'/><relation name='Parent'><typeref typeref='Task' fulltyperef='M.Task'/></relation>"
-        + "<short><short value='Title'/></short></type></meta>";
+        + "<relation name='Note'><typeref typeref='Note' fulltyperef='Note'/></relation>"
+        + "<short><short value='Title'/></short></type><type name='Note' fullname='Note'><simple name='Text' fulltype='System.String'/></type></meta>";
 
     static readonly Lazy<ImplementationMap> GeneratedMap = new Lazy<ImplementationMap>(() =>
     {

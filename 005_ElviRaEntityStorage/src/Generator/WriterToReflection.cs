@@ -24,11 +24,13 @@ namespace ElviRa.EntityStorage.Generator {
 		}
 
 		/// <summary>
-		/// Types whose ID has no dot are left out whenever any other type has one; only when none
-		/// do are all types written into one generated namespace, e.g. "n" plus 32 hex digits.
+		/// Types whose ID has no dot are written in the global namespace whenever any other type
+		/// has one, so the IDs that refer to them resolve from every namespace; only when none do
+		/// are all types written into one generated namespace, e.g. "n" plus 32 hex digits.
 		/// </summary>
 		private void Write(IEnumerable<TypeDef> types) {
 			var nsBuckets = new Dictionary<string, ICollection<TypeDef>>();
+			var undotted = new List<TypeDef>();
 			foreach(var t in types) {
 				string name = GetFullName(t);
 				int last = name.LastIndexOf('.');
@@ -39,11 +41,15 @@ namespace ElviRa.EntityStorage.Generator {
 						bucket = nsBuckets[ns] = new List<TypeDef>();
 					bucket.Add(t);
 				}
+				else
+					undotted.Add(t);
 			}
 
-			if(nsBuckets.Keys.Count > 0)
+			if(nsBuckets.Keys.Count > 0) {
+				undotted.ForEach(t => Write(t, _writer));
 				foreach(var ns in nsBuckets.Keys)
 					WriteNamespace(ns, nsBuckets[ns], _writer);
+			}
 			else
 				WriteNamespace("n" + Guid.NewGuid().ToString("N"), types, _writer);
 		}
