@@ -334,7 +334,7 @@ Public Class GarlanixSchedulerInfo
 			Case 2 'weekly
 				If mTaskData.WeekDays = 0 Then 'Weekdays not selected so default to day of week of "start date".
 					Dim sDate As Date = CType(mTaskData.StartDate, Date)
-					mTaskData.WeekDays = CInt(sDate.DayOfWeek)
+					mTaskData.WeekDays = CInt([Enum].Parse(GetType(WeekDayFlags), sDate.DayOfWeek.ToString()))
 				End If
 				schedEl.SetAttribute("Type", "Weekly")
 				schedEl.SetAttribute("RunEveryXWeeks", mTaskData.WeeklyEveryNthWeek)

@@ -80,12 +80,15 @@ Public Class SchedulerTests
         task.AccountName = ""
         task.Password = ""
         task.Frequency = 2
-        task.WeekDays = 4
+        task.WeekDays = 0
         task.WeeklyEveryNthWeek = "2"
+        Dim nStartDayFlag As Integer = 1 << CInt(CDate(task.StartDate).DayOfWeek)
         Assert.True(scheduler.UpdateTask(task, sParams, sMessage, "http://localhost/braviRen"), sMessage)
         task = scheduler.GetTaskData(sTaskID, sTaskName, nScheduleID.ToString, sMessage)
         Assert.Equal(2, task.Frequency)
         Assert.Equal("2", task.WeeklyEveryNthWeek)
+        ' No weekday checked: Monday on the Windows path, the start date's weekday on the server.
+        Assert.Equal(If(scheduler.WinSchedule, 2, nStartDayFlag), task.WeekDays)
 
         Dim list As SchedulerTaskData.SchedulerTaskDataTable = scheduler.GetScheduledTaskList(nReportID.ToString)
         Assert.Equal(1, list.Rows.Count)
