@@ -727,13 +727,13 @@ Public Class FileManager
     'Brings in the cyrefen related files during backup restore.
     Public Shared Function ImportInfoReportFiles(ByVal SourcePath As String, ByVal TargetPath As String) As String
         ' Returns an empty string on success, or else the first exception's message. A failure in
-        ' the first copy skips the second.
+        ' the first copy skips the second. Files already in the target are replaced by the backup's.
         Dim errStr As String = ""
         Try
             '_Definitions
-            CopyFile(SourcePath + "_Definitions", TargetPath, TargetPath)
+            FileIO.FileSystem.CopyDirectory(SourcePath + "_Definitions", TargetPath + "_Definitions", True)
             '_SupportFiles
-            CopyFile(SourcePath + "_SupportFiles", TargetPath, TargetPath)
+            FileIO.FileSystem.CopyDirectory(SourcePath + "_SupportFiles", TargetPath + "_SupportFiles", True)
         Catch ex As Exception
             errStr = ex.Message
         End Try

@@ -46,6 +46,14 @@ Public Class StorageTests
         fm.Copy(FileManager.MOBILE_REPORT_FOLDER, "*.cyrefen", FileManager.SLASH & "Exported" & FileManager.SLASH, inst.Path, inst.Path)
         Assert.True(File.Exists(inst.FilePath("Exported", "Sales report.cyrefen")))
         Assert.Throws(Of FileNotFoundException)(Sub() fm.GetXML(FileManager.REPORT_FOLDER & "ahReport99.cyrefen", inst.Path))
+
+        ' A backup restore brings both folders of the backup into the instance.
+        Dim sRestored As String = inst.FilePath("Restored")
+        Directory.CreateDirectory(inst.FilePath("_SupportFiles"))
+        File.WriteAllText(inst.FilePath("_SupportFiles", "style.css"), "")
+        Assert.Equal("", FileManager.ImportInfoReportFiles(inst.Path & FileManager.SLASH, sRestored & FileManager.SLASH))
+        Assert.True(File.Exists(Path.Combine(sRestored, "_Definitions", "_Reports", "Copy of Sales report.cyrefen")))
+        Assert.True(File.Exists(Path.Combine(sRestored, "_SupportFiles", "style.css")))
     End Sub
 
     <Fact>
