@@ -2933,6 +2933,7 @@ Public Class ahUtility
                 End If
             End If
         Else
+            ahUtility.InstancePhysicalPath = sAppPath
             Return 0
         End If
 

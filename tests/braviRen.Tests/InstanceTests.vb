@@ -25,6 +25,18 @@ Public Class InstanceTests
         Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Call New DatabaseContext().WebInit("Nobody"))
         Assert.Contains("Nobody", ex.Message)
 
+        ' Probing a copy whose metadata database is gone leaves the instance path as it was.
+        Dim sProbe As String = inst.FilePath("Probe")
+        FileIO.FileSystem.CopyDirectory(inst.FilePath("_Definitions"), IO.Path.Combine(sProbe, "_Definitions"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(sProbe, "bin"))
+        IO.File.WriteAllText(IO.Path.Combine(sProbe, "bin", "rdServer.dll"), "")
+        IO.File.WriteAllText(IO.Path.Combine(sProbe, "bin", "braviRen.dll"), "")
+        Dim sProbeSettings As String = IO.Path.Combine(sProbe, "_Definitions", "_Settings.cyrefen")
+        IO.File.WriteAllText(sProbeSettings, IO.File.ReadAllText(sProbeSettings).Replace(inst.MetaName, "braviren_gone"))
+        System.Web.HttpContext.Current = Nothing
+        Assert.Equal(0, ahUtility.AppType(sProbe))
+        Assert.Equal(inst.Path, ahUtility.GetInstancePhysicalPath())
+
         Dim xml As New XmlDocument
         xml.Load(inst.SettingsFile)
         Dim meta As XmlElement = xml.SelectSingleNode("//Connection[@ID='ahMetadata']")
